@@ -80,7 +80,7 @@ Option Explicit On
     ''' Host must be assigned before calling, since its current value is what gets passed on.
     ''' </summary>
     Public Function SetHost() As Integer
-        SetHost = SetCurrentHost(Host)
+        SetHost = modDirectory.SetCurrentHost(Host)
     End Function
 
 #End Region

@@ -56,7 +56,7 @@ Public Class WMCalendar
         Dim AppointmentFinishTime As Date
         Dim AppointmentID As String
         Dim AppointmentItem As New WMAppointmentItem
-        Dim AppointmentItems As New Appointments.AppointmentItems
+        Dim AppointmentItems As New AppointmentItems
 
         AppointmentItem.Postoffice = Postoffice
         AppointmentItem.Mailbox = Mailbox
@@ -122,7 +122,7 @@ Public Class WMCalendar
         Dim AppointmentFinishTime As Date
         Dim AppointmentID As String
         Dim AppointmentItem As New WMAppointmentItem
-        Dim AppointmentItems As New Appointments.AppointmentItems
+        Dim AppointmentItems As New AppointmentItems
         Dim iDay As Integer
         Dim iMonth As Integer
 

@@ -10,7 +10,7 @@ Public Class WMFolders
     Public Host As String
 
     Public Function SetHost() As Integer
-        SetHost = SetCurrentHost(Host)
+        SetHost = modStore.SetCurrentHost(Host)
     End Function
 
     Public Function FindFirstFolder() As Integer

@@ -27,6 +27,7 @@ Module modConfig
     Public Const REG_SZ As Short = 1
     Public Const REG_EXPAND_SZ As Short = 2
     Private Const REG_OPTION_NON_VOLATILE As Short = 0
+    Private Const SW_SHOWNORMAL As Short = 1
     Private Const READ_CONTROL As Integer = &H20000
     Private Const KEY_QUERY_VALUE As Short = &H1
     Private Const KEY_SET_VALUE As Short = &H2

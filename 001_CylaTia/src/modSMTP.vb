@@ -97,4 +97,84 @@ Module modSMTP
         ValidSMTPAddress = CInt(SMTPAddress Like "*@*.*")
     End Function
 
+    ''' <summary>
+    ''' The entries of a header address list, separated by tabs. Commas and semicolons inside quotes
+    ''' or angle brackets do not separate entries.
+    ''' </summary>
+    Public Function SplitAddresses(ByVal AddressList As String) As String
+        Dim oEntries As New System.Collections.Generic.List(Of String)
+        Dim oEntry As New System.Text.StringBuilder
+        Dim bQuoted As Boolean
+        Dim bBracket As Boolean
+        Dim sChar As Char
+
+        For Each sChar In AddressList & ","
+            If sChar = Chr(34) Then
+                bQuoted = Not bQuoted
+            ElseIf sChar = "<" Or sChar = ">" Then
+                bBracket = (sChar = "<")
+            ElseIf (sChar = "," Or sChar = ";") And Not bQuoted And Not bBracket Then
+                If Len(Trim(oEntry.ToString())) > 0 Then oEntries.Add(Trim(oEntry.ToString()))
+                oEntry.Length = 0
+                Continue For
+            End If
+            oEntry.Append(sChar)
+        Next
+        SplitAddresses = Join(oEntries.ToArray(), vbTab)
+    End Function
+
+    ''' <summary>
+    ''' The bare address of an entry such as "Name" &lt;jo@example.com&gt;.
+    ''' </summary>
+    Public Function GetAddressPart(ByVal Address As String) As String
+        Dim lOpen As Integer = InStrRev(Address, "<")
+        Dim lClose As Integer
+
+        If lOpen = 0 Then Return Trim(Replace(Address, Chr(34), ""))
+        lClose = InStr(lOpen, Address, ">")
+        If lClose = 0 Then lClose = Len(Address) + 1
+        GetAddressPart = Trim(Mid(Address, lOpen + 1, lClose - lOpen - 1))
+    End Function
+
+    ''' <summary>
+    ''' The display name of an address entry, without quotes; the address itself when it has none.
+    ''' </summary>
+    Public Function GetAddressAliasPart(ByVal Address As String) As String
+        Dim lOpen As Integer = InStr(Address, "<")
+
+        If lOpen > 1 Then GetAddressAliasPart = Trim(Replace(Left(Address, lOpen - 1), Chr(34), ""))
+        If Len(GetAddressAliasPart) = 0 Then GetAddressAliasPart = GetAddressPart(Address)
+    End Function
+
+    ''' <summary>
+    ''' The address of a typed address such as [SMTP:jo@example.com].
+    ''' </summary>
+    Public Function StripAddress(ByVal Address As String) As String
+        StripAddress = Address
+        If Left(Address, 1) = "[" And Right(Address, 1) = "]" And InStr(Address, ":") > 0 Then
+            StripAddress = Mid(Address, InStr(Address, ":") + 1, Len(Address) - InStr(Address, ":") - 1)
+        End If
+    End Function
+
+    ''' <summary>
+    ''' The addresses mapped to a mailbox, each as "[SMTP:address]," in one string.
+    ''' </summary>
+    Public Function GetMailboxAddressMaps(ByVal Postoffice As String, ByVal User As String) As String
+        Dim oMap As New AddressMap
+        Dim lResult As Integer
+
+        GetMailboxAddressMaps = ""
+        oMap.Account = Postoffice
+        oMap.DestinationAddress = "[SF:" & Postoffice & "/" & User & "]"
+        lResult = oMap.FindFirstAddressMap()
+        While lResult = 1
+            GetMailboxAddressMaps &= oMap.SourceAddress & ","
+            oMap.Account = Postoffice
+            oMap.DestinationAddress = "[SF:" & Postoffice & "/" & User & "]"
+            oMap.SourceAddress = ""
+            oMap.Scope = ""
+            lResult = oMap.FindNextAddressMap()
+        End While
+    End Function
+
 End Module

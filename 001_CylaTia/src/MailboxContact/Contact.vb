@@ -237,8 +237,8 @@ HandleError:
                 Return -1
             End If
 
-            If Not Directory.Exists(GetPostofficeRootPath() & "\MAILROOT\" & UserName & RelativeFolderPath) Then
-                Directory.CreateDirectory(GetPostofficeRootPath() & "\MAILROOT\" & UserName & RelativeFolderPath)
+            If Not System.IO.Directory.Exists(GetPostofficeRootPath() & "\MAILROOT\" & UserName & RelativeFolderPath) Then
+                System.IO.Directory.CreateDirectory(GetPostofficeRootPath() & "\MAILROOT\" & UserName & RelativeFolderPath)
             End If
 
             ' Any On Error statement clears Err, so the check below reflects only the OpenText

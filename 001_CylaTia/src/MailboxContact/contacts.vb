@@ -203,7 +203,7 @@ Public Class Contacts
         oDS = New DataSet()
 
         If Not System.IO.File.Exists(sFolderPath + "\_index.xml") Then
-            If Not Directory.Exists(sFolderPath) Then
+            If Not System.IO.Directory.Exists(sFolderPath) Then
                 oDV = Nothing
                 LogAction(2, "CONTACTS-LIST-LOAD", Me.Postoffice, Me.UserName, "Folder doesn't exist", 0, 0)
             Else
@@ -698,7 +698,7 @@ HandleError:
         Dim sBase As String
         Dim sTarget As String
         If Len(BaseFolder) = 0 Then
-            sBase = Directory.GetCurrentDirectory()
+            sBase = System.IO.Directory.GetCurrentDirectory()
         ElseIf Right(BaseFolder, 1) = "\" Or Right(BaseFolder, 1) = "/" Then
             sBase = Path.GetFullPath(BaseFolder)
         Else

@@ -62,7 +62,7 @@ Partial Public Class MailMessage
         Dim oHeader As New Mailbox
 
         oHeader.Postoffice = Me.Postoffice
-        oHeader.UserName = Me.UserName
+        oHeader.Mailbox = Me.UserName
         Dim sCharset As String = oHeader.GetCharset
 
         ' The rewrite goes into FileNameD and only replaces FileName at the end. For example,
@@ -72,7 +72,7 @@ Partial Public Class MailMessage
 
         Dim MessageBody As Byte()
 
-        If Not Directory.Exists(GetPostofficeRootPath() & "\MAILROOT\" & Me.UserName & Me.RelativeFolderPath) Then
+        If Not System.IO.Directory.Exists(GetPostofficeRootPath() & "\MAILROOT\" & Me.UserName & Me.RelativeFolderPath) Then
             System.IO.Directory.CreateDirectory(GetPostofficeRootPath() & "\MAILROOT\" & Me.UserName & Me.RelativeFolderPath)
         End If
         ' The folder is marked dirty before the file is written, whichever branch runs.
@@ -199,7 +199,7 @@ Partial Public Class MailMessage
                             ' Folded continuation lines start with a tab or space. They are
                             ' consumed here, so the stored recipients are dropped entirely and
                             ' only the new To line is written.
-                            While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not IsEndOfHeader(sLine) And Not oReader.Peek = -1
+                            While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not EndOfHeader(sLine) And Not oReader.Peek = -1
                                 tempString = tempString & Replace(Trim(sLine), vbTab, "")
 
                                 sLine = oReader.ReadLine
@@ -229,7 +229,7 @@ Partial Public Class MailMessage
                             ' even when no new CC is written, so an empty CCRecipients removes the
                             ' CC header instead of appending one later.
                             sLine = oReader.ReadLine
-                            While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not IsEndOfHeader(sLine) And Not oReader.Peek = -1
+                            While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not EndOfHeader(sLine) And Not oReader.Peek = -1
                                 sLine = oReader.ReadLine
                             End While
                             bReadToMBOX = True
@@ -287,7 +287,7 @@ Partial Public Class MailMessage
                             If UCase(Me.ContentType) = "MULTIPART/ALTERNATIVE" Then
 
                                 sLine = oReader.ReadLine
-                                While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not IsEndOfHeader(sLine) And Not oReader.Peek = -1
+                                While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not EndOfHeader(sLine) And Not oReader.Peek = -1
                                     If InStr(1, sLine, "boundary=", CompareMethod.Text) And Not bUseMBoundary Then
                                         If Len(sBoundary) = 0 Then
                                             sBoundary = GetSubString(sLine, "boundary=""", """")

@@ -418,7 +418,7 @@ ErrorHandler:
             UserMailbox = New Mailbox
 
             UserMailbox.Postoffice = Postoffice
-            UserMailbox.UserName = UserName
+            UserMailbox.Mailbox = UserName
 
 
             FileCharset = UserMailbox.GetCharset

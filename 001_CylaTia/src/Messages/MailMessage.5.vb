@@ -231,7 +231,7 @@ Partial Public Class MailMessage
                     Me.ToRecipientsEmail = Me.ToRecipientsEmail & ", " & lsEmailPart
                 End If
 
-                If ValidEmail(lsEmailPart) = True And InStr(1, lsAddressMaps, "[SMTP:" & lsEmailPart & "],", CompareMethod.Text) = 0 Then
+                If ValidSMTPAddress(lsEmailPart) = True And InStr(1, lsAddressMaps, "[SMTP:" & lsEmailPart & "],", CompareMethod.Text) = 0 Then
                     If Len(Me.ReplyToEmail) = 0 Then
                         Me.ReplyToEmail = lsEmailPart
                     Else
@@ -657,12 +657,12 @@ Partial Public Class MailMessage
                         Else
                             If lHTMLIsEncoded Then
                                 If DecodeQuotedPrintable = False Then
-                                    Me.Body = StripTags(lPlainTextBody)
+                                    Me.Body = StripTags(lPlainTextBody, False)
                                 Else
-                                    Me.Body = StripTags(MakeUTF8ResponseString(LocalizeStringToByteArray(CharSet, QuotedPrintableDecode(lMessageBody, False)), ""))
+                                    Me.Body = StripTags(MakeUTF8ResponseString(LocalizeStringToByteArray(CharSet, QuotedPrintableDecode(lMessageBody, False)), ""), False)
                                 End If
                             Else
-                                Me.Body = StripTags(lMessageBody)
+                                Me.Body = StripTags(lMessageBody, False)
                             End If
                         End If
 

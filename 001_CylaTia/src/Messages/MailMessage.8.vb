@@ -2,8 +2,7 @@ Imports CylaTia.Mail
 Namespace Messages
 Partial Public Class MailMessage
 
-    Public Postoffice, ToRecipients, CCRecipients, FromRecipientsEmail, Subject, Received, _
-        PostofficeRootPath As String
+    Public Postoffice As String
 
 
 #Region " GROUPWARE Functions "
