@@ -38,6 +38,14 @@ Public Class Licensing
     End Function
 End Class
 
+Public Enum LICENSE_FEATURE
+    WebmailAttachments = Licensing.gcMME_SERVICE_WEBMAIL_ATTACHMENTS
+End Enum
+
+Public Enum LICENSE_LIMIT
+    Unlimited = Licensing.gcME_LICENSE_PERPETUAL
+End Enum
+
 Public Class LanguageTokens
     Private sTokenFile As String
 

@@ -449,7 +449,7 @@ BailOutRecordSet:
     End Function
 
     Public Function GetFolders(ByVal Postoffice As String, ByVal UserName As String, ByVal Password As String, _
-                 ByVal RelativeFolderPath As String) As DataSet
+                 Optional ByVal RelativeFolderPath As String = "\") As DataSet
 
         Call LogAction(3, "FOLDERS-LIST", Postoffice, UserName, RelativeFolderPath, 0, 0)
 

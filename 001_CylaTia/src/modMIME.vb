@@ -196,26 +196,33 @@ Module modMIME
     ''' folded lines joined. Names compare without case; quotes around the value are removed.
     ''' </summary>
     Public Function GetAttributeFromHeader(ByVal Headers As String, ByVal HeaderName As String, ByVal Attribute As String) As String
-        Dim sLines() As String = Split(Replace(Headers, vbCr, ""), vbLf)
-        Dim sValue As String = Nothing
+        Dim sValue As String = GetHeaderFromBlock(Headers, HeaderName)
         Dim oMatch As RegularExpressions.Match
-        Dim sLine As String
 
-        For Each sLine In sLines
-            If sValue Is Nothing Then
-                If LCase(Left(sLine, Len(HeaderName))) = LCase(HeaderName) Then sValue = Mid(sLine, Len(HeaderName) + 1)
-            ElseIf Left(sLine, 1) = " " Or Left(sLine, 1) = vbTab Then
-                sValue &= sLine
-            Else
-                Exit For
-            End If
-        Next
         If sValue Is Nothing Then Return ""
 
         oMatch = RegularExpressions.Regex.Match(sValue, "(^|[;\s])" & RegularExpressions.Regex.Escape(Attribute) & "\s*=\s*(""([^""]*)""|[^;\s]*)", RegularExpressions.RegexOptions.IgnoreCase)
         If Not oMatch.Success Then Return ""
         If oMatch.Groups(3).Success Then Return oMatch.Groups(3).Value
         Return oMatch.Groups(2).Value
+    End Function
+
+    ''' <summary>
+    ''' The value of the header named HeaderName (with its colon, without case) in a block of header
+    ''' lines, its folded lines joined; Nothing when the block has no such header.
+    ''' </summary>
+    Public Function GetHeaderFromBlock(ByVal Headers As String, ByVal HeaderName As String) As String
+        Dim sLine As String
+        GetHeaderFromBlock = Nothing
+        For Each sLine In Split(Replace(Headers, vbCr, ""), vbLf)
+            If GetHeaderFromBlock Is Nothing Then
+                If LCase(Left(sLine, Len(HeaderName))) = LCase(HeaderName) Then GetHeaderFromBlock = Mid(sLine, Len(HeaderName) + 1)
+            ElseIf Left(sLine, 1) = " " Or Left(sLine, 1) = vbTab Then
+                GetHeaderFromBlock &= sLine
+            Else
+                Exit For
+            End If
+        Next
     End Function
 
     ''' <summary>
