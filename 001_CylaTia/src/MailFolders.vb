@@ -327,9 +327,8 @@ Public Class MailFolders
         dr.Item("FolderRelativePath") = Mid(Path + FolderName, Len(PostOfficeRoot) + 1)
         dr.Item("FolderName") = FolderName
 
-        ' AddDataRow reads the class fields Postoffice and UserName, not GetFolders' parameters.
-        ' Those fields must be set on the instance beforehand for the cached counts to match the
-        ' listed mailbox.
+        ' AddDataRow reads the class fields Postoffice and UserName, which GetFolders sets from its
+        ' parameters.
         result = GetCachedStatus(Postoffice, UserName, Mid(Path + FolderName, Len(PostOfficeRoot) + 1), Status)
 
         If result = 1 Then
@@ -452,6 +451,8 @@ BailOutRecordSet:
                  Optional ByVal RelativeFolderPath As String = "\") As DataSet
 
         Call LogAction(3, "FOLDERS-LIST", Postoffice, UserName, RelativeFolderPath, 0, 0)
+        Me.Postoffice = Postoffice
+        Me.UserName = UserName
 
         Dim ds As DataSet
         Dim dt As DataTable
@@ -577,8 +578,8 @@ BailOut:
     ''' inside "C:\PO\MAILROOT\bo".
     ''' </summary>
     Private Function IsPathWithin(ByVal BasePath As String, ByVal FullPath As String) As Boolean
-        Dim BaseFull As String = System.IO.Path.GetFullPath(BasePath).TrimEnd("\"c)
-        Dim TargetFull As String = System.IO.Path.GetFullPath(FullPath).TrimEnd("\"c)
+        Dim BaseFull As String = System.IO.Path.GetFullPath(BasePath).TrimEnd(System.IO.Path.DirectorySeparatorChar)
+        Dim TargetFull As String = System.IO.Path.GetFullPath(FullPath).TrimEnd(System.IO.Path.DirectorySeparatorChar)
         If String.Compare(TargetFull, BaseFull, True) = 0 Then
             Return True
         End If
@@ -587,7 +588,7 @@ BailOut:
         If TargetFull.Length <= BaseFull.Length + 1 Then
             Return False
         End If
-        Return String.Compare(TargetFull, 0, BaseFull + "\", 0, BaseFull.Length + 1, True) = 0
+        Return String.Compare(TargetFull, 0, BaseFull + System.IO.Path.DirectorySeparatorChar, 0, BaseFull.Length + 1, True) = 0
     End Function
 
     Private Function GetPostofficeRootPath(ByVal Postoffice As String) As String

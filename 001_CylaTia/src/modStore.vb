@@ -390,7 +390,7 @@ FileOpenError:
             Dim MailRoot As String = System.IO.Path.GetFullPath(GetPostofficeRootPath(Postoffice) & "\MAILROOT\")
             ' The single trailing backslash makes the prefix check stop at a folder boundary, so
             ' user "bob" cannot reach files under "bobby".
-            Dim MailboxRoot As String = System.IO.Path.GetFullPath(MailRoot & UserName).TrimEnd("\"c) & "\"
+            Dim MailboxRoot As String = System.IO.Path.GetFullPath(MailRoot & UserName).TrimEnd(System.IO.Path.DirectorySeparatorChar) & System.IO.Path.DirectorySeparatorChar
             ' RelativePath is joined straight after UserName, so it must start with a backslash,
             ' or be empty. A folder "Inbox" would give "bobInbox" and be rejected. Example: user
             ' "bob" and "\Inbox\_INDEX.XML" give MailRoot & "bob\Inbox\_INDEX.XML".

@@ -1,7 +1,5 @@
 Imports System.Data
 
-Namespace Messages
-
 ''' <summary>
 ''' The fields a message list search looks in.
 ''' </summary>
@@ -11,6 +9,8 @@ Public Enum FilterFields
     ecSubject = 3
     ecMessageBody = 4
 End Enum
+
+Namespace Messages
 
 ''' <summary>
 ''' The messages of one folder of a mailbox, read from the message files on disk: a row each with

@@ -212,7 +212,7 @@ Public Class AddressBook
                 oDR = oDT.NewRow()
                 lLoop = lLoop + 1
                 'If there is a matching directory entry, then enumerate and add to the directory
-                If Left(oDirectory.MailAddress, 1) = "[" And Right(oDirectory.MailAddress, 1) = "]" Then
+                If Left(oDirectory.MailAddress, 1) = "[" And Strings.Right(oDirectory.MailAddress, 1) = "]" Then
                     lPos = InStr(1, oDirectory.MailAddress, ":")
                     If lPos > 0 Then
                         sAddress = Mid(oDirectory.MailAddress, lPos + 1, Len(oDirectory.MailAddress) - (lPos + 1))

@@ -797,7 +797,7 @@ Public Class compose
             txtMsgSubject.Text = FrmMsgSubject
             If HTMLFormattingEnabled Then
                 If UsePinEdit Then
-                    pinEditor.TextMode = Solberix.Components.Web.pinEdit.pinEdit.enTextMode.ehtml
+                    pinEditor.TextMode = Solberix.Components.Web.pinEdit.pinEdit.enTextMode.HTML
                     pinEditor.Text = FrmMsgBody
                 Else
                     freeTextBox.Text = FrmMsgBody

@@ -340,7 +340,7 @@ Namespace Enterprise
             If Len(HeaderBlock) > 0 Then
                 ' A trailing CRLF lets the last header be found by GetSubString and matched by the
                 ' Replace below.
-                If Right(HeaderBlock, 2) <> vbCrLf Then
+                If Strings.Right(HeaderBlock, 2) <> vbCrLf Then
                     HeaderBlock = HeaderBlock & vbCrLf
                 End If
                 strBuffer = oUtilities.GetSubString(HeaderBlock, HeaderTag & ": ", vbCrLf)
