@@ -130,8 +130,8 @@ Public Class login
         End If
 
         If Len(SiteSkinName) <= 0 Then
-            If Len(IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin").Value)) > 0 Then
-                Session.Item("skin") = oPaths.GetVirtualDirectoryName(Request, "default", Application.Item("MEWebPath")) & "/default/skins/" & IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin").Value) & "/"
+            If Len(IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin")?.Value)) > 0 Then
+                Session.Item("skin") = oPaths.GetVirtualDirectoryName(Request, "default", Application.Item("MEWebPath")) & "/default/skins/" & IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin")?.Value) & "/"
             Else
                 Session.Item("skin") = oPaths.GetVirtualDirectoryName(Request, "default", Application.Item("MEWebPath")) & "/default/skins/default/"
             End If

@@ -126,8 +126,8 @@ Namespace Enterprise
             If Len(SiteSkinName) > 0 Then
                 Session("skin") = mVirtualDirName & "/enterprise/skins/" & SiteSkinName & "/"
             Else
-                If Len(IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin").Value())) > 0 AndAlso IsSubfolderName(mVirtualDirName & "/enterprise/skins", IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin").Value())) Then
-                    Session("skin") = mVirtualDirName & "/enterprise/skins/" & IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin").Value()) & "/"
+                If Len(IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin")?.Value())) > 0 AndAlso IsSubfolderName(mVirtualDirName & "/enterprise/skins", IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin")?.Value())) Then
+                    Session("skin") = mVirtualDirName & "/enterprise/skins/" & IIf(IsNothing(Response.Cookies("skin").Value), "", Request.Cookies("skin")?.Value()) & "/"
                 Else
                     Session("skin") = mVirtualDirName & "/enterprise/skins/enterprise/"
                 End If

@@ -1,0 +1,1 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscCharSet" %><asp:Literal id="liCharSet" runat="server" />

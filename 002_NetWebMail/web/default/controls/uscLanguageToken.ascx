@@ -1,0 +1,1 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscLanguageToken" %><asp:Literal id="ltToken" runat="server" />

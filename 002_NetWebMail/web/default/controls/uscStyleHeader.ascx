@@ -1,0 +1,1 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscStyleHeader" %><asp:Literal id="ltHeader" runat="server" />

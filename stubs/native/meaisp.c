@@ -1,0 +1,260 @@
+/* Stand-in for MEAISP.DLL, the mail server's store library (001_CylaTia/src/modStore.vb,
+   WMFolders.vb, MailFolders.vb, Folders/MailFolder.vb). It works on the mail store on disk:
+     <post office root>/MAILROOT/<mailbox>/<folder>/...   a relative path "\PUBLIC\x" is
+     <post office root>/PUBROOT/x
+   where the post office root is the "Mail Root" registry value (or "Data Directory" +
+   "/POSTOFFICES") plus the post office name, or the post office's "PostOfficeRoot" option when
+   "Allow Custom Postoffice Paths" is 1 (as modConfig.GetPostofficeRoot). Messages are the files
+   <GUID>.MAI of a folder (names starting with "_" are temporary copies); a message is seen when
+   its header has "X-Read: 1". Paths may use "\": they are turned into "/".
+
+   SetCurrentHost           1: everything is on this machine.
+   GetCachedStatus          counts of a mailbox folder: NumMessages and NumSeen (others 0).
+   ScanFolders              rebuilds a folder's index: writes <folder>/_INDEX.XML (one element a
+                            message) and removes <folder>/_CHANGE.DTY; without ReScan only when
+                            the folder is dirty (no index, or the marker is there). ClearRecent
+                            changes nothing: the store keeps no recent flags.
+   FolderFindFirst/Next     subfolders of ParentFolderPath (a full path) in name order, with the
+                            bytes of their files in FolderSize; FindNext returns the one after
+                            FolderName.
+   StoreFolderAdd           creates RelativeFolderPath\FolderName (and missing parents).
+   StoreFolderEdit          renames (moves) the source folder to the target path.
+   StoreFolderRemove        deletes the folder and all it holds.
+   Each returns 1 on success, 0 otherwise. The structures are ANSI: MailFolder.vb's Declare Auto
+   is marshalled as ANSI (UTF-8) by Mono on Linux, like the plain Declares. */
+#define _GNU_SOURCE
+#include <dirent.h>
+#include <ftw.h>
+#include <limits.h>
+#include <stdio.h>
+#include <stdlib.h>
+#include <string.h>
+#include <strings.h>
+#include <sys/stat.h>
+#include <unistd.h>
+#include "common.h"
+
+typedef struct {
+    int SystemFlag, NumDeleted, NumDraft, NumAnswered, NumFlagged, FirstUnSeen,
+        NumMessages, NumSeen, NumNew, NumRecentMessages, NumNewMessages, LastUID;
+} IFOLDERSTATUSTYPE;
+
+typedef struct {
+    char ParentFolderPath[1024], FolderName[512];
+    int FolderSize;
+} IFOLDERTYPE;
+
+typedef struct {
+    char Mailbox[512], Postoffice[512], RelativeFolderPath[1024], FolderName[512];
+    int FolderSize, TotalUnReadMessages, TotalNewMessages, TotalMessages;
+} ISTOREFOLDERTYPE;
+
+/* The folder rel (and name, when not empty) of a mailbox; 0 when rel names no folder.
+   A NULL string (VB's Nothing) is "". */
+static int store_path(const char *po, const char *mailbox, const char *rel, const char *name, char *out)
+{
+    char root[PATH_MAX], r[PATH_MAX];
+    const char *p;
+
+    if (!po) po = "";
+    if (!mailbox) mailbox = "";
+    if (!rel) rel = "";
+    postoffice_root(po, root);
+    snprintf(r, sizeof r, "%s%s%s", rel, *name ? "/" : "", name);
+    fix_slashes(r);
+    for (p = r; *p == '/'; p++) ;
+    if (strncasecmp(p, "PUBLIC", 6) == 0 && (p[6] == '/' || !p[6]))
+        snprintf(out, PATH_MAX, "%s/PUBROOT/%s", root, p + 6 + (p[6] == '/'));
+    else
+        snprintf(out, PATH_MAX, "%s/MAILROOT/%s/%s", root, mailbox, p);
+    return *p != 0;
+}
+
+static int is_message(const char *name)
+{
+    size_t n = strlen(name);
+    return name[0] != '_' && n > 4 && strcasecmp(name + n - 4, ".MAI") == 0;
+}
+
+/* 1 when the message header has "X-Read: 1". */
+static int is_seen(const char *file)
+{
+    char line[1024], *v;
+    FILE *fp = fopen(file, "r");
+    int seen = 0;
+
+    if (!fp) return 0;
+    while (fgets(line, sizeof line, fp) && line[0] != '\r' && line[0] != '\n') {
+        if (strncasecmp(line, "X-Read:", 7) == 0) {
+            for (v = line + 7; *v == ' ' || *v == '\t'; v++) ;
+            seen = v[0] == '1' && (v[1] == '\r' || v[1] == '\n' || !v[1]);
+            break;
+        }
+    }
+    fclose(fp);
+    return seen;
+}
+
+API int SetCurrentHost(const char *CurrentHost)
+{
+    return 1;
+}
+
+API int GetCachedStatus(char *Postoffice, char *Mailbox, char *Folder, IFOLDERSTATUSTYPE *st)
+{
+    char dir[PATH_MAX], file[PATH_MAX * 2];
+    struct dirent *e;
+    DIR *d;
+
+    memset(st, 0, sizeof *st);
+    store_path(Postoffice, Mailbox, Folder, "", dir);
+    vb_string_done(Postoffice);
+    vb_string_done(Mailbox);
+    vb_string_done(Folder);
+    if (!(d = opendir(dir))) return 0;
+    while ((e = readdir(d))) {
+        if (!is_message(e->d_name)) continue;
+        snprintf(file, sizeof file, "%s/%s", dir, e->d_name);
+        st->NumMessages++;
+        st->NumSeen += is_seen(file);
+    }
+    closedir(d);
+    return 1;
+}
+
+API int ScanFolders(char *FolderPath, int ReScan, int ClearRecent)
+{
+    char dir[PATH_MAX], index[PATH_MAX + 16], marker[PATH_MAX + 16], tmp[PATH_MAX + 32], file[PATH_MAX * 2];
+    struct dirent *e;
+    struct stat sb;
+    DIR *d;
+    FILE *fp;
+
+    snprintf(dir, sizeof dir, "%s", FolderPath ? FolderPath : "");
+    vb_string_done(FolderPath);
+    fix_slashes(dir);
+    snprintf(index, sizeof index, "%s/_INDEX.XML", dir);
+    snprintf(marker, sizeof marker, "%s/_CHANGE.DTY", dir);
+    if (!(d = opendir(dir))) return 0;
+    if (!ReScan && stat(index, &sb) == 0 && stat(marker, &sb) != 0) {
+        closedir(d);
+        return 1;
+    }
+    snprintf(tmp, sizeof tmp, "%s/_INDEX.XML.new", dir);
+    if (!(fp = fopen(tmp, "w"))) {
+        closedir(d);
+        return 0;
+    }
+    fprintf(fp, "<?xml version=\"1.0\"?>\n<Index>\n");
+    while ((e = readdir(d))) {
+        if (!is_message(e->d_name)) continue;
+        snprintf(file, sizeof file, "%s/%s", dir, e->d_name);
+        if (stat(file, &sb) != 0) continue;
+        fprintf(fp, "  <Message ID=\"%s\" Size=\"%lld\" Time=\"%lld\" Read=\"%d\"/>\n",
+                e->d_name, (long long)sb.st_size, (long long)sb.st_mtime, is_seen(file));
+    }
+    fprintf(fp, "</Index>\n");
+    closedir(d);
+    if (fclose(fp) != 0 || rename(tmp, index) != 0) return 0;
+    unlink(marker);
+    return 1;
+}
+
+/* The subfolder of parent that comes first in name order after `after` ("" = the first one). */
+static int next_subfolder(IFOLDERTYPE *f, const char *after)
+{
+    char dir[PATH_MAX], best[512] = "", sub[PATH_MAX * 2], file[PATH_MAX * 3];
+    struct dirent *e;
+    struct stat sb;
+    DIR *d;
+    long long size = 0;
+
+    snprintf(dir, sizeof dir, "%s", f->ParentFolderPath);
+    fix_slashes(dir);
+    if (!(d = opendir(dir))) return 0;
+    while ((e = readdir(d))) {
+        if (!strcmp(e->d_name, ".") || !strcmp(e->d_name, "..")) continue;
+        snprintf(sub, sizeof sub, "%s/%s", dir, e->d_name);
+        if (stat(sub, &sb) != 0 || !S_ISDIR(sb.st_mode)) continue;
+        if (strcmp(e->d_name, after) > 0 && (!*best || strcmp(e->d_name, best) < 0))
+            set_field(best, sizeof best, e->d_name);
+    }
+    closedir(d);
+    if (!*best) return 0;
+    snprintf(sub, sizeof sub, "%s/%s", dir, best);
+    if ((d = opendir(sub))) {
+        while ((e = readdir(d))) {
+            snprintf(file, sizeof file, "%s/%s", sub, e->d_name);
+            if (stat(file, &sb) == 0 && S_ISREG(sb.st_mode)) size += sb.st_size;
+        }
+        closedir(d);
+    }
+    set_field(f->FolderName, sizeof f->FolderName, best);
+    f->FolderSize = size > 0x7fffffff ? 0x7fffffff : (int)size;
+    return 1;
+}
+
+API int FolderFindFirst(IFOLDERTYPE *lpList)
+{
+    return next_subfolder(lpList, "");
+}
+
+API int FolderFindNext(IFOLDERTYPE *lpList)
+{
+    char after[512];
+    set_field(after, sizeof after, lpList->FolderName);
+    return next_subfolder(lpList, after);
+}
+
+/* mkdir -p of path's parents (not path itself). */
+static void make_parents(const char *path)
+{
+    char p[PATH_MAX], *s;
+
+    snprintf(p, sizeof p, "%s", path);
+    for (s = p + 1; (s = strchr(s, '/')); s++) {
+        *s = 0;
+        mkdir(p, 0777);
+        *s = '/';
+    }
+}
+
+API int StoreFolderAdd(ISTOREFOLDERTYPE *f)
+{
+    char path[PATH_MAX];
+
+    if (!*f->FolderName) return 0;
+    store_path(f->Postoffice, f->Mailbox, f->RelativeFolderPath, f->FolderName, path);
+    make_parents(path);
+    return mkdir(path, 0777) == 0;
+}
+
+API int StoreFolderEdit(ISTOREFOLDERTYPE *lpSourceFolder, ISTOREFOLDERTYPE *lpTargetFolder)
+{
+    char from[PATH_MAX], to[PATH_MAX];
+    struct stat sb;
+
+    if (!store_path(lpSourceFolder->Postoffice, lpSourceFolder->Mailbox, lpSourceFolder->RelativeFolderPath,
+                    lpSourceFolder->FolderName, from) ||
+        !store_path(lpTargetFolder->Postoffice, lpTargetFolder->Mailbox, lpTargetFolder->RelativeFolderPath,
+                    lpTargetFolder->FolderName, to))
+        return 0;
+    if (stat(from, &sb) != 0 || !S_ISDIR(sb.st_mode) || lstat(to, &sb) == 0) return 0;
+    return rename(from, to) == 0;
+}
+
+static int remove_entry(const char *path, const struct stat *sb, int flag, struct FTW *ftw)
+{
+    return remove(path);
+}
+
+API int StoreFolderRemove(ISTOREFOLDERTYPE *f)
+{
+    char path[PATH_MAX];
+    struct stat sb;
+
+    if (!store_path(f->Postoffice, f->Mailbox, f->RelativeFolderPath, f->FolderName, path) ||
+        stat(path, &sb) != 0 || !S_ISDIR(sb.st_mode))
+        return 0;
+    return nftw(path, remove_entry, 16, FTW_DEPTH | FTW_PHYS) == 0;
+}
