@@ -110,33 +110,12 @@ Namespace Com.Keyoti.RapidSpell
 
         ''' <summary>Kept only: words are checked with the Hunspell dictionary of LanguageParser.</summary>
         Public Property DictFile As String
-            Get
-                Return CStr(ViewState("DictFile"))
-            End Get
-            Set(ByVal value As String)
-                ViewState("DictFile") = value
-            End Set
-        End Property
 
         ''' <summary>Kept only: the popup page sets its own UserDictionary.</summary>
         Public Property UserDictionaryFile As String
-            Get
-                Return CStr(ViewState("UserDictionaryFile"))
-            End Get
-            Set(ByVal value As String)
-                ViewState("UserDictionaryFile") = value
-            End Set
-        End Property
 
         ''' <summary>Kept only: the popup's texts are in English.</summary>
         Public Property GuiLanguage As LanguageType
-            Get
-                Return CType(If(ViewState("GuiLanguage"), LanguageType.USEnglish), LanguageType)
-            End Get
-            Set(ByVal value As LanguageType)
-                ViewState("GuiLanguage") = value
-            End Set
-        End Property
 
         ''' <summary>Language the popup checks the words in.</summary>
         Public Property LanguageParser As LanguageType
