@@ -1,7 +1,7 @@
 ''' <summary>
 ''' The folder tree of the enterprise pages. Nodes are added through Nodes; Show writes them to
 ''' the response given to RunWithinCOM as nested lists, each node with its image and text, and its
-''' children hidden unless the node is expanded. Clicking a node's image shows or hides them.
+''' children hidden unless one of them is flagged EnsureVisible. Clicking a node's image shows or hides them.
 ''' </summary>
 Public Class ASPTreeView
 
@@ -48,11 +48,18 @@ Public Class ASPTreeView
         Dim oNode As ASPNode
         Dim sItems As String = ""
         Dim sImage As String
+        Dim oChild As ASPNode
+        Dim bOpen As Boolean
 
         For Each oNode In Nodes
             If oNode.Parent Is Parent Then
+                ' EnsureVisible (the same flag as Expanded) on a child opens this node's list.
+                bOpen = ExpandAll
+                For Each oChild In Nodes
+                    If oChild.Parent Is oNode And oChild.EnsureVisible Then bOpen = True
+                Next
                 sImage = oNode.Image
-                If (oNode.Expanded Or ExpandAll) And Len(oNode.ExpandedImage) > 0 Then sImage = oNode.ExpandedImage
+                If bOpen And Len(oNode.ExpandedImage) > 0 Then sImage = oNode.ExpandedImage
                 sItems = sItems & "<li>"
                 If Len(sImage) > 0 Then
                     sItems = sItems & "<img src=""" & ImagePath & sImage & """ onclick=""var u=this.parentNode.lastChild;if(u.tagName=='UL')u.style.display=u.style.display?'':'none'"">"
@@ -63,7 +70,7 @@ Public Class ASPTreeView
                     sItems = sItems & oNode.Text
                 End If
                 If oNode.Children > 0 Then
-                    sItems = sItems & RenderChildren(oNode, IIf(oNode.Expanded Or ExpandAll, "", "style=""display:none"""))
+                    sItems = sItems & RenderChildren(oNode, IIf(bOpen, "", "style=""display:none"""))
                 End If
                 sItems = sItems & "</li>"
             End If
