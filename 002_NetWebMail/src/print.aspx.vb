@@ -105,6 +105,7 @@ Public Class PrintPreview
                     oMessage.MarkAsRead = True
                     oMessage.FlagStatus = 1
                     oMessage.HTMLFormattingEnabled = True
+                    oMessage.gGetContentPagePath = "GetContent.aspx"
 
 
                     If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then

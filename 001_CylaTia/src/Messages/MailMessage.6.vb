@@ -577,7 +577,7 @@ Problem:
                 FileNames = "*"
             Case Else
                 Dim MailboxTo As String
-                MailboxTo = GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\DELETED ITEMS"
+                MailboxTo = GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\Deleted Items"
                 Dim fld As String
                 Dim Folders() As String
                 Dim I As Integer

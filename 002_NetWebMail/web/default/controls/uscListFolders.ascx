@@ -1,0 +1,12 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscListFolders" %>
+<asp:Literal id="liMessage" runat="server" />
+<table width="100%" class="ME_StandardText">
+<asp:Repeater id="rptFolders" runat="server">
+<ItemTemplate>
+<tr>
+<td width="20"><%# GetFolderImage(Eval("FolderParentRelativePath", "{0}") + Eval("FolderName", "{0}")) %></td>
+<td><a href="MAI/list.aspx?ID=<%# Server.UrlEncode(Eval("FolderParentRelativePath", "{0}") + Eval("FolderName", "{0}")) %>" target="Messages" title="<%# Eval("NumMessages") %>"><%# Server.HtmlEncode(GetFolderDisplayName(Eval("FolderName", "{0}"))) %></a> (<%# Eval("NumUnReadMessages") %>)</td>
+</tr>
+</ItemTemplate>
+</asp:Repeater>
+</table>

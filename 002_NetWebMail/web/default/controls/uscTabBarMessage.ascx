@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscTabBarMessage" %>
+<asp:Literal id="litTabBar" runat="server" />

@@ -1,0 +1,1 @@
+GetContent.aspx

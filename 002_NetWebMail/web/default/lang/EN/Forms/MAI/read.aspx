@@ -1,0 +1,36 @@
+<%@ Page Language="C#" Inherits="NetWebMail.Read" %>
+<%@ Register TagPrefix="me" TagName="StyleHeader" Src="~/default/controls/uscStyleHeader.ascx" %>
+<%@ Register TagPrefix="me" TagName="TabBarMessage" Src="~/default/controls/uscTabBarMessage.ascx" %>
+<html>
+<head><title><%= Subject %></title><me:StyleHeader runat="server" />
+<meta http-equiv="Content-Type" content="text/html; charset=<%= sCharset %>">
+<script type="text/javascript">
+function loader(src) { var i = new Image(); i.src = src; return i; }
+function SubmitToPage(url) { window.location = url; }
+</script>
+</head>
+<body class="ME_Messages">
+<form name="ofrmReply" id="ofrmReply" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="Reply"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
+<form name="ofrmReplyToAll" id="ofrmReplyToAll" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="ReplyAll"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
+<form name="ofrmForward" id="ofrmForward" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="Forward"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
+<form name="ofrmDelete" id="ofrmDelete" action="read.aspx" method="get"><input type="hidden" name="Mode" value="Delete"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
+<me:TabBarMessage id="uscTabBarRead" runat="server" />
+<table class="ME_ButtonBG" width="100%" cellpadding="2"><tr>
+<td align="center"><asp:HyperLink id="hlReply" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgReply" name="imgReply" runat="server" /><br><asp:Label id="lblReply" runat="server" /></asp:HyperLink></td>
+<td align="center"><asp:HyperLink id="hlReplyAll" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgReplyAll" name="imgReplyAll" runat="server" /><br><asp:Label id="lblReplyAll" runat="server" /></asp:HyperLink></td>
+<td align="center"><asp:HyperLink id="hlForward" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgForward" name="imgForward" runat="server" /><br><asp:Label id="lblForward" runat="server" /></asp:HyperLink></td>
+<td align="center"><asp:HyperLink id="hlDelete" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgDelete" name="imgDelete" runat="server" /><br><asp:Label id="lblDelete" runat="server" /></asp:HyperLink></td>
+<td width="100%"></td>
+</tr></table>
+<table class="ME_StandardText" width="100%" cellpadding="2">
+<tr><td valign="top"><b>From:</b></td><td width="100%"><%= Server.HtmlEncode(sFromAlias) %></td></tr>
+<tr><td valign="top"><b>To:</b></td><td><%= Server.HtmlEncode(ToRecipients) %></td></tr>
+<tr><td valign="top"><b>Cc:</b></td><td><%= Server.HtmlEncode(CCRecipients) %></td></tr>
+<tr><td valign="top"><b>Date:</b></td><td><%= Server.HtmlEncode(Received) %></td></tr>
+<tr><td valign="top"><b>Subject:</b></td><td><b><%= Subject %></b></td></tr>
+</table>
+<hr>
+<div class="ME_StandardText"><%= Body %></div>
+<asp:Literal id="litImageAttachments" runat="server" />
+</body>
+</html>
