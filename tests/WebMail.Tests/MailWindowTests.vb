@@ -75,13 +75,14 @@ Public Class MailWindowTests
     <Fact>
     Public Sub ListSortsBySubjectBothWaysAndPages()
         For i As Integer = 1 To 17
-            Site.PutMessage("Inbox", Message("Subject " & Chr(64 + i), , i))
+            Site.PutMessage("Inbox", Message("Subject " & Chr(64 + i), , i).Replace("X-Read:", If(i = 17, "Content-Type: multipart/mixed; boundary=b" & vbLf & "X-Read:", "X-Read:")))
         Next
         m_Browser.LogIn("default")
         m_Browser.Request(MAI & "list.aspx")
         Assert.Equal(15, Subjects().Length)
         Assert.Equal("Subject Q", Subjects()(0))
-        Assert.Contains("Ann Smith", m_Browser.Page)
+        Assert.Matches("Ann Smith(?:(?!</tr>).)*Subject Q(?:(?!</tr>).)*17 Mar 2024 11:00(?:(?!</tr>).)*0KB", m_Browser.Page.Replace(vbLf, " "))
+        Assert.Equal(1, Regex.Matches(m_Browser.Page, "<img[^>]*PaperClip.gif[^>]*alt=""Attachment""").Count)
 
         Dim sSortSubject As String = Regex.Match(m_Browser.Page, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">Subject<|__doPostBack\('([^']+)',''\)"">Subject<").Groups.Cast(Of Group).Skip(1).First(Function(g) g.Success).Value
         PostBack(sSortSubject)
