@@ -87,12 +87,8 @@ Public Class Mailbox
     End Function
 
     Private Function SetSetting(ByVal Account As String, ByVal User As String, ByVal Name As String, ByVal Value As String) As Boolean
-        Dim oOption As New SystemOption
-        oOption.Scope = OptionScopeEnum.OptionScope_Mailbox
-        oOption.Query = Account & "/" & User
-        oOption.ValueName = Name
-        oOption.Value = Value
-        SetSetting = (oOption.SetOption() = ResultActionStatus.Status_Successful)
+        Dim oOptions As New Options
+        SetSetting = oOptions.SetSystemOption(CStr(OptionScopeEnum.OptionScope_Mailbox), Account & "/" & User, Name, Value)
     End Function
 
     ''' <summary>
