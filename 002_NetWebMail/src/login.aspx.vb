@@ -62,6 +62,12 @@ Public Class login
         SiteDefaultPostoffice = oFeatures.GetSitePostoffice(GetSiteName())
 
         If Not Page.IsPostBack Then
+            If SiteSkinName = "" Then
+                Call GetDisplaySkins()
+            Else
+                ddlSkins.Items.Add(SiteSkinName)
+                ddlSkins.SelectedValue = SiteSkinName
+            End If
             '--------------------------------------------------------------------------------
             '   Auto login code... all you need to do is to put in the language and the logon
             '   into the url, but you must put it in long hand (Method=Auto, UserID, Password,
@@ -84,12 +90,6 @@ Public Class login
                 Call ProcessLogin(sUserName, sPassword, sLangID, sSkin)
             End If
 
-            If SiteSkinName = "" Then
-                Call GetDisplaySkins()
-            Else
-                ddlSkins.Items.Add(SiteSkinName)
-                ddlSkins.SelectedValue = SiteSkinName
-            End If
 
             Call FillLanguageDropDownList()
 

@@ -56,6 +56,8 @@ Public Class LoginTests
 
         oBrowser.Request(Site.FormsUrl("default") & "login.aspx?Method=Auto&UserID=demo%40example.com&Password=demo&LanguageID=en")
         Assert.EndsWith("/MEWebMail/default/lang/en/Forms/default.aspx", oBrowser.Location)
+        oBrowser.Request(Site.FormsUrl("default") & "top.aspx")
+        Assert.Contains("src=""/MEWebMail/default/skins/default/compose", oBrowser.Page)
     End Sub
 
     <Fact>

@@ -67,6 +67,13 @@ Namespace Enterprise
 
             If Me.Page.IsPostBack = False Then
 
+                If SiteSkinName = "" Then
+                    GetDisplaySkins()
+                Else
+                    ddlSkins.Items.Add(SiteSkinName)
+                    ddlSkins.SelectedValue = SiteSkinName
+
+                End If
 
                 If Request("Method") = "Auto" Then
                     ' allow the user to login automatically
@@ -82,13 +89,6 @@ Namespace Enterprise
 
                     Call ProcessLogin(sCurrentDID, sCurrentPassword, sCurrentLanguage, sCurrentSkin)
                     Exit Sub
-
-                End If
-                If SiteSkinName = "" Then
-                    GetDisplaySkins()
-                Else
-                    ddlSkins.Items.Add(SiteSkinName)
-                    ddlSkins.SelectedValue = SiteSkinName
 
                 End If
 
