@@ -42,6 +42,18 @@ Public Class MailMessages
         GetCurrentFolder = PostofficeRootPath & "\MAILROOT\" & UserName & RelativeFolderPath
     End Function
 
+    ''' <summary>
+    ''' A message of this folder, not yet read.
+    ''' </summary>
+    Private Function GetMessage(ByVal MessageID As String) As Messages.MailMessage
+        GetMessage = New Messages.MailMessage
+        GetMessage.Postoffice = Postoffice
+        GetMessage.UserName = UserName
+        GetMessage.RelativeFolderPath = RelativeFolderPath
+        GetMessage.PostofficeRootPath = PostofficeRootPath
+        GetMessage.MessageID = MessageID
+    End Function
+
     Private Function ReadMessages() As DataTable
         Dim oTable As New DataTable("Messages")
         Dim oMessage As Messages.MailMessage
@@ -61,12 +73,7 @@ Public Class MailMessages
         If Not System.IO.Directory.Exists(GetCurrentFolder()) Then Return oTable
         For Each oFile In New System.IO.DirectoryInfo(GetCurrentFolder()).GetFiles()
             If UCase(oFile.Extension) <> ".MAI" Then Continue For
-            oMessage = New Messages.MailMessage
-            oMessage.Postoffice = Postoffice
-            oMessage.UserName = UserName
-            oMessage.RelativeFolderPath = RelativeFolderPath
-            oMessage.PostofficeRootPath = PostofficeRootPath
-            oMessage.MessageID = oFile.Name
+            oMessage = GetMessage(oFile.Name)
             If oMessage.GetMessageSummary() Then
                 sReceived = ConvertMimeDateToUTDate(oMessage.Received)
                 If Len(oMessage.Received) = 0 Or Left(sReceived, 4) = "0001" Then sReceived = oFile.LastWriteTimeUtc.ToString("yyyy-MM-ddTHH:mm:ss")
@@ -100,12 +107,7 @@ Public Class MailMessages
                 Case FilterFields.ecTo : sValue = DecodeMIMEHeader(oRow("To"))
                 Case FilterFields.ecSubject : sValue = System.Web.HttpUtility.HtmlDecode(oRow("Subject"))
                 Case Else
-                    oMessage = New Messages.MailMessage
-                    oMessage.Postoffice = Postoffice
-                    oMessage.UserName = UserName
-                    oMessage.RelativeFolderPath = RelativeFolderPath
-                    oMessage.PostofficeRootPath = PostofficeRootPath
-                    oMessage.MessageID = oRow("MessageID")
+                    oMessage = GetMessage(oRow("MessageID"))
                     oMessage.GetMessage()
                     sValue = oMessage.Body
             End Select
