@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscTabBarOptions" %>
+<asp:Literal id="ltTabBar" runat="server" />
