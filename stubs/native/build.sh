@@ -20,3 +20,6 @@ cc libMEAILG.DLL.so meailg.c
 cc libMEAIMB.DLL.so meaimb.c
 cc libMEAIPO.DLL.so meaipo.c
 cc libMEAIAM.DLL.so meaiam.c
+cc libMEAISV.DLL.so meaisv.c
+cc libMEAIPS.DLL.so meaips.c
+cc libMEAISM.DLL.so meaism.c

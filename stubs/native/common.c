@@ -267,3 +267,111 @@ void postoffice_root(const char *po, char *out)
     snprintf(out, PATH_MAX, "%s/%s", root, po);
     fix_slashes(out);
 }
+
+/* Record files of a native record type (see common.h). */
+static int rec_match(const rec_type_t *t, const void *r, char **f)
+{
+    const char *p;
+    int i, v;
+
+    for (i = 0; i < t->n; i++) {
+        p = (const char *)r + t->field[i].offset;
+        if (t->field[i].size) {
+            if (*p && strcasecmp(p, f[i]) != 0) return 0;
+        } else {
+            memcpy(&v, p, sizeof v);
+            if (v && v != atoi(f[i])) return 0;
+        }
+    }
+    return 1;
+}
+
+static char *rec_line(const rec_type_t *t, const void *r)
+{
+    char *f[16], num[16][16], *line;
+    const char *p;
+    int i, v;
+
+    for (i = 0; i < t->n; i++) {
+        p = (const char *)r + t->field[i].offset;
+        if (t->field[i].size) {
+            f[i] = strndup(p, t->field[i].size);
+        } else {
+            memcpy(&v, p, sizeof v);
+            snprintf(num[i], sizeof num[i], "%d", v);
+            f[i] = strdup(num[i]);
+        }
+    }
+    line = join_record(f, t->n);
+    for (i = 0; i < t->n; i++) free(f[i]);
+    return line;
+}
+
+/* Index of the first record at or after from matching r, or -1; fills r when fill. */
+static int rec_index(const rec_type_t *t, const lines_t *l, void *r, int from, int fill)
+{
+    char *f[16], *p;
+    int i, j, v, hit = 0;
+
+    for (i = from; i < l->n && !hit; i++) {
+        split_record(l->line[i], f, t->n);
+        if ((hit = rec_match(t, r, f)) && fill)
+            for (j = 0; j < t->n; j++) {
+                p = (char *)r + t->field[j].offset;
+                if (t->field[j].size) {
+                    set_field(p, t->field[j].size, f[j]);
+                } else {
+                    v = atoi(f[j]);
+                    memcpy(p, &v, sizeof v);
+                }
+            }
+        free(f[0]);
+    }
+    return hit ? i - 1 : -1;
+}
+
+static void rec_path(const rec_type_t *t, char *path)
+{
+    char name[PATH_MAX];
+
+    snprintf(name, sizeof name, "records/%s", t->file);
+    data_file(path, name);
+}
+
+int rec_find(const rec_type_t *t, void *r, int from)
+{
+    char path[PATH_MAX];
+    lines_t l;
+    int i;
+
+    LOCK();
+    rec_path(t, path);
+    load_lines(path, &l);
+    i = rec_index(t, &l, r, from, 1);
+    free_lines(&l);
+    UNLOCK();
+    return i;
+}
+
+int rec_change(const rec_type_t *t, const void *target, const void *r)
+{
+    char path[PATH_MAX];
+    lines_t l;
+    int i = -1, rc = 0;
+
+    LOCK();
+    rec_path(t, path);
+    load_lines(path, &l);
+    if (!target)
+        add_line(&l, rec_line(t, r));
+    else if ((i = rec_index(t, &l, (void *)target, 0, 0)) >= 0 && r) {
+        free(l.line[i]);
+        l.line[i] = rec_line(t, r);
+    } else if (i >= 0) {
+        del_line(&l, i);
+    }
+    if (!target || i >= 0) rc = save_lines(path, &l) == 0 ? 1 : -1;
+    free_lines(&l);
+    UNLOCK();
+    return rc;
+}

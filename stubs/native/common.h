@@ -53,3 +53,31 @@ int option_get(int scope, const char *query, const char *name, char *out, int si
 void postoffice_root(const char *po, char *out);
 
 #endif
+
+/* Record files of a native record type described field by field (MEAISV, MEAIPS, MEAISM): one
+   record a line in $WEBMAIL_DATA/records/<file>, its fields in the type's order as above,
+   integers in decimal. A field is a string of size bytes at offset, or an int when size is 0. */
+#include <stddef.h>
+typedef struct { int offset, size; } rec_field_t;
+typedef struct { const char *file; const rec_field_t *field; int n; } rec_type_t;
+#define REC_STR(type, m) { offsetof(type, m), sizeof ((type *)0)->m }
+#define REC_INT(type, m) { offsetof(type, m), 0 }
+/* The index of the first record at or after from that equals every field filled in in r
+   (strings case-insensitively; "" and 0 match anything), r then holding it; -1 when none. */
+int rec_find(const rec_type_t *t, void *r, int from);
+/* Replaces the first record matching target with r (r NULL: removes it; target NULL: appends
+   r): 1, 0 when no record matches, -1 when the file cannot be written. */
+int rec_change(const rec_type_t *t, const void *target, const void *r);
+/* Defines a record library's exports over the record type T kept as R describes: <P>Get,
+   <P>FindFirst, <P>FindNext (1 found, 0 no more; it goes on after the last record found by this
+   thread's previous FindFirst or FindNext), <P>Add, <P>Edit(target, new), <P>Remove, and
+   SetCurrentHost (1: everything is on this machine). */
+#define REC_LIBRARY(P, T, R) \
+    static __thread int P##_last = -1; \
+    API int P##Get(T *r) { return rec_find(&R, r, 0) >= 0; } \
+    API int P##FindFirst(T *r) { return (P##_last = rec_find(&R, r, 0)) >= 0; } \
+    API int P##FindNext(T *r) { return P##_last >= 0 && (P##_last = rec_find(&R, r, P##_last + 1)) >= 0; } \
+    API int P##Add(T *r) { return rec_change(&R, NULL, r); } \
+    API int P##Edit(T *target, T *r) { return rec_change(&R, target, r); } \
+    API int P##Remove(T *r) { return rec_change(&R, r, NULL); } \
+    API int SetCurrentHost(const char *CurrentHost) { return 1; }
