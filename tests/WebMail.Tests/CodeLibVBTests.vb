@@ -1,0 +1,62 @@
+Imports System.Data
+Imports System.Web
+Imports System.Web.UI
+Imports System.Web.UI.WebControls
+Imports NetWebMail.CodeLibVB.Web.Forms.Grid
+Imports Xunit
+
+''' <summary>
+''' CodeLibVB's grid template columns, which no page of the site uses: a DataGrid bound with them
+''' renders a message row's cells.
+''' </summary>
+Public Class CodeLibVBTests
+
+    <Fact>
+    Public Sub GridTemplateColumnsRenderTheRowsCells()
+        Dim oTable As New DataTable
+        Dim oGrid As New DataGrid
+
+        oTable.Columns.Add("MessageID")
+        oTable.Columns.Add("Subject")
+        oTable.Columns.Add("From")
+        oTable.Columns.Add("Received", GetType(DateTime))
+        oTable.Columns.Add("Size", GetType(Integer))
+        oTable.Columns.Add("Attachments", GetType(Boolean))
+        oTable.Columns.Add("Read Status")
+        oTable.Columns.Add("Photo", GetType(Byte()))
+        oTable.Rows.Add("A 1.MAI", "<Budget>", "ann@example.com", New DateTime(2024, 3, 5, 22, 7, 0), 3072, True, "0", New Byte() {1, 2})
+
+        oGrid.AutoGenerateColumns = False
+        For Each oTemplate As ITemplate In New ITemplate() {New CodeLibVBGridCheckBoxColumn("MessageID"), _
+                New CodeLibVBGridAttColumn("Attachments", "skin/", "Attachment", "Inbox"), New CodeLibVBGridAttColumn("Read Status", "skin/", "Preview", "Inbox"), _
+                New CodeLibVBGridLabelColumn("Subject", "Inbox", ""), New CodeLibVBGridDateLabelColumn("Received", "Inbox", ""), _
+                New CodeLibVBGridSizeColumn("Size", "Inbox"), New CodeLibVBGridLinkLabelColumn("From", "mailto:"), _
+                New CodeLibVBGridTextBoxColumn("From", "", 200), New CodeLibVBGridPictureColumn("Photo")}
+            Dim oColumn As New TemplateColumn
+            oColumn.ItemTemplate = oTemplate
+            oGrid.Columns.Add(oColumn)
+        Next
+        HttpContext.Current = New HttpContext(New HttpRequest("", "http://localhost/MEWebMail/", ""), New HttpResponse(New IO.StringWriter))
+        oGrid.DataSource = oTable.DefaultView
+        oGrid.DataBind()
+        HttpContext.Current = Nothing
+
+        Dim sCells() As String = oGrid.Items(0).Cells.Cast(Of TableCell).Select(Function(c) Render(c)).ToArray()
+        Assert.Matches("<span MessageID=""A 1\.MAI""><input id=""\w*SelectThis\w*"" type=""checkbox""", sCells(0))
+        Assert.Contains("onclick=""OpenNewWindow('ListAttachments.aspx?Mode=Read&ID=A+1.MAI&Folder=Inbox&ComposeMode=Attachments',570,450);return false;"" src=""skin/PaperClip.gif""", sCells(1))
+        Assert.Contains("window.open('preview.aspx?ID=A+1.MAI&Folder=Inbox','PreviewPane');return false;"" src=""skin/letter.gif"" alt=""Open message in the preview panel""", sCells(2))
+        Assert.Contains("<span title=""&lt;Budget&gt;"" style=""cursor:hand;"" onclick=""window.open('preview.aspx?ID=A+1.MAI&Folder=Inbox','PreviewPane');return false;"">&lt;Budget&gt;</span>", sCells(3))
+        Assert.Contains(">10:07 Mar 05</span>", sCells(4))
+        Assert.Contains(">3KB</span>", sCells(5))
+        Assert.Contains("<a href=""mailto:ann@example.com"">ann@example.com</a>", sCells(6))
+        Assert.Matches("<input type=""text"" value=""ann@example.com"" name=""[^""]+"" style=""width:200px;"" />", sCells(7))
+        Assert.Contains("alt=""Invalid Image""", sCells(8))
+    End Sub
+
+    Private Shared Function Render(ByVal oControl As Control) As String
+        Dim oWriter As New IO.StringWriter
+        oControl.RenderControl(New HtmlTextWriter(oWriter))
+        Return oWriter.ToString()
+    End Function
+
+End Class
