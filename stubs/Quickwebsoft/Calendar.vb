@@ -320,14 +320,20 @@ Namespace Quickwebsoft.Web.UI.WebControls
 
         Private Function ItemHtml(ByVal item As CalendarItem, ByVal f As DateTimeFormatInfo) As String
             Dim style As String = ""
-            If SafeColor(item.ForeColor) Then style &= "color:" & item.ForeColor & ";"
-            If SafeColor(item.BackColor) Then style &= "background-color:" & item.BackColor & ";"
+            If SafeColor(item.ForeColor) Then style &= "color:" & CssColor(item.ForeColor) & ";"
+            If SafeColor(item.BackColor) Then style &= "background-color:" & CssColor(item.BackColor) & ";"
             ' An item spanning days shows its dates too.
             Dim timeFormat As String = If(item.Start.Date = item.Finish.Date, "t", "g")
             Dim text As String = Enc(item.Start.ToString(timeFormat, f) & "-" & item.Finish.ToString(timeFormat, f) & " " & item.Text)
             Dim attrs As String = " style=""" & style & """ title=""" & HttpUtility.HtmlAttributeEncode(item.Description) & """"
             If String.IsNullOrEmpty(item.Link) Then Return "<div><span" & attrs & ">" & text & "</span></div>"
             Return "<div><a href=""" & HttpUtility.HtmlAttributeEncode(item.Link) & """" & attrs & ">" & text & "</a></div>"
+        End Function
+
+        ''' <summary>Six hex digits without "#" (as CylaTia.RandomColor gives them) are an RGB value.</summary>
+        Private Shared Function CssColor(ByVal c As String) As String
+            If c.Length = 6 AndAlso Integer.TryParse(c, NumberStyles.HexNumber, CultureInfo.InvariantCulture, 0) Then Return "#" & c
+            Return c
         End Function
 
         Private Shared Function SafeColor(ByVal c As String) As Boolean
