@@ -184,7 +184,8 @@ API int AppointmentAdd(IAPPOINTMENTTYPE *lpAppointment)
     return rc;
 }
 
-API int AppointmentEdit(IAPPOINTMENTTYPE *TargetAppointment, IAPPOINTMENTTYPE *NewAppointment)
+/* Replaces the first record matching target with replacement, or removes it (no replacement). */
+static int change(const IAPPOINTMENTTYPE *target, const IAPPOINTMENTTYPE *replacement)
 {
     char path[PATH_MAX];
     lines_t l;
@@ -193,9 +194,13 @@ API int AppointmentEdit(IAPPOINTMENTTYPE *TargetAppointment, IAPPOINTMENTTYPE *N
     LOCK();
     index_file(path);
     load_lines(path, &l);
-    if ((i = find(&l, 0, TargetAppointment, NULL)) >= 0) {
-        free(l.line[i]);
-        l.line[i] = to_line(NewAppointment);
+    if ((i = find(&l, 0, target, NULL)) >= 0) {
+        if (replacement) {
+            free(l.line[i]);
+            l.line[i] = to_line(replacement);
+        } else {
+            del_line(&l, i);
+        }
         rc = save_lines(path, &l) == 0;
     }
     free_lines(&l);
@@ -203,22 +208,14 @@ API int AppointmentEdit(IAPPOINTMENTTYPE *TargetAppointment, IAPPOINTMENTTYPE *N
     return rc;
 }
 
+API int AppointmentEdit(IAPPOINTMENTTYPE *TargetAppointment, IAPPOINTMENTTYPE *NewAppointment)
+{
+    return change(TargetAppointment, NewAppointment);
+}
+
 API int AppointmentRemove(IAPPOINTMENTTYPE *lpAppointment)
 {
-    char path[PATH_MAX];
-    lines_t l;
-    int i, rc = 0;
-
-    LOCK();
-    index_file(path);
-    load_lines(path, &l);
-    if ((i = find(&l, 0, lpAppointment, NULL)) >= 0) {
-        del_line(&l, i);
-        rc = save_lines(path, &l) == 0;
-    }
-    free_lines(&l);
-    UNLOCK();
-    return rc;
+    return change(lpAppointment, NULL);
 }
 
 /* $WEBMAIL_DATA/calendar/<Postoffice>/<Mailbox>/<MessageID>; 0 when a part is empty or holds a
