@@ -116,9 +116,8 @@ Here:
     Public Function VB_DirectoryEntry_GetProperty(ByVal ItemKey As String, ByVal PropName As String) As Object
         Dim lRet As Long
         Dim bData() As Byte
-        ' lpResult holds a native address in a 32-bit Integer, so this call needs a 32-bit
-        ' process.
-        Dim lpResult, lSize As Integer
+        Dim lpResult As IntPtr
+        Dim lSize As Integer
 
         ' The call fills lpResult and lSize. No text is read unless lSize is above 0.
         lRet = DirectoryEntry_GetProperty(ItemKey, PropName, lpResult, lSize)
@@ -133,7 +132,7 @@ Here:
             If PropType = ME_PROPTYPE_DWORD Then
             ElseIf lSize > 1 Then
                 ReDim bData(lSize - 2)
-                ptr = New IntPtr(lpResult)
+                ptr = lpResult
                 ' Reads ANSI characters up to the first null, so lSize does not limit how much is
                 ' read.
                 VB_DirectoryEntry_GetProperty = Marshal.PtrToStringAnsi(ptr)
@@ -180,17 +179,17 @@ Here:
     '
     ' Get a property value for the current directory entry.
     ' 
-    Public Declare Function DirectoryEntry_GetProperty Lib "MEAIDP.DLL" (ByRef ItemKey As String, ByRef PropName As String, ByRef Result As Integer, ByRef ResultSize As Integer) As Integer
+    Public Declare Function DirectoryEntry_GetProperty Lib "MEAIDP.DLL" (ByVal ItemKey As String, ByVal PropName As String, ByRef Result As IntPtr, ByRef ResultSize As Integer) As Integer
 
     '
     ' Deallocate any memory returned by DirectoryEntry_GetProperty.
     '
-    Public Declare Function DirectoryEntry_FreeProperty Lib "MEAIDP.DLL" (ByVal lpResult As Integer) As Integer
+    Public Declare Function DirectoryEntry_FreeProperty Lib "MEAIDP.DLL" (ByVal lpResult As IntPtr) As Integer
 
     '
     ' Get the type of a property.
     '
-    Public Declare Function DirectoryEntry_GetPropertyType Lib "MEAIDP.DLL" Alias "GetPropertyType" (ByRef PropName As String) As Integer
+    Public Declare Function DirectoryEntry_GetPropertyType Lib "MEAIDP.DLL" Alias "GetPropertyType" (ByVal PropName As String) As Integer
 
     '
     ' Generate the directory locator ID from primary keys
@@ -220,7 +219,7 @@ Here:
     '
     ' Set filter properties as used for Directory find operations.
     '
-    Public Declare Function Directory_SetFilterProperty Lib "MEAIDP.DLL" (ByRef PropName As String, ByRef PropValue As String) As Integer
+    Public Declare Function Directory_SetFilterProperty Lib "MEAIDP.DLL" (ByVal PropName As String, ByVal PropValue As String) As Integer
 
     '
     ' Perform the FindFirstEntry operation

@@ -20,3 +20,4 @@ cc libMEAILG.DLL.so meailg.c
 cc libMEAIMB.DLL.so meaimb.c
 cc libMEAIPO.DLL.so meaipo.c
 cc libMEAIAM.DLL.so meaiam.c
+cc libMEAIDP.DLL.so meaidp.c

@@ -258,3 +258,115 @@ API int StoreFolderRemove(ISTOREFOLDERTYPE *f)
         return 0;
     return nftw(path, remove_entry, 16, FTW_DEPTH | FTW_PHYS) == 0;
 }
+
+/* ScanContacts: the contacts index of a folder of vCards (001_CylaTia/src/MailboxContact/contacts.vb
+   reads it). Writes <folder>/_index.xml, one ELEMENT a <name>.VCF file, with the card's fields
+   under the names contacts.vb reads:
+     <BASEELEMENT><ELEMENT ID="x.VCF"><FN/><EMAIL_PREF_INTERNET/><LASTNAME/><FIRSTNAME/>
+     <MIDDLENAME/><TITLE/><NICKNAME/><TEL_WORK_VOICE/><TEL_HOME_VOICE/><TEL_CELL_VOICE/><ORG/>
+     <DEPARTMENT/></ELEMENT>...</BASEELEMENT>
+   and removes <folder>/_CHANGE.DTY. The index is rebuilt on every call, ReScan or not: a card
+   deleted without marking the folder (Contact.DeleteContact) must not stay listed. 1 on success. */
+
+enum { C_FN, C_EMAIL, C_LAST, C_FIRST, C_MIDDLE, C_TITLE, C_NICK, C_TELW, C_TELH, C_TELM, C_ORG, C_DEPT, C_N };
+static const char *contact_tags[C_N] = { "FN", "EMAIL_PREF_INTERNET", "LASTNAME", "FIRSTNAME", "MIDDLENAME",
+    "TITLE", "NICKNAME", "TEL_WORK_VOICE", "TEL_HOME_VOICE", "TEL_CELL_VOICE", "ORG", "DEPARTMENT" };
+
+/* Item n (from 0) of a ";" list into out. */
+static void list_item(const char *s, int n, char *out, int size)
+{
+    const char *e;
+
+    for (; n > 0 && s; n--) if ((s = strchr(s, ';'))) s++;
+    if (!s) s = "";
+    e = strchr(s, ';');
+    snprintf(out, size, "%.*s", e ? (int)(e - s) : (int)strlen(s), s);
+}
+
+/* The fields of a vCard as Contact.GetContact reads them. */
+static void read_vcard(const char *file, char v[C_N][512])
+{
+    char line[2048], *val;
+    FILE *fp = fopen(file, "r");
+    size_t n;
+
+    memset(v, 0, C_N * 512);
+    if (!fp) return;
+    while (fgets(line, sizeof line, fp)) {
+        n = strlen(line);
+        while (n > 0 && (line[n - 1] == '\n' || line[n - 1] == '\r')) line[--n] = 0;
+        if (strcasestr(line, "END:VCARD")) break;
+        if (!(val = strchr(line, ':'))) continue;
+        *val++ = 0;
+        if (!strcasecmp(line, "FN")) set_field(v[C_FN], 512, val);
+        else if (!strcasecmp(line, "EMAIL;PREF;INTERNET")) list_item(val, 0, v[C_EMAIL], 512);
+        else if (!strcasecmp(line, "NICKNAME")) set_field(v[C_NICK], 512, val);
+        else if (!strcasecmp(line, "TEL;WORK;VOICE")) set_field(v[C_TELW], 512, val);
+        else if (!strcasecmp(line, "TEL;HOME;VOICE")) set_field(v[C_TELH], 512, val);
+        else if (!strcasecmp(line, "TEL;CELL;VOICE")) set_field(v[C_TELM], 512, val);
+        else if (!strcasecmp(line, "N")) {
+            list_item(val, 0, v[C_LAST], 512);
+            list_item(val, 1, v[C_FIRST], 512);
+            list_item(val, 2, v[C_MIDDLE], 512);
+            list_item(val, 3, v[C_TITLE], 512);
+        } else if (!strcasecmp(line, "ORG")) {
+            list_item(val, 0, v[C_ORG], 512);
+            list_item(val, 1, v[C_DEPT], 512);
+        }
+    }
+    fclose(fp);
+}
+
+static void xml_text(FILE *fp, const char *s)
+{
+    for (; *s; s++) {
+        if (*s == '&') fputs("&amp;", fp);
+        else if (*s == '<') fputs("&lt;", fp);
+        else if (*s == '>') fputs("&gt;", fp);
+        else if (*s == '"') fputs("&quot;", fp);
+        else fputc(*s, fp);
+    }
+}
+
+API int ScanContacts(char *FolderPath, int ReScan)
+{
+    char dir[PATH_MAX], tmp[PATH_MAX + 32], file[PATH_MAX * 2], v[C_N][512];
+    struct dirent *e;
+    DIR *d;
+    FILE *fp;
+    size_t n;
+    int i;
+
+    snprintf(dir, sizeof dir, "%s", FolderPath ? FolderPath : "");
+    vb_string_done(FolderPath);
+    fix_slashes(dir);
+    if (!(d = opendir(dir))) return 0;
+    snprintf(tmp, sizeof tmp, "%s/_index.xml.new", dir);
+    if (!(fp = fopen(tmp, "w"))) {
+        closedir(d);
+        return 0;
+    }
+    fprintf(fp, "<?xml version=\"1.0\"?>\n<BASEELEMENT>\n");
+    while ((e = readdir(d))) {
+        n = strlen(e->d_name);
+        if (n < 5 || strcasecmp(e->d_name + n - 4, ".VCF") != 0) continue;
+        snprintf(file, sizeof file, "%s/%s", dir, e->d_name);
+        read_vcard(file, v);
+        fputs("  <ELEMENT ID=\"", fp);
+        xml_text(fp, e->d_name);
+        fputs("\">", fp);
+        for (i = 0; i < C_N; i++) {
+            fprintf(fp, "<%s>", contact_tags[i]);
+            xml_text(fp, v[i]);
+            fprintf(fp, "</%s>", contact_tags[i]);
+        }
+        fputs("</ELEMENT>\n", fp);
+    }
+    fprintf(fp, "</BASEELEMENT>\n");
+    closedir(d);
+    snprintf(file, sizeof file, "%s/_index.xml", dir);
+    if (fclose(fp) != 0 || rename(tmp, file) != 0) return 0;
+    snprintf(file, sizeof file, "%s/_CHANGE.DTY", dir);
+    unlink(file);
+    return 1;
+}

@@ -215,7 +215,7 @@ Public Class Contacts
 
         oDS.ReadXml(sFolderPath + "\_index.xml", XmlReadMode.InferSchema)
 
-        If oDS.Tables.Count <= 1 Then
+        If oDS.Tables.Count < 1 Then
             oDTable = New DataTable("Contacts")
             Call AddColumnsMessagesTable(oDTable)
             oDV = New DataView(oDTable)
