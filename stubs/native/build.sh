@@ -21,3 +21,4 @@ cc libMEAIMB.DLL.so meaimb.c
 cc libMEAIPO.DLL.so meaipo.c
 cc libMEAIAM.DLL.so meaiam.c
 cc libMEAICP.DLL.so meaicp.c
+cc libMEAIDP.DLL.so meaidp.c
