@@ -23,3 +23,5 @@ cc libMEAIAM.DLL.so meaiam.c
 cc libMEAISV.DLL.so meaisv.c
 cc libMEAIPS.DLL.so meaips.c
 cc libMEAISM.DLL.so meaism.c
+cc libMEAICP.DLL.so meaicp.c
+cc libMEAIDP.DLL.so meaidp.c

@@ -3,17 +3,27 @@ Imports CylaTia
 
 ''' <summary>
 ''' The admin records no page calls (servers, POP3 and SMTP access rules), through their classes and
-''' the record files of the data folder ./test names in WEBMAIL_DATA. Each test uses its own values.
+''' the native libraries' record files in a data folder of its own (WEBMAIL_DATA, which the process
+''' shares: the tests that set it run one at a time, in the collection "Data folder").
 ''' </summary>
+<Collection("Data folder")>
 Public Class AdminRecordsTests
+    Implements IDisposable
 
-    Private Shared Function Unique() As String
-        Return Guid.NewGuid().ToString("N").Substring(0, 12)
-    End Function
+    Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "records-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
+        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_Data)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.Directory.Delete(m_Data, True)
+    End Sub
 
     <Fact>
     Public Sub ServersAreAddedFoundEditedAndRemoved()
-        Dim sName As String = Unique()
+        Dim sName As String = "relay"
         Dim oServer As New Server
 
         oServer.Address = "a-" & sName & ".example.com" : oServer.Port = 25 : oServer.DisplayName = sName : oServer.Status = 1
@@ -48,7 +58,7 @@ Public Class AdminRecordsTests
 
     <Fact>
     Public Sub POPAccessRulesAreAddedFoundEditedAndRemoved()
-        Dim sAccount As String = Unique()
+        Dim sAccount As String = "example.com"
         Dim oRule As New POPAccess
 
         oRule.Mode = 1 : oRule.AddressMask = "192.168.*" : oRule.Status = 1 : oRule.Account = sAccount : oRule.Right = "allow"
@@ -82,7 +92,7 @@ Public Class AdminRecordsTests
 
     <Fact>
     Public Sub SMTPAccessRulesAreAddedFoundEditedAndRemoved()
-        Dim sAccount As String = Unique()
+        Dim sAccount As String = "example.com"
         Dim oRule As New SMTPAccess
 
         oRule.Mode = 1 : oRule.AddressMask = "*@example.com" : oRule.Status = 1 : oRule.Account = sAccount : oRule.Right = "relay"
