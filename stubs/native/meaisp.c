@@ -17,11 +17,15 @@
    FolderFindFirst/Next     subfolders of ParentFolderPath (a full path) in name order, with the
                             bytes of their files in FolderSize; FindNext returns the one after
                             FolderName.
+   FolderAdd/Get/Edit/Remove the folder ParentFolderPath\FolderName (a full path): create it (and
+                            missing parents), find it with its size, move it to the target's
+                            path, delete it and all it holds.
    StoreFolderAdd           creates RelativeFolderPath\FolderName (and missing parents).
    StoreFolderEdit          renames (moves) the source folder to the target path.
    StoreFolderRemove        deletes the folder and all it holds.
-   Each returns 1 on success, 0 otherwise. The structures are ANSI: MailFolder.vb's Declare Auto
-   is marshalled as ANSI (UTF-8) by Mono on Linux, like the plain Declares. */
+   Each returns 1 on success, 0 otherwise. The structures are ANSI: MailFolder.vb declares its
+   functions Auto, but ISTOREFOLDERTYPE is an ansi structure, so its fixed strings come as
+   one-byte (UTF-8 under Mono) text like those of the plain Declares. */
 #define _GNU_SOURCE
 #include <dirent.h>
 #include <ftw.h>
@@ -160,14 +164,32 @@ API int ScanFolders(char *FolderPath, int ReScan, int ClearRecent)
     return 1;
 }
 
-/* The subfolder of parent that comes first in name order after `after` ("" = the first one). */
-static int next_subfolder(IFOLDERTYPE *f, const char *after)
+/* The bytes of the files in a folder (not its subfolders). */
+static int folder_size(const char *dir)
 {
-    char dir[PATH_MAX], best[512] = "", sub[PATH_MAX * 2], file[PATH_MAX * 3];
+    char file[PATH_MAX * 2];
     struct dirent *e;
     struct stat sb;
     DIR *d;
     long long size = 0;
+
+    if ((d = opendir(dir))) {
+        while ((e = readdir(d))) {
+            snprintf(file, sizeof file, "%s/%s", dir, e->d_name);
+            if (stat(file, &sb) == 0 && S_ISREG(sb.st_mode)) size += sb.st_size;
+        }
+        closedir(d);
+    }
+    return size > 0x7fffffff ? 0x7fffffff : (int)size;
+}
+
+/* The subfolder of parent that comes first in name order after `after` ("" = the first one). */
+static int next_subfolder(IFOLDERTYPE *f, const char *after)
+{
+    char dir[PATH_MAX], best[512] = "", sub[PATH_MAX * 2];
+    struct dirent *e;
+    struct stat sb;
+    DIR *d;
 
     snprintf(dir, sizeof dir, "%s", f->ParentFolderPath);
     fix_slashes(dir);
@@ -182,15 +204,8 @@ static int next_subfolder(IFOLDERTYPE *f, const char *after)
     closedir(d);
     if (!*best) return 0;
     snprintf(sub, sizeof sub, "%s/%s", dir, best);
-    if ((d = opendir(sub))) {
-        while ((e = readdir(d))) {
-            snprintf(file, sizeof file, "%s/%s", sub, e->d_name);
-            if (stat(file, &sb) == 0 && S_ISREG(sb.st_mode)) size += sb.st_size;
-        }
-        closedir(d);
-    }
     set_field(f->FolderName, sizeof f->FolderName, best);
-    f->FolderSize = size > 0x7fffffff ? 0x7fffffff : (int)size;
+    f->FolderSize = folder_size(sub);
     return 1;
 }
 
@@ -246,6 +261,54 @@ API int StoreFolderEdit(ISTOREFOLDERTYPE *lpSourceFolder, ISTOREFOLDERTYPE *lpTa
 static int remove_entry(const char *path, const struct stat *sb, int flag, struct FTW *ftw)
 {
     return remove(path);
+}
+
+/* ParentFolderPath/FolderName of a folder record (a full path); 0 when FolderName is empty. */
+static int folder_path(const IFOLDERTYPE *f, char *out)
+{
+    snprintf(out, PATH_MAX, "%s/%s", f->ParentFolderPath, f->FolderName);
+    fix_slashes(out);
+    return *f->FolderName != 0;
+}
+
+API int FolderAdd(IFOLDERTYPE *lpFolder)
+{
+    char path[PATH_MAX];
+
+    if (!folder_path(lpFolder, path)) return 0;
+    make_parents(path);
+    return mkdir(path, 0777) == 0;
+}
+
+API int FolderGet(IFOLDERTYPE *lpFolder)
+{
+    char path[PATH_MAX];
+    struct stat sb;
+
+    if (!folder_path(lpFolder, path) || stat(path, &sb) != 0 || !S_ISDIR(sb.st_mode)) return 0;
+    lpFolder->FolderSize = folder_size(path);
+    return 1;
+}
+
+API int FolderEdit(IFOLDERTYPE *lpSourceFolder, IFOLDERTYPE *lpTargetFolder)
+{
+    char from[PATH_MAX], to[PATH_MAX];
+    struct stat sb;
+
+    if (!folder_path(lpSourceFolder, from) || !folder_path(lpTargetFolder, to) ||
+        stat(from, &sb) != 0 || !S_ISDIR(sb.st_mode) || lstat(to, &sb) == 0)
+        return 0;
+    make_parents(to);
+    return rename(from, to) == 0;
+}
+
+API int FolderRemove(IFOLDERTYPE *lpFolder)
+{
+    char path[PATH_MAX];
+    struct stat sb;
+
+    if (!folder_path(lpFolder, path) || stat(path, &sb) != 0 || !S_ISDIR(sb.st_mode)) return 0;
+    return nftw(path, remove_entry, 16, FTW_DEPTH | FTW_PHYS) == 0;
 }
 
 API int StoreFolderRemove(ISTOREFOLDERTYPE *f)
