@@ -276,6 +276,17 @@ Public Class List
         MessageObjs.RelativeFolderPath = RelativeFolderPath
         MessageObjs.Password = gPassword
 
+        ' A connection's URI (passed on by the enterprise right.aspx) lists the shared folder of
+        ' the other mailbox, checked as uscAccess.CheckAccess checks it.
+        If Len(Request("URI")) > 0 Then
+            Dim oSecurity As New CylaTia.Security
+            oSecurity.CurrentPostoffice = Session("AUTH_ACCOUNT")
+            oSecurity.CurrentUser = gUserName
+            If Not oSecurity.HasAccess(Request("URI"), "R") Then Response.Redirect(WebPath.GetFormsWebPath(Request) & "AccessDenied.aspx?URI=" & Server.UrlEncode(Request("URI")))
+            MessageObjs.UserName = oSecurity.GetMailboxFromURI(Request("URI"))
+            MessageObjs.RelativeFolderPath = "\" & oSecurity.GetResourceFromURI(Request("URI"))
+        End If
+
         If System.IO.Directory.Exists(MessageObjs.GetCurrentFolder) = False Then
             If RelativeFolderPath = "\Inbox" Then
                 DenoteNoInbox()

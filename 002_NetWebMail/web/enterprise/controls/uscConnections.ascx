@@ -7,4 +7,5 @@
 <asp:TemplateColumn><ItemTemplate><img src="<%# Session["skin"] + GetConnectionIcon(Convert.ToString(DataBinder.Eval(Container.DataItem, "URI"))) %>" alt=""> <a href="right.aspx?URI=<%# Server.UrlEncode(Convert.ToString(DataBinder.Eval(Container.DataItem, "URI"))) %>" target="right"><%# Server.HtmlEncode(Convert.ToString(DataBinder.Eval(Container.DataItem, "DESCRIPTION"))) %></a></ItemTemplate></asp:TemplateColumn>
 </Columns>
 </asp:DataGrid>
+<a href="Connections.aspx" target="right">Manage connections</a>
 </div>
