@@ -4,6 +4,7 @@
 <html>
 <head><title>Folders</title><me:StyleHeader runat="server" /></head>
 <body class="ME_Messages">
+<% ClientScript.GetPostBackEventReference(lbFolders, ""); %>
 <form id="frmFolders" runat="server">
 <me:CapImgFolders id="UscCapImgFolders" Text="[ME_TXT-Folders]" runat="server" />
 <table class="ME_StandardText">
