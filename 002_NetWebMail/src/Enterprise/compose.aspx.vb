@@ -679,7 +679,7 @@ Public Class compose
 
                 oMsg.Compose_SaveMessageDetails(True)
                 Session("POSTOFFICE_ROOT_PATH") = oMsg.PostofficeRootPath
-                oMsg.AddHeader("X-Priority", Request.Form("ddlPriority"))
+                oMsg.AddHeader("X-Priority", (Request.Form("ddlPriority")))
                 Select Case Request.Form("ddlPriority")
                     Case "1"
                         oMsg.AddHeader("X-MSMail-Priority", "High")
