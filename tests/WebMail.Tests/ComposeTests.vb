@@ -56,7 +56,7 @@ Public Class ComposeTests
         For Each oField In Fields
             oForm(oField.Key) = oField.Value
         Next
-        Dim sAction As String = Regex.Match(m_Browser.Page, "<form name=""frmCompose"" method=""post"" action=""([^""]*)""").Groups(1).Value
+        Dim sAction As String = Regex.Match(m_Browser.Page, "<form name=""frmCompose""[^>]*action=""([^""]*)""").Groups(1).Value
         Return m_Browser.Submit(Family & MAI & Net.WebUtility.HtmlDecode(sAction), oForm)
     End Function
 

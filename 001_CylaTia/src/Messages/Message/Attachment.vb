@@ -745,7 +745,7 @@ Error_Handler2:
 
                                 'set all the headers.
                                 If Not (oResponse Is Nothing) Then
-                                    oResponse.ContentType = Left(sAttachmentType, Len(sAttachmentType) - 1)
+                                    oResponse.ContentType = RTrim(sAttachmentType).TrimEnd(";"c)
                                 End If
                                 mbFound = False
                                 While (mbFound = False) And (mFile.Peek <> -1)

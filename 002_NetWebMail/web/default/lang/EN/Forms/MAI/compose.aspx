@@ -15,6 +15,7 @@ function OpenAddressBook(target) {
 </script>
 </head>
 <body class="ME_Messages">
+<% /* the page's own name and query, also after Server.Transfer */ frmCompose.Action = "compose.aspx?" + string.Join("&", Array.ConvertAll(Request.QueryString.AllKeys, k => k + "=" + Server.UrlEncode(Request.QueryString[k]))); %>
 <form id="frmCompose" runat="server">
 <table class="ME_ButtonBG" width="100%" cellpadding="2"><tr>
 <td align="center"><asp:LinkButton id="lbtSend" runat="server"><asp:Image id="imgSend" runat="server" /><br>Send</asp:LinkButton></td>
@@ -38,6 +39,15 @@ Priority <asp:DropDownList id="ddlPriority" CssClass="ME_DropDownList" runat="se
 <ftb:FreeTextBox id="freeTextBox" Width="100%" runat="server" />
 <rs:RapidSpellWebLauncher id="rapidSpellWebLauncherFTB" TextControlID="freeTextBox" runat="server" />
 <pin:pinEdit id="pinEditor" Width="100%" Height="400px" runat="server" />
+<input type="hidden" name="HTMLMsgBody">
+<script type="text/javascript">
+var f = document.getElementById('frmCompose'), submit = f.onsubmit;
+f.onsubmit = function () {
+  if (submit && submit() == false) return false;
+  var e = document.getElementById('freeTextBox') || document.getElementById('__pinEditor_State');
+  if (e) f.HTMLMsgBody.value = e.value;
+};
+</script>
 </form>
 </body>
 </html>

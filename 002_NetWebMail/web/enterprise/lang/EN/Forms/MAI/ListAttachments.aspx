@@ -1,0 +1,1 @@
+../../../../../default/lang/EN/Forms/MAI/ListAttachments.aspx
