@@ -1,16 +1,19 @@
 Imports Xunit
 Imports CylaTia
 
+' Some tests point the process's WEBMAIL_DATA at a data folder of their own while others read the
+' site's (./test's): they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The admin records no page calls (servers, POP3 and SMTP access rules), through their classes and
-''' the native libraries' record files in a data folder of its own (WEBMAIL_DATA, which the process
-''' shares: the tests that set it run one at a time, in the collection "Data folder").
+''' the native libraries' record files in a data folder of its own.
 ''' </summary>
-<Collection("Data folder")>
 Public Class AdminRecordsTests
     Implements IDisposable
 
     Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "records-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_SiteData As String = Environment.GetEnvironmentVariable("WEBMAIL_DATA")
 
     Public Sub New()
         IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
@@ -18,6 +21,7 @@ Public Class AdminRecordsTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_SiteData)
         IO.Directory.Delete(m_Data, True)
     End Sub
 

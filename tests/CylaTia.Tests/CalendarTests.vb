@@ -6,11 +6,11 @@ Imports CylaTia.Appointments
 ''' library (MEAICP) in a data folder of its own. Needs the built native libraries on
 ''' LD_LIBRARY_PATH, as ./test sets it.
 ''' </summary>
-<Collection("Data folder")>
 Public Class CalendarTests
     Implements IDisposable
 
     Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "calendar-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_SiteData As String = Environment.GetEnvironmentVariable("WEBMAIL_DATA")
 
     Public Sub New()
         IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
@@ -18,6 +18,7 @@ Public Class CalendarTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_SiteData)
         IO.Directory.Delete(m_Data, True)
     End Sub
 
