@@ -20,3 +20,5 @@ cc libMEAILG.DLL.so meailg.c
 cc libMEAIMB.DLL.so meaimb.c
 cc libMEAIPO.DLL.so meaipo.c
 cc libMEAIAM.DLL.so meaiam.c
+cc libMEAIPC.DLL.so meaipc.c
+cc libMEAIMF.DLL.so meaimf.c

@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="NetWebMail.uscPageBorder_End" %>
+</td></tr></table>

@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="NetWebMail.Enterprise.uscPageBorder_End" %>
+</td></tr></table>
