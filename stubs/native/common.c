@@ -267,3 +267,96 @@ void postoffice_root(const char *po, char *out)
     snprintf(out, PATH_MAX, "%s/%s", root, po);
     fix_slashes(out);
 }
+
+static void record_from_fields(const record_kind_t *k, char **f, char *r)
+{
+    int i;
+    for (i = 0; i < k->nf; i++)
+        if (k->f[i].size) set_field(r + k->f[i].off, k->f[i].size, f[i]);
+        else *(int *)(r + k->f[i].off) = atoi(f[i]);
+}
+
+static char *record_line(const record_kind_t *k, const char *r)
+{
+    char n[REC_MAXF][16], *f[REC_MAXF];
+    int i;
+
+    for (i = 0; i < k->nf; i++) {
+        f[i] = n[i];
+        if (k->f[i].size) f[i] = (char *)r + k->f[i].off;
+        else sprintf(n[i], "%d", *(const int *)(r + k->f[i].off));
+    }
+    return join_record(f, k->nf);
+}
+
+/* Index of the first record at or after from whose key matches key's filled-in fields, or -1;
+   out (when given) gets the record. */
+static int record_index(const record_kind_t *k, const lines_t *l, const char *key, int from, char *out)
+{
+    const field_t *kf;
+    char *f[REC_MAXF];
+    int i, j, hit;
+
+    for (i = from; i < l->n; i++) {
+        split_record(l->line[i], f, k->nf);
+        for (hit = 1, j = 0; j < k->nkey && hit; j++) {
+            kf = &k->f[k->key[j]];
+            if (kf->size) hit = !key[kf->off] || strcasecmp(key + kf->off, f[k->key[j]]) == 0;
+            else hit = *(const int *)(key + kf->off) == -1 || *(const int *)(key + kf->off) == atoi(f[k->key[j]]);
+        }
+        if (hit && out) record_from_fields(k, f, out);
+        free(f[0]);
+        if (hit) return i;
+    }
+    return -1;
+}
+
+int record_find(const record_kind_t *k, int *last, char *r, int next)
+{
+    char path[PATH_MAX];
+    lines_t l;
+    int i;
+
+    LOCK();
+    data_file(path, k->file);
+    load_lines(path, &l);
+    i = record_index(k, &l, r, next ? *last + 1 : 0, r);
+    *last = i >= 0 ? i : l.n;
+    free_lines(&l);
+    UNLOCK();
+    return i >= 0;
+}
+
+int record_change(const record_kind_t *k, const char *target, char *r)
+{
+    const field_t *kf;
+    char path[PATH_MAX], *f[REC_MAXF];
+    lines_t l;
+    int i, j, rc = 0;
+
+    LOCK();
+    data_file(path, k->file);
+    load_lines(path, &l);
+    i = record_index(k, &l, target ? target : r, 0, NULL);
+    if (!target && i < 0) {
+        add_line(&l, record_line(k, r));
+        rc = 1;
+    } else if (target && i >= 0 && r) {
+        split_record(l.line[i], f, k->nf);
+        for (j = 0; j < k->nkey; j++) {
+            kf = &k->f[k->key[j]];
+            if (kf->size && !r[kf->off]) set_field(r + kf->off, kf->size, f[k->key[j]]);
+        }
+        free(f[0]);
+        free(l.line[i]);
+        l.line[i] = record_line(k, r);
+        rc = 1;
+    } else if (target && i >= 0) {
+        del_line(&l, i);
+        rc = 1;
+    }
+    if (rc) rc = save_lines(path, &l) == 0;
+    free_lines(&l);
+    UNLOCK();
+    return rc;
+}

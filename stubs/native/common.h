@@ -52,4 +52,27 @@ int option_get(int scope, const char *query, const char *name, char *out, int si
 /* Folder of a post office on disk (slashes already turned), as the VB GetPostofficeRoot does. */
 void postoffice_root(const char *po, char *out);
 
+/* Record files of the structures a VB wrapper passes ByRef (see meaimf.c, meaipc.c): a table of
+   the fields in structure order (REC_TEXT: a fixed ANSI field, REC_INT: an Integer) and of the key
+   fields. A search matches the records whose key fields equal (text case-insensitively) every key
+   field the caller filled in; an empty text or an Integer of -1 matches anything. */
+#include <stddef.h>
+typedef struct { size_t off; int size; } field_t; /* size 0: an Integer */
+#define REC_TEXT(t, m) { offsetof(t, m), sizeof ((t *)0)->m }
+#define REC_INT(t, m) { offsetof(t, m), 0 }
+#define REC_MAXF 16
+typedef struct {
+    const char *file; /* under $WEBMAIL_DATA */
+    const field_t *f;
+    int nf, key[5], nkey;
+} record_kind_t;
+
+/* Get or FindFirst (next 0), FindNext (next 1: after *last, the record the previous call of the
+   same kind found): 1 found, the record filled in. */
+int record_find(const record_kind_t *k, int *last, char *r, int next);
+/* Add (target NULL): appends r unless a record has its key. Edit: replaces target's record with r,
+   which keeps the stored value of a text key field it leaves empty. Remove (r NULL): deletes
+   target's record. 1 on success. */
+int record_change(const record_kind_t *k, const char *target, char *r);
+
 #endif
