@@ -25,3 +25,5 @@ cc libMEAIPS.DLL.so meaips.c
 cc libMEAISM.DLL.so meaism.c
 cc libMEAICP.DLL.so meaicp.c
 cc libMEAIDP.DLL.so meaidp.c
+cc libMEAIPC.DLL.so meaipc.c
+cc libMEAIMF.DLL.so meaimf.c

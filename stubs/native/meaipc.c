@@ -1,0 +1,68 @@
+/* Stand-in for MEAIPC.DLL, the mail server's POP retrieval library (001_CylaTia/src/POPRetriever.vb):
+   POPRetreiverGet, FindFirst, FindNext, Add, Edit and Remove over
+   $WEBMAIL_DATA/records/popretrievers.txt.
+
+   One remote POP3 account a line, fields in IPOPRETREIVERTYPE order separated by a tab (\t, \n and
+   \\ escape a tab, a line break and a backslash inside a value), integers in decimal:
+     Status <TAB> LocalPostoffice <TAB> LocalMailbox <TAB> MailServer <TAB> Port <TAB> APOP <TAB>
+     LeaveOnServer <TAB> UserName <TAB> Password <TAB> DownloadNewOnly <TAB> CheckEvery <TAB>
+     LastUsed <TAB> DownloadedMessagesFile
+   The key is LocalPostoffice, LocalMailbox, MailServer, Port and UserName (see record_find and
+   record_change in common.h; a Port of -1 matches any). FindNext goes on after the last record
+   found by this thread's previous FindFirst or FindNext. Example:
+     1	po	user	pop.example.net	110	0	1	remote	secret	1	0	0	 */
+#include "common.h"
+
+typedef struct {
+    int Status;
+    char LocalPostoffice[128], LocalMailbox[64], MailServer[512];
+    int Port, APOP, LeaveOnServer;
+    char UserName[128], Password[64];
+    int DownloadNewOnly, CheckEvery, LastUsed;
+    char DownloadedMessagesFile[64];
+} IPOPRETREIVERTYPE;
+
+static const field_t fields[] = {
+    REC_INT(IPOPRETREIVERTYPE, Status), REC_TEXT(IPOPRETREIVERTYPE, LocalPostoffice), REC_TEXT(IPOPRETREIVERTYPE, LocalMailbox),
+    REC_TEXT(IPOPRETREIVERTYPE, MailServer), REC_INT(IPOPRETREIVERTYPE, Port), REC_INT(IPOPRETREIVERTYPE, APOP),
+    REC_INT(IPOPRETREIVERTYPE, LeaveOnServer), REC_TEXT(IPOPRETREIVERTYPE, UserName), REC_TEXT(IPOPRETREIVERTYPE, Password),
+    REC_INT(IPOPRETREIVERTYPE, DownloadNewOnly), REC_INT(IPOPRETREIVERTYPE, CheckEvery), REC_INT(IPOPRETREIVERTYPE, LastUsed),
+    REC_TEXT(IPOPRETREIVERTYPE, DownloadedMessagesFile) };
+static const record_kind_t accounts = { "records/popretrievers.txt", fields, 13, { 1, 2, 3, 4, 7 }, 5 };
+
+static __thread int last_found = -1;
+
+/* 1 found (the record filled in), 0 not found. */
+API int POPRetreiverGet(IPOPRETREIVERTYPE *lpPOPRetreiver)
+{
+    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 0);
+}
+
+API int POPRetreiverFindFirst(IPOPRETREIVERTYPE *lpPOPRetreiver)
+{
+    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 0);
+}
+
+/* 1 found, 0 no more. */
+API int POPRetreiverFindNext(IPOPRETREIVERTYPE *lpPOPRetreiver)
+{
+    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 1);
+}
+
+/* 1 on success, 0 when the mailbox already has an account with the same key. */
+API int POPRetreiverAdd(IPOPRETREIVERTYPE *lpPOPRetreiver)
+{
+    return record_change(&accounts, NULL, (char *)lpPOPRetreiver);
+}
+
+/* Replaces the record found by TargetPOPRetreiver's key with NewPOPRetreiver; 1 on success. */
+API int POPRetreiverEdit(IPOPRETREIVERTYPE *TargetPOPRetreiver, IPOPRETREIVERTYPE *NewPOPRetreiver)
+{
+    return record_change(&accounts, (char *)TargetPOPRetreiver, (char *)NewPOPRetreiver);
+}
+
+/* Removes the record found by the key; 1 on success, 0 when there is none. */
+API int POPRetreiverRemove(IPOPRETREIVERTYPE *lpPOPRetreiver)
+{
+    return record_change(&accounts, (char *)lpPOPRetreiver, NULL);
+}
