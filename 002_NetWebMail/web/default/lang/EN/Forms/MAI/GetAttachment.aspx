@@ -1,0 +1,7 @@
+<%@ Page Language="C#" Inherits="NetWebMail.GetAttachment" %>
+<html>
+<head><title>Attachment</title></head>
+<body>
+<form id="frmGetAttachment" runat="server"></form>
+</body>
+</html>
