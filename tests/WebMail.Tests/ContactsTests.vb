@@ -93,10 +93,11 @@ Public Class ContactsTests
         m_Browser.LogIn("enterprise")
         m_Browser.Request(EVCF & "import.aspx")
 
-        PostFile(EVCF & "import.aspx", "txtFile", "people.csv", _
+        m_Browser.PostFile(EVCF & "import.aspx", "txtFile", "people.csv", _
             """Name"",""E-mail Address"",""Business Phone""" & vbCrLf & _
             """Cook, Carl"",""carl@example.org"",""555-4000""" & vbCrLf & _
             """Dora Dee"",""dora@example.org"",""555-5000""" & vbCrLf)
+        Assert.Equal(200, m_Browser.Status)
 
         m_Browser.Request(EVCF & "list.aspx")
         Assert.Equal(New String() {"Cook, Carl carl@example.org 555-4000 Edit", "Dora Dee dora@example.org 555-5000 Edit"}, Rows())
@@ -114,30 +115,6 @@ Public Class ContactsTests
 
         Assert.Contains("<option value=""ann@example.org"">Ann Smith</option>", m_Browser.Page)
         Assert.Matches("id=""lbCurrentRecipients""[^>]*>\s*<option value=""bob@example.org"">", m_Browser.Page)
-    End Sub
-
-    ''' <summary>
-    ''' Posts the form of the page last read, its hidden fields and one file, as multipart/form-data.
-    ''' </summary>
-    Private Sub PostFile(ByVal Url As String, ByVal Field As String, ByVal FileName As String, ByVal Content As String)
-        Dim sBoundary As String = "----" & Guid.NewGuid().ToString("N")
-        Dim oBody As New Text.StringBuilder
-        For Each oMatch As Match In Regex.Matches(m_Browser.Page, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
-            oBody.Append("--" & sBoundary & vbCrLf & "Content-Disposition: form-data; name=""" & oMatch.Groups(1).Value & """" & vbCrLf & vbCrLf & WebUtility.HtmlDecode(oMatch.Groups(2).Value) & vbCrLf)
-        Next
-        oBody.Append("--" & sBoundary & vbCrLf & "Content-Disposition: form-data; name=""" & Field & """; filename=""" & FileName & """" & vbCrLf & "Content-Type: text/csv" & vbCrLf & vbCrLf & Content & vbCrLf & "--" & sBoundary & "--" & vbCrLf)
-
-        Dim oRequest As HttpWebRequest = CType(WebRequest.Create(New Uri(New Uri(Site.Url), Url)), HttpWebRequest)
-        Dim bBody() As Byte = Text.Encoding.UTF8.GetBytes(oBody.ToString())
-        oRequest.Method = "POST"
-        oRequest.CookieContainer = m_Browser.Cookies
-        oRequest.ContentType = "multipart/form-data; boundary=" & sBoundary
-        Using oStream As IO.Stream = oRequest.GetRequestStream()
-            oStream.Write(bBody, 0, bBody.Length)
-        End Using
-        Using oResponse As HttpWebResponse = CType(oRequest.GetResponse(), HttpWebResponse)
-            Assert.Equal(HttpStatusCode.OK, oResponse.StatusCode)
-        End Using
     End Sub
 
 End Class

@@ -145,3 +145,42 @@ Public Class Browser
     End Sub
 
 End Class
+
+Partial Public Class Browser
+
+    ''' <summary>
+    ''' Posts the form of the page last read back to Url with its hidden fields and one file, as
+    ''' multipart/form-data, the way a browser sends a form with a file input.
+    ''' </summary>
+    Public Function PostFile(ByVal Url As String, ByVal Field As String, ByVal FileName As String, ByVal Content As String) As String
+        Dim sBoundary As String = "----" & Guid.NewGuid().ToString("N")
+        Dim oBody As New Text.StringBuilder
+        For Each oMatch As Match In Regex.Matches(Page, "<input type=""hidden"" name=""([^""]+)"" id=""[^""]*"" value=""([^""]*)""")
+            oBody.Append("--" & sBoundary & vbCrLf & "Content-Disposition: form-data; name=""" & oMatch.Groups(1).Value & """" & vbCrLf & vbCrLf & WebUtility.HtmlDecode(oMatch.Groups(2).Value) & vbCrLf)
+        Next
+        oBody.Append("--" & sBoundary & vbCrLf & "Content-Disposition: form-data; name=""" & Field & """; filename=""" & FileName & """" & vbCrLf & "Content-Type: text/plain" & vbCrLf & vbCrLf & Content & vbCrLf & "--" & sBoundary & "--" & vbCrLf)
+
+        Dim oRequest As HttpWebRequest = CType(WebRequest.Create(New Uri(New Uri(Site.Url), Url)), HttpWebRequest)
+        Dim bBody() As Byte = Text.Encoding.UTF8.GetBytes(oBody.ToString())
+        Dim oResponse As HttpWebResponse
+        oRequest.Method = "POST"
+        oRequest.CookieContainer = Cookies
+        oRequest.ContentType = "multipart/form-data; boundary=" & sBoundary
+        Using oStream As IO.Stream = oRequest.GetRequestStream()
+            oStream.Write(bBody, 0, bBody.Length)
+        End Using
+        Try
+            oResponse = CType(oRequest.GetResponse(), HttpWebResponse)
+        Catch ex As WebException When ex.Response IsNot Nothing
+            oResponse = CType(ex.Response, HttpWebResponse)
+        End Try
+        Using oResponse
+            Status = oResponse.StatusCode
+            Using oReader As New IO.StreamReader(oResponse.GetResponseStream())
+                Page = oReader.ReadToEnd()
+            End Using
+        End Using
+        Return Page
+    End Function
+
+End Class
