@@ -10,6 +10,7 @@ Public Class CalendarTests
     Implements IDisposable
 
     Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "calendar-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_SiteData As String = Environment.GetEnvironmentVariable("WEBMAIL_DATA")
 
     Public Sub New()
         IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
@@ -17,6 +18,7 @@ Public Class CalendarTests
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_SiteData)
         IO.Directory.Delete(m_Data, True)
     End Sub
 

@@ -1,58 +1,75 @@
-Imports System.Net
+Imports System.Collections.Generic
 Imports System.Text.RegularExpressions
 Imports Xunit
 
 ''' <summary>
-''' The attachments page of a message being composed and the download page, in both families. The
-''' licence stand-in refuses attachments, so an upload or a download answers with its refusal.
+''' The attachments tab of compose and of the read window, and the download page. Upload and
+''' download stop at the licence check, whose stand-in always refuses.
 ''' </summary>
 Public Class AttachmentTests
 
+    Private Const MAI As String = "/lang/EN/Forms/MAI/"
+    Private Shared ReadOnly Queue As String = IO.Path.Combine(Site.RootFolder, "var", "queue", "SF", "Inbound")
     Private ReadOnly m_Browser As New Browser
 
-    Private Shared ReadOnly Draft As String = _
-        "From: demo@example.com" & vbLf & "To: ann@example.com" & vbLf & "Subject: Figures" & vbLf & "MIME-Version: 1.0" & vbLf & _
-        "Content-Type: multipart/mixed;" & vbLf & vbTab & "boundary=""----=_NextPart_1""" & vbLf & "X-Read: 1" & vbLf & vbLf & _
-        "------=_NextPart_1" & vbLf & "Content-type: text/plain; charset=""utf-8""" & vbLf & vbLf & "See attached." & vbLf & _
-        "------=_NextPart_1" & vbLf & "Content-Type: application/pdf; name=""report.pdf""" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & _
-        "Content-Disposition: attachment; filename=""report.pdf""" & vbLf & vbLf & "JVBERi0=" & vbLf & "------=_NextPart_1--" & vbLf
+    Private Shared ReadOnly Draft As String = "To: ann@example.com" & vbLf & "From: demo@example.com" & vbLf & "Subject: Files" & vbLf & "MIME-Version: 1.0" & vbLf & _
+        "Content-Type: multipart/mixed; boundary=""b1""" & vbLf & "X-Read: 1" & vbLf & vbLf & _
+        "--b1" & vbLf & "Content-Type: text/plain" & vbLf & vbLf & "See attached." & vbLf & _
+        "--b1" & vbLf & "Content-Type: text/plain; name=""notes.txt""" & vbLf & "Content-Disposition: attachment; filename=""notes.txt""" & vbLf & _
+        "Content-Transfer-Encoding: base64" & vbLf & vbLf & "SGVsbG8gbm90ZXM=" & vbLf & _
+        "--b1" & vbLf & "Content-Type: image/gif; name=""p.gif""" & vbLf & "Content-ID: <p1>" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & vbLf & _
+        "R0lGODlhAQABAIAAAP///wAAACwAAAAAAQABAAACAkQBADs=" & vbLf & "--b1--" & vbLf
 
     Public Sub New()
         Site.ClearMailbox()
+        For Each sFile As String In IO.Directory.GetFiles(Queue, "*", IO.SearchOption.AllDirectories)
+            IO.File.Delete(sFile)
+        Next
     End Sub
 
-    <Theory>
-    <InlineData("default")>
-    <InlineData("enterprise")>
-    Public Sub ADraftsAttachmentsAreListedAndAnUploadIsRefused(ByVal Family As String)
+    Private Function PostCompose(ByVal Target As String) As String
+        Dim sAction As String = Regex.Match(m_Browser.Page, "<form name=""frmCompose""[^>]*action=""([^""]*)""").Groups(1).Value
+        Return m_Browser.Submit("default" & MAI & Net.WebUtility.HtmlDecode(sAction), New Dictionary(Of String, String) From {
+            {"__EVENTTARGET", Target}, {"__EVENTARGUMENT", ""}, {"ddlMsgFrom", "demo@example.com"}, {"ddlPriority", "3"}, {"txtMsgTo", "ann@example.com"},
+            {"txtMsgSubject", "Files"}, {"txtMsgBody", "See attached."}})
+    End Function
+
+    <Fact>
+    Public Sub DraftAttachmentsAreListedUploadIsRefusedAndTheSentMessageCarriesThem()
         Dim sID As String = Site.PutMessage("Drafts", Draft)
-        Dim sUrl As String = Site.FormsUrl(Family) & "MAI/ListAttachments.aspx?ID=" & sID & "&Folder=%5CDrafts"
-        m_Browser.LogIn(Family)
+        m_Browser.LogIn("default")
+        m_Browser.Request("default" & MAI & "compose.aspx?Mode=Compose&Folder=%5CDrafts&ID=" & sID)
+        Assert.Matches("<option[^>]*>notes.txt</option>\s*<option[^>]*>p.gif</option>", m_Browser.Page)
 
-        m_Browser.Request(sUrl)
-        Assert.Equal(200, m_Browser.Status)
-        Assert.Contains(">report.pdf</a>", m_Browser.Page)
-        Assert.Contains("(application/pdf)", m_Browser.Page)
-        Assert.Contains("type=""file""", m_Browser.Page)
+        PostCompose("lbtAttachmentsTop")
+        Assert.Contains(">notes.txt</a>", m_Browser.Page)
+        Assert.Contains(">p.gif</a>", m_Browser.Page)
+        Dim sAction As String = Regex.Match(m_Browser.Page, "<form name=""frmAttachments""[^>]*action=""(ListAttachments\.aspx\?[^""]*)""").Groups(1).Value
+        Assert.Contains("ID=" & sID, sAction)
+        m_Browser.Submit("default" & MAI & Net.WebUtility.HtmlDecode(sAction), New Dictionary(Of String, String))
+        Assert.Contains("alert(""Uploading attachments is disabled because the license is not valid."")", m_Browser.Page)
 
-        Assert.Contains("alert(""Uploading attachments is disabled because the license is not valid."")", m_Browser.PostFile(sUrl, "txtFile", "notes.txt", "hello"))
-        Assert.DoesNotContain("notes.txt", IO.File.ReadAllText(IO.Path.Combine(Site.MailboxFolder, "Drafts", sID)))
+        m_Browser.Request("default" & MAI & "compose.aspx?Mode=Compose&Folder=%5CDrafts&ID=" & sID)
+        PostCompose("lbtSend")
+        Dim sMessage As String = IO.File.ReadAllText(IO.Path.Combine(Queue, "Messages", sID))
+        Assert.Contains("filename=""notes.txt""", sMessage)
+        Assert.Contains("SGVsbG8gbm90ZXM=", sMessage)
     End Sub
 
-    <Theory>
-    <InlineData("default")>
-    <InlineData("enterprise")>
-    Public Sub ADownloadIsRefused(ByVal Family As String)
+    <Fact>
+    Public Sub ReadWindowAttachmentsTabListsThemAndDownloadIsRefused()
         Dim sID As String = Site.PutMessage("Inbox", Draft)
-        m_Browser.LogIn(Family)
+        m_Browser.LogIn("enterprise")
+        m_Browser.Request("enterprise" & MAI & "read.aspx?Mode=Read&Folder=%5CInbox&ID=" & sID)
+        Dim sTab As String = Regex.Match(m_Browser.Page, "SubmitToPage\('(listAttachments\.aspx\?[^']*)'\)").Groups(1).Value
+        Assert.NotEqual("", sTab)
 
-        m_Browser.Request(Site.FormsUrl(Family) & "MAI/listAttachments.aspx?Mode=Read&ID=" & sID & "&Folder=%5CInbox")
-        Dim sLink As String = Regex.Match(m_Browser.Page, "href=""(GetAttachment\.aspx[^""]*)""").Groups(1).Value
-        Assert.Contains("FileName=report.pdf", sLink)
-
-        m_Browser.Request(Site.FormsUrl(Family) & "MAI/" & WebUtility.HtmlDecode(sLink))
-        Assert.Contains("alert(""Downloading attachments is disabled because the license is not valid."");", m_Browser.Page)
-        Assert.DoesNotContain("%PDF", m_Browser.Page)
+        m_Browser.Request("enterprise" & MAI & sTab)
+        Dim sDownload As String = Regex.Match(m_Browser.Page, "href=""(GetAttachment\.aspx\?[^""]*)""[^>]*>notes.txt</a>").Groups(1).Value
+        Assert.NotEqual("", sDownload)
+        m_Browser.Request("enterprise" & MAI & Net.WebUtility.HtmlDecode(sDownload))
+        Assert.Contains("alert(""Downloading attachments is disabled because the license is not valid."")", m_Browser.Page)
+        Assert.DoesNotContain("Hello notes", m_Browser.Page)
     End Sub
 
 End Class

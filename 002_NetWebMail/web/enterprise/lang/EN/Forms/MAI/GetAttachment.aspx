@@ -1,7 +1,2 @@
 <%@ Page Language="C#" Inherits="NetWebMail.Enterprise.GetAttachment" %>
-<html>
-<head><title>Attachment</title></head>
-<body>
-<form id="frmGetAttachment" runat="server"></form>
-</body>
-</html>
+<html><body><form id="frmGetAttachment" runat="server"></form></body></html>

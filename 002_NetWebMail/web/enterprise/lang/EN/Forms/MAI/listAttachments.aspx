@@ -1,1 +1,1 @@
-ListAttachments.aspx
+../../../../../default/lang/EN/Forms/MAI/ListAttachments.aspx
