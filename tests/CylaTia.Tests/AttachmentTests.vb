@@ -105,14 +105,17 @@ Public Class AttachmentTests
             "--b" & vbLf & "Content-Type: application/octet-stream; name=""=?utf-8?B?w6l0w6kuYmlu?=""" & vbLf & "Content-Disposition: attachment; filename=""=?utf-8?B?w6l0w6kuYmlu?=""" & vbLf & _
             "Content-Transfer-Encoding: base64" & vbLf & vbLf & "AAEC/w==" & vbLf & _
             "--b" & vbLf & "Content-Type: text/plain; name=""notes.txt""" & vbLf & "Content-Disposition: attachment; filename=""notes.txt""" & vbLf & _
-            "Content-Transfer-Encoding: quoted-printable" & vbLf & vbLf & "caf=C3=A9 =3D=" & vbLf & " ok" & vbLf & _
+            "Content-Transfer-Encoding: quoted-printable" & vbLf & vbLf & "caf=C3=A9 =3D=" & vbLf & " ok" & vbLf & "two lines" & vbLf & _
+            "--b" & vbLf & "Content-Type: application/octet-stream; name=""high.bin""" & vbLf & "Content-Disposition: attachment; filename=""high.bin""" & vbLf & _
+            "Content-Transfer-Encoding: x-uuencode" & vbLf & vbLf & "begin 644 high.bin" & vbLf & "$_X```0``" & vbLf & "`" & vbLf & "end" & vbLf & _
             "--b" & vbLf & "Content-Type: image/gif; name=""p.gif""" & vbLf & "Content-ID: <p1>" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & vbLf & "R0lGODlh" & vbLf & _
             "--b--" & vbLf)
         Message("Inbox", "U.MAI", "From: ann@example.com" & vbLf & "Subject: Old style" & vbLf & vbLf & "begin 644 cat.txt" & vbLf & "#0V%T" & vbLf & "`" & vbLf & "end" & vbLf)
 
-        Assert.Equal(New String() {"été.bin", "notes.txt", "p.gif"}, Names(oReceived))
+        Assert.Equal(New String() {"été.bin", "notes.txt", "high.bin", "p.gif"}, Names(oReceived))
         Assert.Equal(New Byte() {0, 1, 2, 255}, Download("M.MAI", "=?utf-8?B?w6l0w6kuYmlu?=").Item1)
-        Assert.Equal("café = ok", Text.Encoding.UTF8.GetString(Download("M.MAI", "notes.txt").Item1))
+        Assert.Equal("café = ok" & vbCrLf & "two lines", Text.Encoding.UTF8.GetString(Download("M.MAI", "notes.txt").Item1))
+        Assert.Equal(New Byte() {255, 128, 0, 1}, Download("M.MAI", "high.bin").Item1)
         Assert.Equal("Cat", Text.Encoding.ASCII.GetString(Download("U.MAI", "cat.txt").Item1))
         Dim oInline As Tuple(Of Byte(), String) = Download("M.MAI", "", "p1")
         Assert.Equal("GIF89a", Text.Encoding.ASCII.GetString(oInline.Item1))

@@ -324,7 +324,7 @@ Public Class Attachment
                                             If Len(sLineData) = 1 Then Exit While
                                             sLineData = Left(sLineData, Len(sLineData) - 1)
                                         End While
-                                        sMessage = sLineData
+                                        sMessage = sLineData & vbCrLf
                                         If BoundaryExistsInStack(LCase(sMessage), sRecordBoundary) = False Then
                                             Select Case LCase(sContentTransferEncoding)
                                                 Case "quoted-printable"
@@ -340,7 +340,7 @@ Public Class Attachment
                                                 Case "8bit"
                                                     oResponse.BinaryWrite(System.Text.Encoding.ASCII.GetBytes(StrConv(sMessage, VbStrConv.None, 0)))
                                                 Case "x-uuencode"
-                                                    Call UUDecodeAttachment(mFile, oResponse)
+                                                    Call UUDecodeAttachment(mFile, oResponse, sLineData)
                                                     mbFound = True
                                                     GetAttachment = True
                                                     GoTo Error_Handler2
@@ -443,7 +443,7 @@ Public Class Attachment
                                 'eliminate the fact that the last line of a uuencoded part is an empty line.
                                 If Left(sMessage, 1) = "`" Then
                                 Else
-                                    oResponse.BinaryWrite(System.Text.Encoding.ASCII.GetBytes(StrConv(DecodeString(Mid(sMessage, 2), Asc(Left(sMessage, 1)) - 32), VbStrConv.None, 0)))
+                                    oResponse.BinaryWrite(System.Text.Encoding.GetEncoding(28591).GetBytes(StrConv(DecodeString(Mid(sMessage, 2), Asc(Left(sMessage, 1)) - 32), VbStrConv.None, 0)))
                                 End If
                             Else
                                 Exit While
@@ -471,14 +471,13 @@ Error_Handler2:
         mFile = Nothing
     End Function
 
-    Private Function UUDecodeAttachment(ByRef MessageFile As StreamReader, ByRef oResponse As HttpResponse)
+    Private Function UUDecodeAttachment(ByRef MessageFile As StreamReader, ByRef oResponse As HttpResponse, ByVal sMessage As String)
 
-        Dim sMessage As String
         Dim bIsUUEncoded As Boolean
         Dim mFile As StreamReader
 
-        While (MessageFile.Peek <> -1)
-            sMessage = MessageFile.ReadLine()
+        ' sMessage starts as the part's first line, which the caller has read.
+        While Not (sMessage Is Nothing)
             bIsUUEncoded = False
             If (Left(UCase(sMessage), 6) = "BEGIN ") Then
                 If (IsNumeric(Mid(sMessage, 7, 3))) Then
@@ -499,12 +498,13 @@ Error_Handler2:
                         If Left(sMessage, 1) = "`" Then
                         Else
                             If Not (oResponse Is Nothing) Then
-                                oResponse.BinaryWrite(System.Text.Encoding.ASCII.GetBytes(StrConv(DecodeString(Mid(sMessage, 2), Asc(Left(sMessage, 1)) - 32), VbStrConv.None, 0)))
+                                oResponse.BinaryWrite(System.Text.Encoding.GetEncoding(28591).GetBytes(StrConv(DecodeString(Mid(sMessage, 2), Asc(Left(sMessage, 1)) - 32), VbStrConv.None, 0)))
                             End If
                         End If
                     End If
                 End While
             End If
+            sMessage = MessageFile.ReadLine()
         End While
 
     End Function
