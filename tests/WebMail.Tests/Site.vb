@@ -108,6 +108,9 @@ Public Class Browser
                 Page = oReader.ReadToEnd()
             End Using
         End Using
+        ' Mono 6.8 can raise an earlier redirect's thread abort again in a later request on the same
+        ' worker thread ("Unable to reset abort ..."); as a browser's reload does, a GET asks again.
+        If Status = 500 AndAlso Fields Is Nothing AndAlso Page.Contains("Unable to reset abort") Then Return Request(Url)
         Return Page
     End Function
 
