@@ -268,113 +268,9 @@ void postoffice_root(const char *po, char *out)
     fix_slashes(out);
 }
 
-/* Record files of a native record type (see common.h). */
-static int rec_match(const rec_type_t *t, const void *r, char **f)
-{
-    const char *p;
-    int i, v;
-
-    for (i = 0; i < t->n; i++) {
-        p = (const char *)r + t->field[i].offset;
-        if (t->field[i].size) {
-            if (*p && strcasecmp(p, f[i]) != 0) return 0;
-        } else {
-            memcpy(&v, p, sizeof v);
-            if (v && v != atoi(f[i])) return 0;
-        }
-    }
-    return 1;
-}
-
-static char *rec_line(const rec_type_t *t, const void *r)
-{
-    char *f[16], num[16][16], *line;
-    const char *p;
-    int i, v;
-
-    for (i = 0; i < t->n; i++) {
-        p = (const char *)r + t->field[i].offset;
-        if (t->field[i].size) {
-            f[i] = strndup(p, t->field[i].size);
-        } else {
-            memcpy(&v, p, sizeof v);
-            snprintf(num[i], sizeof num[i], "%d", v);
-            f[i] = strdup(num[i]);
-        }
-    }
-    line = join_record(f, t->n);
-    for (i = 0; i < t->n; i++) free(f[i]);
-    return line;
-}
-
-/* Index of the first record at or after from matching r, or -1; fills r when fill. */
-static int rec_index(const rec_type_t *t, const lines_t *l, void *r, int from, int fill)
-{
-    char *f[16], *p;
-    int i, j, v, hit = 0;
-
-    for (i = from; i < l->n && !hit; i++) {
-        split_record(l->line[i], f, t->n);
-        if ((hit = rec_match(t, r, f)) && fill)
-            for (j = 0; j < t->n; j++) {
-                p = (char *)r + t->field[j].offset;
-                if (t->field[j].size) {
-                    set_field(p, t->field[j].size, f[j]);
-                } else {
-                    v = atoi(f[j]);
-                    memcpy(p, &v, sizeof v);
-                }
-            }
-        free(f[0]);
-    }
-    return hit ? i - 1 : -1;
-}
-
-static void rec_path(const rec_type_t *t, char *path)
-{
-    char name[PATH_MAX];
-
-    snprintf(name, sizeof name, "records/%s", t->file);
-    data_file(path, name);
-}
-
-int rec_find(const rec_type_t *t, void *r, int from)
-{
-    char path[PATH_MAX];
-    lines_t l;
-    int i;
-
-    LOCK();
-    rec_path(t, path);
-    load_lines(path, &l);
-    i = rec_index(t, &l, r, from, 1);
-    free_lines(&l);
-    UNLOCK();
-    return i;
-}
-
-int rec_change(const rec_type_t *t, const void *target, const void *r)
-{
-    char path[PATH_MAX];
-    lines_t l;
-    int i = -1, rc = 0;
-
-    LOCK();
-    rec_path(t, path);
-    load_lines(path, &l);
-    if (!target)
-        add_line(&l, rec_line(t, r));
-    else if ((i = rec_index(t, &l, (void *)target, 0, 0)) >= 0 && r) {
-        free(l.line[i]);
-        l.line[i] = rec_line(t, r);
-    } else if (i >= 0) {
-        del_line(&l, i);
-    }
-    if (!target || i >= 0) rc = save_lines(path, &l) == 0 ? 1 : -1;
-    free_lines(&l);
-    UNLOCK();
-    return rc;
-}
+const field_t access_rule_fields[5] = {
+    REC_INT(access_rule_t, Mode), REC_TEXT(access_rule_t, AddressMask), REC_INT(access_rule_t, Status),
+    REC_TEXT(access_rule_t, Account), REC_TEXT(access_rule_t, Right) };
 
 static void record_from_fields(const record_kind_t *k, char **f, char *r)
 {
@@ -403,14 +299,14 @@ static int record_index(const record_kind_t *k, const lines_t *l, const char *ke
 {
     const field_t *kf;
     char *f[REC_MAXF];
-    int i, j, hit;
+    int i, j, v, hit;
 
     for (i = from; i < l->n; i++) {
         split_record(l->line[i], f, k->nf);
         for (hit = 1, j = 0; j < k->nkey && hit; j++) {
             kf = &k->f[k->key[j]];
             if (kf->size) hit = !key[kf->off] || strcasecmp(key + kf->off, f[k->key[j]]) == 0;
-            else hit = *(const int *)(key + kf->off) == -1 || *(const int *)(key + kf->off) == atoi(f[k->key[j]]);
+            else hit = (v = *(const int *)(key + kf->off)) == 0 || v == -1 || v == atoi(f[k->key[j]]);
         }
         if (hit && out) record_from_fields(k, f, out);
         free(f[0]);

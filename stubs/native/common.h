@@ -5,6 +5,7 @@
 #define COMMON_H
 
 #include <pthread.h>
+#include <stddef.h>
 
 #define API __attribute__((visibility("default")))
 
@@ -52,40 +53,10 @@ int option_get(int scope, const char *query, const char *name, char *out, int si
 /* Folder of a post office on disk (slashes already turned), as the VB GetPostofficeRoot does. */
 void postoffice_root(const char *po, char *out);
 
-#endif
-
-/* Record files of a native record type described field by field (MEAISV, MEAIPS, MEAISM): one
-   record a line in $WEBMAIL_DATA/records/<file>, its fields in the type's order as above,
-   integers in decimal. A field is a string of size bytes at offset, or an int when size is 0. */
-#include <stddef.h>
-typedef struct { int offset, size; } rec_field_t;
-typedef struct { const char *file; const rec_field_t *field; int n; } rec_type_t;
-#define REC_STR(type, m) { offsetof(type, m), sizeof ((type *)0)->m }
-#define REC_INT(type, m) { offsetof(type, m), 0 }
-/* The index of the first record at or after from that equals every field filled in in r
-   (strings case-insensitively; "" and 0 match anything), r then holding it; -1 when none. */
-int rec_find(const rec_type_t *t, void *r, int from);
-/* Replaces the first record matching target with r (r NULL: removes it; target NULL: appends
-   r): 1, 0 when no record matches, -1 when the file cannot be written. */
-int rec_change(const rec_type_t *t, const void *target, const void *r);
-/* Defines a record library's exports over the record type T kept as R describes: <P>Get,
-   <P>FindFirst, <P>FindNext (1 found, 0 no more; it goes on after the last record found by this
-   thread's previous FindFirst or FindNext), <P>Add, <P>Edit(target, new), <P>Remove, and
-   SetCurrentHost (1: everything is on this machine). */
-#define REC_LIBRARY(P, T, R) \
-    static __thread int P##_last = -1; \
-    API int P##Get(T *r) { return rec_find(&R, r, 0) >= 0; } \
-    API int P##FindFirst(T *r) { return (P##_last = rec_find(&R, r, 0)) >= 0; } \
-    API int P##FindNext(T *r) { return P##_last >= 0 && (P##_last = rec_find(&R, r, P##_last + 1)) >= 0; } \
-    API int P##Add(T *r) { return rec_change(&R, NULL, r); } \
-    API int P##Edit(T *target, T *r) { return rec_change(&R, target, r); } \
-    API int P##Remove(T *r) { return rec_change(&R, r, NULL); } \
-    API int SetCurrentHost(const char *CurrentHost) { return 1; }
-/* Record files of the structures a VB wrapper passes ByRef (see meaimf.c, meaipc.c): a table of
-   the fields in structure order (REC_TEXT: a fixed ANSI field, REC_INT: an Integer) and of the key
-   fields. A search matches the records whose key fields equal (text case-insensitively) every key
-   field the caller filled in; an empty text or an Integer of -1 matches anything. */
-#include <stddef.h>
+/* Record files of the structures a VB wrapper passes ByRef: one record a line in $WEBMAIL_DATA/<file>,
+   a table of the fields in structure order (REC_TEXT: a fixed ANSI field, REC_INT: an Integer) and
+   of the key fields. A search matches the records whose key fields equal (text case-insensitively)
+   every key field the caller filled in; an empty text or an Integer of 0 or -1 matches anything. */
 typedef struct { size_t off; int size; } field_t; /* size 0: an Integer */
 #define REC_TEXT(t, m) { offsetof(t, m), sizeof ((t *)0)->m }
 #define REC_INT(t, m) { offsetof(t, m), 0 }
@@ -103,4 +74,25 @@ int record_find(const record_kind_t *k, int *last, char *r, int next);
    which keeps the stored value of a text key field it leaves empty. Remove (r NULL): deletes
    target's record. 1 on success. */
 int record_change(const record_kind_t *k, const char *target, char *r);
+/* Defines a record library's exports over the structure T kept as K describes: <P>Get,
+   <P>FindFirst, <P>FindNext (it goes on after the last record found by this thread's previous
+   call), <P>Add, <P>Edit(target, new) and <P>Remove. */
+#define RECORD_LIBRARY(P, T, K) \
+    static __thread int P##_last = -1; \
+    API int P##Get(T *r) { return record_find(&K, &P##_last, (char *)r, 0); } \
+    API int P##FindFirst(T *r) { return record_find(&K, &P##_last, (char *)r, 0); } \
+    API int P##FindNext(T *r) { return record_find(&K, &P##_last, (char *)r, 1); } \
+    API int P##Add(T *r) { return record_change(&K, NULL, (char *)r); } \
+    API int P##Edit(T *target, T *r) { return record_change(&K, (char *)target, (char *)r); } \
+    API int P##Remove(T *r) { return record_change(&K, (char *)r, NULL); }
 
+/* The access rule record of MEAIPS and MEAISM (IPOPACCESSTYPE, ISMTPACCESSTYPE), every field a key. */
+typedef struct {
+    int Mode;
+    char AddressMask[512];
+    int Status;
+    char Account[128], Right[64];
+} access_rule_t;
+extern const field_t access_rule_fields[5];
+
+#endif

@@ -1,6 +1,6 @@
 /* Stand-in for MEAIMF.DLL, the mail server's mail filter library (001_CylaTia/src/Filter.vb,
-   Criteria.vb, Task.vb): FilterGet, FindFirst, FindNext, Add, Edit and Remove, and CriteriaGet,
-   Add, Edit and TaskGet, Add, Edit, over three record files in $WEBMAIL_DATA/records:
+   Criteria.vb, Task.vb): FilterGet, FindFirst, FindNext, Add, Edit and Remove, and the same for
+   Criteria and Task, over three record files in $WEBMAIL_DATA/records:
      filters.txt   FilterEntryID, CriteriaID, ActionID, Status, Description, Note, Postoffice,
                    Mailbox, Order, Logic, ScoreMode, Score        (key FilterEntryID)
      criteria.txt  CriteriaID, RuleID, Values, Status, CriteriaType, Description, Frequency,
@@ -11,8 +11,7 @@
    escape a tab, a line break and a backslash inside a value), integers in decimal. Postoffice and
    Mailbox belong to every key, which searches, edits and removals go by (record_find and
    record_change in common.h; the wrappers send no Postoffice or Mailbox with an Edit's new
-   record, so it keeps the stored ones). FindNext goes on after the last record of the same kind
-   found by this thread's previous call. Example filter:
+   record, so it keeps the stored ones). Example filter:
      FLT1	CRT1	CRT1	1	From the boss		po	user	0		0	0 */
 #include "common.h"
 
@@ -57,28 +56,6 @@ static const record_kind_t filters = { "records/filters.txt", filter_fields, 12,
 static const record_kind_t criteria = { "records/criteria.txt", criteria_fields, 9, { 0, 1, 7, 8 }, 4 };
 static const record_kind_t tasks = { "records/tasks.txt", task_fields, 8, { 0, 1, 6, 7 }, 4 };
 
-static __thread int last_found[3] = { -1, -1, -1 };
-
-API int FilterGet(IFILTERENTRYTYPE *lpFilter) { return record_find(&filters, &last_found[0], (char *)lpFilter, 0); }
-API int FilterFindFirst(IFILTERENTRYTYPE *lpFilter) { return record_find(&filters, &last_found[0], (char *)lpFilter, 0); }
-API int FilterFindNext(IFILTERENTRYTYPE *lpFilter) { return record_find(&filters, &last_found[0], (char *)lpFilter, 1); }
-API int FilterAdd(IFILTERENTRYTYPE *lpFilter) { return record_change(&filters, NULL, (char *)lpFilter); }
-API int FilterEdit(IFILTERENTRYTYPE *TargetFilter, IFILTERENTRYTYPE *NewFilter)
-{
-    return record_change(&filters, (char *)TargetFilter, (char *)NewFilter);
-}
-API int FilterRemove(IFILTERENTRYTYPE *lpFilter) { return record_change(&filters, (char *)lpFilter, NULL); }
-
-API int CriteriaGet(ICRITERIAENTRYTYPE *lpCriteria) { return record_find(&criteria, &last_found[1], (char *)lpCriteria, 0); }
-API int CriteriaAdd(ICRITERIAENTRYTYPE *lpCriteria) { return record_change(&criteria, NULL, (char *)lpCriteria); }
-API int CriteriaEdit(ICRITERIAENTRYTYPE *TargetCriteria, ICRITERIAENTRYTYPE *NewCriteria)
-{
-    return record_change(&criteria, (char *)TargetCriteria, (char *)NewCriteria);
-}
-
-API int TaskGet(ITASKENTRYTYPE *lpTask) { return record_find(&tasks, &last_found[2], (char *)lpTask, 0); }
-API int TaskAdd(ITASKENTRYTYPE *lpTask) { return record_change(&tasks, NULL, (char *)lpTask); }
-API int TaskEdit(ITASKENTRYTYPE *TargetTask, ITASKENTRYTYPE *NewTask)
-{
-    return record_change(&tasks, (char *)TargetTask, (char *)NewTask);
-}
+RECORD_LIBRARY(Filter, IFILTERENTRYTYPE, filters)
+RECORD_LIBRARY(Criteria, ICRITERIAENTRYTYPE, criteria)
+RECORD_LIBRARY(Task, ITASKENTRYTYPE, tasks)

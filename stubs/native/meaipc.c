@@ -8,8 +8,8 @@
      LeaveOnServer <TAB> UserName <TAB> Password <TAB> DownloadNewOnly <TAB> CheckEvery <TAB>
      LastUsed <TAB> DownloadedMessagesFile
    The key is LocalPostoffice, LocalMailbox, MailServer, Port and UserName (see record_find and
-   record_change in common.h; a Port of -1 matches any). FindNext goes on after the last record
-   found by this thread's previous FindFirst or FindNext. Example:
+   record_change in common.h; a Port of -1 matches any; Add refuses a second record with the same
+   key). Example:
      1	po	user	pop.example.net	110	0	1	remote	secret	1	0	0	 */
 #include "common.h"
 
@@ -30,39 +30,4 @@ static const field_t fields[] = {
     REC_TEXT(IPOPRETREIVERTYPE, DownloadedMessagesFile) };
 static const record_kind_t accounts = { "records/popretrievers.txt", fields, 13, { 1, 2, 3, 4, 7 }, 5 };
 
-static __thread int last_found = -1;
-
-/* 1 found (the record filled in), 0 not found. */
-API int POPRetreiverGet(IPOPRETREIVERTYPE *lpPOPRetreiver)
-{
-    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 0);
-}
-
-API int POPRetreiverFindFirst(IPOPRETREIVERTYPE *lpPOPRetreiver)
-{
-    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 0);
-}
-
-/* 1 found, 0 no more. */
-API int POPRetreiverFindNext(IPOPRETREIVERTYPE *lpPOPRetreiver)
-{
-    return record_find(&accounts, &last_found, (char *)lpPOPRetreiver, 1);
-}
-
-/* 1 on success, 0 when the mailbox already has an account with the same key. */
-API int POPRetreiverAdd(IPOPRETREIVERTYPE *lpPOPRetreiver)
-{
-    return record_change(&accounts, NULL, (char *)lpPOPRetreiver);
-}
-
-/* Replaces the record found by TargetPOPRetreiver's key with NewPOPRetreiver; 1 on success. */
-API int POPRetreiverEdit(IPOPRETREIVERTYPE *TargetPOPRetreiver, IPOPRETREIVERTYPE *NewPOPRetreiver)
-{
-    return record_change(&accounts, (char *)TargetPOPRetreiver, (char *)NewPOPRetreiver);
-}
-
-/* Removes the record found by the key; 1 on success, 0 when there is none. */
-API int POPRetreiverRemove(IPOPRETREIVERTYPE *lpPOPRetreiver)
-{
-    return record_change(&accounts, (char *)lpPOPRetreiver, NULL);
-}
+RECORD_LIBRARY(POPRetreiver, IPOPRETREIVERTYPE, accounts)
