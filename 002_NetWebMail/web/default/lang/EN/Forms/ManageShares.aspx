@@ -1,0 +1,1 @@
+../../../../enterprise/lang/EN/Forms/ManageShares.aspx
