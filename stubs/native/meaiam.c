@@ -9,59 +9,25 @@
    A search matches the records whose fields equal (case-insensitively) every field the caller
    filled in; empty fields match anything. FindNext goes on after the last record found by this
    thread's previous FindFirst or FindNext. */
-#include <limits.h>
-#include <stdlib.h>
-#include <strings.h>
 #include "common.h"
 
 typedef struct {
     char Account[256], SourceAddress[512], DestinationAddress[512], Scope[256];
 } IADDRESSMAPTYPE;
 
+static const field_t fields[] = {
+    REC_TEXT(IADDRESSMAPTYPE, Account), REC_TEXT(IADDRESSMAPTYPE, SourceAddress),
+    REC_TEXT(IADDRESSMAPTYPE, DestinationAddress), REC_TEXT(IADDRESSMAPTYPE, Scope) };
+static const record_kind_t address_maps = { "records/addressmaps.txt", fields, 4, { 0, 1, 2, 3 }, 4 };
 static __thread int last_found = -1;
-
-static int field_matches(const char *want, const char *have)
-{
-    return !*want || strcasecmp(want, have) == 0;
-}
-
-/* Finds the first matching record at index from or after; 1 found (the record filled in). */
-static int find_from(IADDRESSMAPTYPE *m, int from)
-{
-    char path[PATH_MAX], *f[4];
-    lines_t l;
-    int i, rc = 0;
-
-    LOCK();
-    data_file(path, "records/addressmaps.txt");
-    load_lines(path, &l);
-    for (i = from; i < l.n && !rc; i++) {
-        split_record(l.line[i], f, 4);
-        if (field_matches(m->Account, f[0]) && field_matches(m->SourceAddress, f[1]) &&
-            field_matches(m->DestinationAddress, f[2]) && field_matches(m->Scope, f[3])) {
-            set_field(m->Account, sizeof m->Account, f[0]);
-            set_field(m->SourceAddress, sizeof m->SourceAddress, f[1]);
-            set_field(m->DestinationAddress, sizeof m->DestinationAddress, f[2]);
-            set_field(m->Scope, sizeof m->Scope, f[3]);
-            last_found = i;
-            rc = 1;
-        }
-        free(f[0]);
-    }
-    if (!rc) last_found = l.n; /* the search is over: FindNext finds nothing more */
-    free_lines(&l);
-    UNLOCK();
-    return rc;
-}
 
 API int AddressMapFindFirst(IADDRESSMAPTYPE *lpAddressMap)
 {
-    last_found = -1;
-    return find_from(lpAddressMap, 0);
+    return record_find(&address_maps, &last_found, (char *)lpAddressMap, 0);
 }
 
 /* 1 found, 0 no more. */
 API int AddressMapFindNext(IADDRESSMAPTYPE *lpAddressMap)
 {
-    return find_from(lpAddressMap, last_found + 1);
+    return record_find(&address_maps, &last_found, (char *)lpAddressMap, 1);
 }
