@@ -10,20 +10,7 @@ Imports CylaTia
 ''' the native libraries' record files in a data folder of its own.
 ''' </summary>
 Public Class AdminRecordsTests
-    Implements IDisposable
-
-    Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "records-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_SiteData As String = Environment.GetEnvironmentVariable("WEBMAIL_DATA")
-
-    Public Sub New()
-        IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
-        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_Data)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_SiteData)
-        IO.Directory.Delete(m_Data, True)
-    End Sub
+    Inherits OwnDataFolder
 
     <Fact>
     Public Sub ServersAreAddedFoundEditedAndRemoved()

@@ -7,20 +7,7 @@ Imports CylaTia.Appointments
 ''' LD_LIBRARY_PATH, as ./test sets it.
 ''' </summary>
 Public Class CalendarTests
-    Implements IDisposable
-
-    Private ReadOnly m_Data As String = IO.Path.Combine(IO.Path.GetTempPath(), "calendar-" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly m_SiteData As String = Environment.GetEnvironmentVariable("WEBMAIL_DATA")
-
-    Public Sub New()
-        IO.Directory.CreateDirectory(IO.Path.Combine(m_Data, "records"))
-        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_Data)
-    End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        Environment.SetEnvironmentVariable("WEBMAIL_DATA", m_SiteData)
-        IO.Directory.Delete(m_Data, True)
-    End Sub
+    Inherits OwnDataFolder
 
     ''' <summary>
     ''' Adds the index entry and the item, as composeAppointment does, and returns its ID.

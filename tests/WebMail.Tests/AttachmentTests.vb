@@ -9,7 +9,7 @@ Imports Xunit
 Public Class AttachmentTests
 
     Private Const MAI As String = "/lang/EN/Forms/MAI/"
-    Private Shared ReadOnly Queue As String = IO.Path.Combine(Site.RootFolder, "var", "queue", "SF", "Inbound")
+    Private Shared ReadOnly Queue As String = Site.QueueFolder
     Private ReadOnly m_Browser As New Browser
 
     Private Shared ReadOnly Draft As String = "To: ann@example.com" & vbLf & "From: demo@example.com" & vbLf & "Subject: Files" & vbLf & "MIME-Version: 1.0" & vbLf & _
@@ -22,9 +22,7 @@ Public Class AttachmentTests
 
     Public Sub New()
         Site.ClearMailbox()
-        For Each sFile As String In IO.Directory.GetFiles(Queue, "*", IO.SearchOption.AllDirectories)
-            IO.File.Delete(sFile)
-        Next
+        Site.ClearQueue()
     End Sub
 
     Private Function PostCompose(ByVal Target As String) As String

@@ -11,7 +11,7 @@ Public Class CalendarTests
 
     Private Const CAL As String = "enterprise/lang/EN/Forms/CAL/"
     Private ReadOnly m_Browser As New Browser
-    Private ReadOnly m_Queue As String = IO.Path.Combine(Site.RootFolder, "var", "queue", "SF", "Inbound")
+    Private ReadOnly m_Queue As String = Site.QueueFolder
 
     Public Sub New()
         IO.File.Delete(IO.Path.Combine(Site.DataFolder, "records", "appointments.txt"))

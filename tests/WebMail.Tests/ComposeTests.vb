@@ -9,14 +9,12 @@ Imports Xunit
 Public Class ComposeTests
 
     Private Const MAI As String = "/lang/EN/Forms/MAI/"
-    Private Shared ReadOnly Queue As String = IO.Path.Combine(Site.RootFolder, "var", "queue", "SF", "Inbound")
+    Private Shared ReadOnly Queue As String = Site.QueueFolder
     Private ReadOnly m_Browser As New Browser
 
     Public Sub New()
         Site.ClearMailbox()
-        For Each sFile As String In IO.Directory.GetFiles(Queue, "*", IO.SearchOption.AllDirectories)
-            IO.File.Delete(sFile)
-        Next
+        Site.ClearQueue()
     End Sub
 
     Private Shared ReadOnly Original As String = "From: ""Ann Smith"" <ann@example.com>" & vbLf & "To: demo@example.com" & vbLf & _

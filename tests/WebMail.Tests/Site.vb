@@ -14,6 +14,7 @@ Public Class Site
     Public Shared ReadOnly RootFolder As String = FindRoot()
     Public Shared ReadOnly DataFolder As String = IO.Path.Combine(RootFolder, "var", "data")
     Public Shared ReadOnly MailboxFolder As String = IO.Path.Combine(RootFolder, "var", "mail", "example.com", "MAILROOT", "demo")
+    Public Shared ReadOnly QueueFolder As String = IO.Path.Combine(RootFolder, "var", "queue", "SF", "Inbound")
 
     Private Shared Function FindRoot() As String
         Dim sFolder As String = AppDomain.CurrentDomain.BaseDirectory
@@ -46,6 +47,15 @@ Public Class Site
             For Each sFile As String In IO.Directory.GetFiles(IO.Path.Combine(MailboxFolder, sFolder))
                 IO.File.Delete(sFile)
             Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Empties the queue: its control files and its messages.
+    ''' </summary>
+    Public Shared Sub ClearQueue()
+        For Each sFile As String In IO.Directory.GetFiles(QueueFolder, "*", IO.SearchOption.AllDirectories)
+            IO.File.Delete(sFile)
         Next
     End Sub
 
