@@ -38,7 +38,7 @@ Public Class CalendarTests
         For Each sName As String In New String() {"ddlDay", "ddlMonth", "ddlYear", "ddlStartTime", "ddlFinishTime"}
             If Not Fields.ContainsKey(sName) Then Fields(sName) = Regex.Match(m_Browser.Page, "name=""" & sName & """(?:(?!</select>).)*?selected=""selected"" value=""([^""]*)""", RegexOptions.Singleline).Groups(1).Value
         Next
-        Return m_Browser.Submit(CAL & "compose.aspx", Fields)
+        Return m_Browser.PostBack(Fields)
     End Function
 
     Private Function AppointmentLinks(ByVal Page As String) As String()
@@ -58,6 +58,10 @@ Public Class CalendarTests
         AddAppointment(New Dictionary(Of String, String) From {{"txtDescription", "Budget meeting"}, {"txtLocation", "Room 1"}, {"txtNotes", "Bring the figures"}})
 
         Assert.Equal(200, m_Browser.Status)
+        ' The calendar that Save transfers to posts back to itself: a day of the small month opens.
+        Dim sDay As String = Regex.Match(m_Browser.Page, "NavCalendar&#39;,&#39;D:(\d{8})").Groups(1).Value
+        m_Browser.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", "NavCalendar"}, {"__EVENTARGUMENT", "D:" & sDay & "0000"}})
+        Assert.Contains(Date.ParseExact(sDay, "yyyyMMdd", Globalization.CultureInfo.InvariantCulture).ToString("dd MMMM yyyy", Globalization.CultureInfo.InvariantCulture), m_Browser.Page)
         Assert.Matches("H:203103050900[^>]*>09:00</a></td><td><div><a [^>]*title=""Bring the figures"">09:00-10:00 Budget meeting</a>", View("Day"))
         Assert.Equal(New String() {"09:00-10:00 Budget meeting"}, AppointmentLinks(View("Week")))
         Assert.Equal(New String() {"09:00-10:00 Budget meeting"}, AppointmentLinks(View("Month")))

@@ -54,12 +54,13 @@ Public Class ComposeTests
         For Each oField In Fields
             oForm(oField.Key) = oField.Value
         Next
-        Dim sAction As String = Regex.Match(m_Browser.Page, "<form name=""frmCompose""[^>]*action=""([^""]*)""").Groups(1).Value
-        Return m_Browser.Submit(Family & MAI & Net.WebUtility.HtmlDecode(sAction), oForm)
+        Return m_Browser.PostBack(oForm)
     End Function
 
     <Fact>
     Public Sub SendQueuesTheMessageWithoutBccAndKeepsACopy()
+        Site.PutMessage("Inbox", "Subject: Apple" & vbLf & "Date: Mon, 4 Mar 2024 08:00:00 +0000" & vbLf & vbLf & "a" & vbLf)
+        Site.PutMessage("Inbox", "Subject: Banana" & vbLf & "Date: Tue, 5 Mar 2024 08:00:00 +0000" & vbLf & vbLf & "b" & vbLf)
         m_Browser.LogIn("default")
         Compose("default", "Mode=Add", New Dictionary(Of String, String) From {{"txtMsgTo", "ann@example.com"}, {"txtMsgCc", "bob@example.com"},
             {"txtMsgBcc", "carl@example.com"}, {"txtMsgSubject", "Hello"}, {"txtMsgBody", "Hi there"}, {"ddlPriority", "1"}, {"chkNotify", "on"}})
@@ -75,7 +76,11 @@ Public Class ComposeTests
         Assert.Contains("Hi there", sMessage)
         Assert.Equal(New String() {sID}, Files(IO.Path.Combine(Site.MailboxFolder, "Sent Items")))
         Assert.Empty(Files(IO.Path.Combine(Site.MailboxFolder, "Drafts")))
-        Assert.Contains("There are no messages in this folder", m_Browser.Page)
+        ' The Inbox list that Send ends on (newest first) posts back to itself: sorted by subject.
+        Assert.Matches("PreviewPane"">Banana<.*PreviewPane"">Apple<", m_Browser.Page.Replace(vbLf, " "))
+        Dim sSortSubject As String = Regex.Match(m_Browser.Page, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">Subject<").Groups(1).Value
+        m_Browser.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", sSortSubject}, {"__EVENTARGUMENT", ""}})
+        Assert.Matches("PreviewPane"">Apple<.*PreviewPane"">Banana<", m_Browser.Page.Replace(vbLf, " "))
     End Sub
 
     <Fact>

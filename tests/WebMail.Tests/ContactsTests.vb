@@ -62,6 +62,20 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub TheEnterpriseListThatSaveReturnsDeletesTheContact()
+        m_Browser.LogIn("enterprise")
+        m_Browser.Request(EVCF & "compose.aspx?Mode=Add&Folder=%5CContacts")
+        m_Browser.PostBack(New Dictionary(Of String, String) From {{"txtEmail", "ann@example.org"}, {"txtFullName", "Ann Smith"}, {"btnSave", "Save"}})
+        Assert.Equal("Ann Smith ann@example.org Edit", Rows().Single())
+
+        Dim sBox As String = Regex.Match(m_Browser.Page, "name=""([^""]+SelectThis)""").Groups(1).Value
+        m_Browser.PostBack(New Dictionary(Of String, String) From {{"__EVENTTARGET", "lbtDeleteSelected"}, {"__EVENTARGUMENT", ""}, {sBox, "on"}})
+        Assert.Equal(200, m_Browser.Status)
+        Assert.Empty(Rows())
+        Assert.False(IO.File.Exists(IO.Path.Combine(Site.MailboxFolder, "Contacts", "ann@example.org.VCF")))
+    End Sub
+
+    <Fact>
     Public Sub ASecondContactWithTheSameAddressIsRefused()
         m_Browser.LogIn("default")
         AddContact("ann@example.org", "Ann Smith", "555-1000")

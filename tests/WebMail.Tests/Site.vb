@@ -85,6 +85,7 @@ Public Class Browser
     Public ReadOnly Cookies As New CookieContainer
     Public Status As Integer
     Public Location As String
+    Public Address As Uri
     Public Page As String
     Public ResponseCookies As CookieCollection
 
@@ -95,6 +96,7 @@ Public Class Browser
         Dim oRequest As HttpWebRequest = CType(WebRequest.Create(New Uri(New Uri(Site.Url), Url)), HttpWebRequest)
         Dim oResponse As HttpWebResponse
 
+        Address = oRequest.RequestUri
         oRequest.AllowAutoRedirect = False
         oRequest.CookieContainer = Cookies
         If Fields IsNot Nothing Then
@@ -136,6 +138,15 @@ Public Class Browser
             oForm(oField.Key) = oField.Value
         Next
         Return Request(Url, oForm)
+    End Function
+
+    ''' <summary>
+    ''' Posts the page's server form back to its own action, resolved against the page's address as
+    ''' a browser resolves it (a page reached by Server.Transfer stands at the address asked for).
+    ''' </summary>
+    Public Function PostBack(ByVal Fields As Dictionary(Of String, String)) As String
+        Dim sAction As String = Regex.Match(Page, "<form [^>]*method=""post""[^>]*action=""([^""]*)""").Groups(1).Value
+        Return Submit(New Uri(Address, Net.WebUtility.HtmlDecode(sAction)).ToString(), Fields)
     End Function
 
     ''' <summary>

@@ -1,1 +1,2 @@
 <%@ Control Language="C#" Inherits="NetWebMail.Enterprise.uscStyleHeader" %><asp:Literal id="ltHeader" runat="server" />
+<% /* the page's form posts to its own name and query, also after Server.Transfer */ if (Page.Form != null) Page.Form.Action = System.IO.Path.GetFileName(Page.AppRelativeVirtualPath) + "?" + string.Join("&", Array.ConvertAll(Request.QueryString.AllKeys, k => k + "=" + Server.UrlEncode(Request.QueryString[k]))); %>

@@ -4,7 +4,7 @@
 <html>
 <head><title>Web Mail</title><me:StyleHeader runat="server" /></head>
 <body>
-<form id="subform" action="login.aspx" runat="server">
+<form id="subform" runat="server">
 <input type="hidden" name="offset" id="offset">
 <script>document.getElementById('offset').value = new Date().getTimezoneOffset();</script>
 <table class="ME_StandardText" align="center">

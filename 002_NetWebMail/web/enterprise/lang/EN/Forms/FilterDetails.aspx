@@ -4,7 +4,7 @@
 <html>
 <head><title>Options</title><me:StyleHeader runat="server" /></head>
 <body class="ME_Messages">
-<form id="frmFilterDetails" action="FilterDetails.aspx" runat="server">
+<form id="frmFilterDetails" runat="server">
 <me:TabBar id="uscTabBar" runat="server" />
 <b class="ME_StandardText"><asp:Literal id="litMode" runat="server" /></b>
 <table class="ME_StandardText">

@@ -4,7 +4,7 @@
 <html>
 <head><title>Options</title><me:StyleHeader runat="server" /></head>
 <body class="ME_Messages">
-<form id="frmFiltering" action="Filtering.aspx" runat="server">
+<form id="frmFiltering" runat="server">
 <me:TabBar id="uscTabBar" runat="server" />
 <asp:Label id="Label1" CssClass="ME_StandardText" Font-Bold="true" Text="Filtering" runat="server" />
 <p class="ME_StandardText"><asp:Literal id="litFilteringStatus" runat="server" /> <asp:Button id="btnActivate" CssClass="ME_Button" runat="server" /></p>

@@ -25,7 +25,6 @@ function SubmitToPage(url) { window.location = url; }
 <td width="100%"></td>
 </tr></table>
 <% } %>
-<% /* the page's own name and query, also after Server.Transfer */ frmAttachments.Action = "ListAttachments.aspx?" + string.Join("&", Array.ConvertAll(Request.QueryString.AllKeys, k => k + "=" + Server.UrlEncode(Request.QueryString[k]))); %>
 <form id="frmAttachments" enctype="multipart/form-data" runat="server">
 <div class="ME_StandardText"><asp:Label id="lblFeedback" runat="server" /><asp:Label id="lblAttachFeedback" runat="server" />
 <me:ListAttachments id="uscListAttachments" runat="server" />

@@ -15,7 +15,6 @@ function OpenAddressBook(target) {
 </script>
 </head>
 <body class="ME_Messages">
-<% /* the page's own name and query, also after Server.Transfer */ frmCompose.Action = "compose.aspx?" + string.Join("&", Array.ConvertAll(Request.QueryString.AllKeys, k => k + "=" + Server.UrlEncode(Request.QueryString[k]))); %>
 <form id="frmCompose" runat="server">
 <table class="ME_ButtonBG" width="100%" cellpadding="2"><tr>
 <td align="center"><asp:LinkButton id="lbtSend" runat="server"><asp:Image id="imgSend" runat="server" /><br>Send</asp:LinkButton></td>

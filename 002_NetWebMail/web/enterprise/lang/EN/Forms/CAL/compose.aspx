@@ -13,7 +13,7 @@ function PickDate() {
 </script>
 </head>
 <body class="ME_Messages">
-<form id="Form1" action="compose.aspx" runat="server">
+<form id="Form1" runat="server">
 <asp:Literal id="litMessage" runat="server" />
 <table class="ME_StandardText" cellpadding="2">
 <tr><td>From:</td><td><asp:DropDownList id="ddlFrom" runat="server" /></td></tr>
