@@ -4,6 +4,7 @@ Public Class List
     Inherits System.Web.UI.Page
 
     Private mFrmMailboxCharSet As String
+    Private mConnectionMessages As CylaTia.Messages.MailMessages
 
 #Region " Web Form Designer Generated Code "
 
@@ -276,8 +277,8 @@ Public Class List
         MessageObjs.RelativeFolderPath = RelativeFolderPath
         MessageObjs.Password = gPassword
 
-        ' A connection's URI (passed on by the enterprise right.aspx) lists the shared folder of
-        ' the other mailbox, checked as uscAccess.CheckAccess checks it.
+        ' A connection's URI (passed on by the enterprise right.aspx) lists, sorts and pages the
+        ' shared folder of the other mailbox, checked as uscAccess.CheckAccess checks it.
         If Len(Request("URI")) > 0 Then
             Dim oSecurity As New CylaTia.Security
             oSecurity.CurrentPostoffice = Session("AUTH_ACCOUNT")
@@ -285,6 +286,7 @@ Public Class List
             If Not oSecurity.HasAccess(Request("URI"), "R") Then Response.Redirect(WebPath.GetFormsWebPath(Request) & "AccessDenied.aspx?URI=" & Server.UrlEncode(Request("URI")))
             MessageObjs.UserName = oSecurity.GetMailboxFromURI(Request("URI"))
             MessageObjs.RelativeFolderPath = "\" & oSecurity.GetResourceFromURI(Request("URI"))
+            mConnectionMessages = MessageObjs
         End If
 
         If System.IO.Directory.Exists(MessageObjs.GetCurrentFolder) = False Then
@@ -581,6 +583,7 @@ Public Class List
         If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then
             MessageObjs.PostofficeRootPath = Session("POSTOFFICE_ROOT_PATH")
         End If
+        If Not mConnectionMessages Is Nothing Then MessageObjs = mConnectionMessages
 
         If Len(txtSearchString.Text) > 0 Then
             DV = GetFilteredMessages(txtSearchString.Text)
@@ -1057,6 +1060,7 @@ Public Class List
         If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then
             MessageObjs.PostofficeRootPath = Session("POSTOFFICE_ROOT_PATH")
         End If
+        If Not mConnectionMessages Is Nothing Then MessageObjs = mConnectionMessages
         DV = MessageObjs.ListMessages(SortOrder)
         Session("POSTOFFICE_ROOT_PATH") = MessageObjs.PostofficeRootPath
         MessagesGrid.DataSource = DV

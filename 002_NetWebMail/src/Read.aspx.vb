@@ -35,6 +35,7 @@ Partial Public Class Read
     Public oMessage As CylaTia.Messages.MailMessage
     Public oPaths As New CylaTia.WebPath
     Public oLanguageTokens As CylaTia.LanguageTokens
+    Protected WithEvents uscAccess As Enterprise.uscAccess
 
 #Region " Web Form Designer Generated Code "
 
@@ -183,6 +184,14 @@ Partial Public Class Read
                     oWebmailOptions = Nothing
                     oMessage.CurrentLanguage = Session("lang")
                     oMessage.CurrentBase = "default"
+                    ' A connection's URI (passed on by the list) reads the message from the other
+                    ' mailbox after uscAccess's read check, and leaves it unread there.
+                    uscAccess.CheckAccess()
+                    If Len(Request("URI")) > 0 Then
+                        oMessage.UserName = uscAccess.SelectedMailbox
+                        oMessage.RelativeFolderPath = "\" & uscAccess.oSecurity.GetResourceFromURI(Request("URI"))
+                        oMessage.MarkAsRead = False
+                    End If
                     If oMessage.GetMessage(True) Then
                         Session("POSTOFFICE_ROOT_PATH") = oMessage.PostofficeRootPath
                         Importance = oMessage.Importance

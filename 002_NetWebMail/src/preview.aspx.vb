@@ -59,6 +59,7 @@ Public Class preview
     Protected WithEvents lblDelete As System.Web.UI.WebControls.Label
     Protected WithEvents lblPrint As System.Web.UI.WebControls.Label
     Protected WithEvents lblHeaders As System.Web.UI.WebControls.Label
+    Protected WithEvents uscAccess As Enterprise.uscAccess
 
     'NOTE: The following placeholder declaration is required by the Web Form Designer.
     'Do not delete or move it.
@@ -286,6 +287,14 @@ Public Class preview
             oMessage.ApplicationPath = oPaths.GetVirtualDirectoryName(Request, "default", Application("MEWebPath"))
             If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then
                 oMessage.PostofficeRootPath = Session("POSTOFFICE_ROOT_PATH")
+            End If
+            ' A connection's URI (passed on by the list) reads the message from the other mailbox
+            ' after uscAccess's read check, and leaves it unread there.
+            uscAccess.CheckAccess()
+            If Len(Request("URI")) > 0 Then
+                oMessage.UserName = uscAccess.SelectedMailbox
+                oMessage.RelativeFolderPath = "\" & uscAccess.oSecurity.GetResourceFromURI(Request("URI"))
+                oMessage.MarkAsRead = False
             End If
 
             bDisplayHTMLMessages = oWebmailOptions.GetOptionValue("PreviewHTML", gPostoffice, gUserName) = 1

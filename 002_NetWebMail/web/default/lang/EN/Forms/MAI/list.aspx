@@ -47,8 +47,8 @@ Page <asp:DropDownList id="ddlPages" AutoPostBack="true" CssClass="ME_DropDownLi
 </asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="From" SortExpression="From"><ItemTemplate><%# WebPrep_AddressAlias(Eval(GetSenderSortExpressionText(), "{0}")) %></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Subject" SortExpression="Subject"><ItemTemplate>
-<a href="read.aspx?Mode=Read&amp;ID=<%# Server.UrlEncode(Eval("MessageID", "{0}")) %>&amp;Folder=<%# Server.UrlEncode(RelativeFolderPath) %>&amp;Page=<%# GetCurrentPageIndex() %>&amp;SortMode=<%# Server.UrlEncode(DV.Sort) %>" onclick="window.open(this.href, '_blank', 'width=720,height=600,resizable=yes,scrollbars=yes'); return false;"><img src="<%# Session["skin"] %>icon_readlaunch.gif" alt="Open in a new window"></a>
-<a href="preview.aspx?ID=<%# Server.UrlEncode(Eval("MessageID", "{0}")) %>&amp;Folder=<%# Server.UrlEncode(RelativeFolderPath) %>&amp;Page=<%# GetCurrentPageIndex() %>" target="PreviewPane"><%# WebPrep_Subject(Eval("Subject", "{0}")) %></a>
+<a href="read.aspx?Mode=Read&amp;ID=<%# Server.UrlEncode(Eval("MessageID", "{0}")) %>&amp;Folder=<%# Server.UrlEncode(RelativeFolderPath) %>&amp;URI=<%# Server.UrlEncode(Request["URI"]) %>&amp;Page=<%# GetCurrentPageIndex() %>&amp;SortMode=<%# Server.UrlEncode(DV.Sort) %>" onclick="window.open(this.href, '_blank', 'width=720,height=600,resizable=yes,scrollbars=yes'); return false;"><img src="<%# Session["skin"] %>icon_readlaunch.gif" alt="Open in a new window"></a>
+<a href="preview.aspx?ID=<%# Server.UrlEncode(Eval("MessageID", "{0}")) %>&amp;Folder=<%# Server.UrlEncode(RelativeFolderPath) %>&amp;URI=<%# Server.UrlEncode(Request["URI"]) %>&amp;Page=<%# GetCurrentPageIndex() %>" target="PreviewPane"><%# WebPrep_Subject(Eval("Subject", "{0}")) %></a>
 </ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Received" SortExpression="Received"><ItemTemplate><%# WebPrep_ReceivedDate(Eval("Received", "{0}")) %></ItemTemplate></asp:TemplateColumn>
 <asp:TemplateColumn HeaderText="Size" SortExpression="Size"><ItemTemplate><%# WebPrep_Size(Eval("Size", "{0}")) %></ItemTemplate></asp:TemplateColumn>

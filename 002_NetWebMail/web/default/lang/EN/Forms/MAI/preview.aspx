@@ -1,5 +1,6 @@
 <%@ Page Language="C#" Inherits="NetWebMail.preview" %>
 <%@ Register TagPrefix="me" TagName="StyleHeader" Src="~/default/controls/uscStyleHeader.ascx" %>
+<%@ Register TagPrefix="me" TagName="Access" Src="~/enterprise/controls/uscAccess.ascx" %>
 <html>
 <head><title><%= Subject %></title><me:StyleHeader runat="server" />
 <meta http-equiv="Content-Type" content="text/html; charset=<%= sCharset %>">
@@ -9,6 +10,7 @@ function OpenNewWindow(url, w, h) { window.open(url, '_blank', 'width=' + w + ',
 </script>
 </head>
 <body class="ME_Messages">
+<me:Access id="uscAccess" runat="server" />
 <table class="ME_ButtonBG" width="100%" cellpadding="2"><tr>
 <td align="center"><asp:HyperLink id="hlReply" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgReply" name="imgReply" runat="server" /><br><asp:Label id="lblReply" runat="server" /></asp:HyperLink></td>
 <td align="center"><asp:HyperLink id="hlReplyAll" NavigateUrl="javascript:void(0)" runat="server"><asp:Image id="imgReplyAll" name="imgReplyAll" runat="server" /><br><asp:Label id="lblReplyAll" runat="server" /></asp:HyperLink></td>

@@ -1,6 +1,7 @@
 <%@ Page Language="C#" Inherits="NetWebMail.Read" %>
 <%@ Register TagPrefix="me" TagName="StyleHeader" Src="~/default/controls/uscStyleHeader.ascx" %>
 <%@ Register TagPrefix="me" TagName="TabBarMessage" Src="~/default/controls/uscTabBarMessage.ascx" %>
+<%@ Register TagPrefix="me" TagName="Access" Src="~/enterprise/controls/uscAccess.ascx" %>
 <html>
 <head><title><%= Subject %></title><me:StyleHeader runat="server" />
 <meta http-equiv="Content-Type" content="text/html; charset=<%= sCharset %>">
@@ -10,6 +11,7 @@ function SubmitToPage(url) { window.location = url; }
 </script>
 </head>
 <body class="ME_Messages">
+<me:Access id="uscAccess" runat="server" />
 <form name="ofrmReply" id="ofrmReply" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="Reply"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
 <form name="ofrmReplyToAll" id="ofrmReplyToAll" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="ReplyAll"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
 <form name="ofrmForward" id="ofrmForward" action="compose.aspx" method="get"><input type="hidden" name="Mode" value="Forward"><input type="hidden" name="ID" value="<%= Server.HtmlEncode(MessageID) %>"><input type="hidden" name="Folder" value="<%= Server.HtmlEncode(RelativeFolderPath) %>"></form>
