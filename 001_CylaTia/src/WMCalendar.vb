@@ -478,9 +478,9 @@ Public Class WMCalendar
 
                     If Len(sLinkPage) > 0 Then
                         If bOpenNewWindow Then
-                            dr.Item(4) = "javascript: OpenNewWindow('" & sLinkPage & "?ID=" & Me.Appointments(i).AppointmentID & "',570,450)"
+                            dr.Item(4) = "javascript: OpenNewWindow('" & sLinkPage & IIf(InStr(sLinkPage, "?") > 0, "&", "?") & "ID=" & Me.Appointments(i).AppointmentID & "',570,450)"
                         Else
-                            dr.Item(4) = sLinkPage & "?ID=" & Me.Appointments(i).AppointmentID
+                            dr.Item(4) = sLinkPage & IIf(InStr(sLinkPage, "?") > 0, "&", "?") & "ID=" & Me.Appointments(i).AppointmentID
                         End If
                     Else
                         ' Without a link page, the Link column holds the bare appointment ID.

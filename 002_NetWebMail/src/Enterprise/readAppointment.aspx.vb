@@ -3,7 +3,8 @@ Imports System.Web.UI.WebControls
 Namespace Enterprise
 
     ''' <summary>
-    ''' Shows one appointment, chosen by the ID query value, from the signed-in user's mailbox.
+    ''' Shows one appointment, chosen by the ID query value, from the signed-in user's mailbox (or,
+    ''' with a connection's URI, from the other mailbox after uscAccess's read check).
     ''' Update saves it, Delete removes it, and Close leaves it unchanged. All three return to
     ''' Appointments.aspx in the calendar mode stored in session.
     ''' </summary>
@@ -47,6 +48,7 @@ Namespace Enterprise
         Protected WithEvents txtLocation As System.Web.UI.WebControls.TextBox
         Protected WithEvents txtNotes As System.Web.UI.WebControls.TextBox
         Protected WithEvents lblStatus As System.Web.UI.WebControls.Label
+        Protected WithEvents uscAccess As uscAccess
 
 #Region " Web Form Designer Generated Code "
 
@@ -118,7 +120,8 @@ Namespace Enterprise
                     oAppointment = New CylaTia.WMAppointmentItem
                     ' If the message id has been specified then read the appointment
                     oAppointment.Postoffice = gPostOffice
-                    oAppointment.Mailbox = gUsername
+                    uscAccess.CheckAccess()
+                    oAppointment.Mailbox = uscAccess.SelectedMailbox
                     oAppointment.MessageID = gMessageID
 
                     ' Only a result of 1 fills the form. Any other result leaves every control,

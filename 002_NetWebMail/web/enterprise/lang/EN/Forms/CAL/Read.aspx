@@ -1,5 +1,6 @@
 <%@ Page Language="C#" Inherits="NetWebMail.Enterprise.readAppointment" %>
 <%@ Register TagPrefix="me" TagName="StyleHeader" Src="~/enterprise/controls/uscStyleHeader.ascx" %>
+<%@ Register TagPrefix="me" TagName="Access" Src="~/enterprise/controls/uscAccess.ascx" %>
 <html>
 <head><title>Appointment</title><me:StyleHeader runat="server" />
 <script type="text/javascript">
@@ -14,6 +15,7 @@ function PickDate() {
 </head>
 <body class="ME_Messages">
 <form id="Form1" runat="server">
+<me:Access id="uscAccess" runat="server" />
 <asp:Literal id="litMessage" runat="server" />
 <table class="ME_StandardText" cellpadding="2">
 <tr><td>Subject:</td><td><asp:TextBox id="txtDescription" Columns="50" CssClass="ME_Input" runat="server" /></td></tr>
