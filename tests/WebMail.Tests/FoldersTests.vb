@@ -22,7 +22,7 @@ Public Class FoldersTests
         For Each sFolder As String In New String() {IO.Path.Combine(Site.MailboxFolder, "Projects"), IO.Path.Combine(PublicRoot, "Team"), IO.Path.Combine(PublicRoot, "Crew")}
             If IO.Directory.Exists(sFolder) Then IO.Directory.Delete(sFolder, True)
         Next
-        For Each sFile As String In New String() {"demo/_Shares.xml", "demo/Inbox/_Access.XML", "demo2/_Connections.XML"}
+        For Each sFile As String In New String() {"demo/_Shares.xml", "demo/Inbox/_Access.XML", "demo/Calendar/_Access.XML", "demo2/_Connections.XML"}
             IO.File.Delete(IO.Path.Combine(MailRoot, sFile))
         Next
     End Sub
@@ -105,27 +105,36 @@ Public Class FoldersTests
         Browser.Submit(Url, Fields("__EVENTTARGET", oLink.Groups(1).Value, "__EVENTARGUMENT", ""))
     End Sub
 
-    <Fact>
-    Public Sub SharedInboxIsConnectedListedAndRemoved()
+    ''' <summary>
+    ''' The first mailbox (logged in) shares a folder with demo2, read only; demo2 connects to it on
+    ''' Connections.aspx with the folder type that names it, and is returned.
+    ''' </summary>
+    Private Function ShareAndConnect(ByVal Resource As String, ByVal FolderType As String) As Browser
         Dim sForms As String = Site.FormsUrl("enterprise")
         Dim oSecond As New Browser
-        Site.PutMessage("Inbox", "From: ann@example.com" & vbLf & "To: demo@example.com" & vbLf & "Subject: Team news" & vbLf & _
-            "Date: Tue, 5 Mar 2024 10:00:00 +0000" & vbLf & "X-Read: 0" & vbLf & vbLf & "hello" & vbLf)
-
-        ' The first mailbox shares its Inbox with demo2, read only.
-        m_Browser.LogIn("enterprise")
         m_Browser.Request(sForms & "ManageShares.aspx")
         m_Browser.Submit(sForms & "ManageShares.aspx", Fields("btnAdd", "Add"))
         Dim sSharePage As String = m_Browser.Location
         m_Browser.Request(sSharePage)
-        m_Browser.Submit(sSharePage, Fields("Resource", "\Inbox", "ME_MAILBOX_NAME", "demo2", "ME_ACCESS", "READ", "btnAdd", "Grant"))
+        m_Browser.Submit(sSharePage, Fields("Resource", Resource, "ME_MAILBOX_NAME", "demo2", "ME_ACCESS", "READ", "btnAdd", "Grant"))
         Assert.Contains("<td>EXAMPLE.COM/DEMO2</td><td>Read-only access</td>", m_Browser.Page)
 
-        ' The second connects to it and lists its messages from the folder pane.
         oSecond.LogIn("enterprise", "demo2@example.com", "demo2")
         oSecond.Request(sForms & "Connections.aspx")
-        oSecond.Submit(sForms & "Connections.aspx", Fields("ME_MAILBOX_NAME", "demo", "ME_MBXFOLDERTYPE", "INBOX", "ME_MBX_FOLDER", "", "btnAdd", "Connect"))
-        Assert.Contains("<td>SF:example.com/demo/Inbox</td>", oSecond.Page)
+        oSecond.Submit(sForms & "Connections.aspx", Fields("ME_MAILBOX_NAME", "demo", "ME_MBXFOLDERTYPE", FolderType, "ME_MBX_FOLDER", "", "btnAdd", "Connect"))
+        Assert.Contains("<td>SF:example.com/demo" & Resource.Replace("\", "/") & "</td>", oSecond.Page)
+        Return oSecond
+    End Function
+
+    <Fact>
+    Public Sub SharedInboxIsConnectedListedAndRemoved()
+        Dim sForms As String = Site.FormsUrl("enterprise")
+        Site.PutMessage("Inbox", "From: ann@example.com" & vbLf & "To: demo@example.com" & vbLf & "Subject: Team news" & vbLf & _
+            "Date: Tue, 5 Mar 2024 10:00:00 +0000" & vbLf & "X-Read: 0" & vbLf & vbLf & "hello" & vbLf)
+
+        ' The second mailbox connects to the first one's Inbox and lists its messages from the folder pane.
+        m_Browser.LogIn("enterprise")
+        Dim oSecond As Browser = ShareAndConnect("\Inbox", "INBOX")
         Dim sConnections As String = oSecond.Page
         oSecond.Request(sForms & "Folders2.aspx")
         oSecond.Request(sForms & Regex.Match(oSecond.Page, "right\.aspx\?URI=[^""]+").Value)
@@ -145,7 +154,7 @@ Public Class FoldersTests
         Assert.DoesNotContain("SF:example.com/demo/Inbox", oSecond.Page)
         m_Browser.Request(sForms & "ManageShares.aspx")
         m_Browser.Submit(sForms & "ManageShares.aspx", Fields("Shares", "Inbox", "btnEdit", "Edit"))
-        sSharePage = m_Browser.Location
+        Dim sSharePage As String = m_Browser.Location
         m_Browser.Request(sSharePage)
         RemoveFirstRow(m_Browser, sSharePage)
         Assert.DoesNotContain("EXAMPLE.COM/DEMO2", m_Browser.Page)
@@ -154,6 +163,71 @@ Public Class FoldersTests
         Assert.DoesNotContain("<option", m_Browser.Page)
         oSecond.Request(sForms & "MAI/list.aspx?URI=" & Uri.EscapeDataString("SF:example.com/demo/Inbox"))
         Assert.Contains("/AccessDenied.aspx?URI=", oSecond.Location)
+    End Sub
+
+    Private Shared Function Subjects(ByVal Page As String) As String()
+        Return Regex.Matches(Page, "target=""PreviewPane"">([^<]*)</a>").Cast(Of Match).Select(Function(m) m.Groups(1).Value).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub ConnectedInboxSortsPagesAndOpensItsMessages()
+        Dim sForms As String = Site.FormsUrl("enterprise")
+        Dim sList As String = sForms & "MAI/list.aspx?ID=&URI=" & Uri.EscapeDataString("SF:example.com/demo/Inbox")
+        Dim oSecond As Browser
+        For Each sSubject As String In New String() {"Bravo", "Alpha", "Charlie"}
+            Site.PutMessage("Inbox", "From: ann@example.com" & vbLf & "Subject: " & sSubject & vbLf & "Date: Tue, 5 Mar 2024 10:00:00 +0000" & vbLf & "X-Read: 0" & vbLf & vbLf & "Text of " & sSubject & vbLf)
+        Next
+        m_Browser.LogIn("enterprise")
+        Using New Site.ChangedData("records/options.txt", "", "2" & vbTab & "example.com/demo2" & vbTab & "WebMail-MessagesPerPage" & vbTab & "2" & vbLf)
+            oSecond = ShareAndConnect("\Inbox", "INBOX")
+            oSecond.Request(sList)
+        End Using
+
+        ' Sorted by subject both ways and paged, two to a page, within the connected Inbox.
+        Dim sSortSubject As String = Regex.Match(oSecond.Page, "__doPostBack\(&#39;([^&]+)&#39;,&#39;&#39;\)"">Subject<").Groups(1).Value
+        oSecond.Submit(sList, Fields("__EVENTTARGET", sSortSubject, "__EVENTARGUMENT", ""))
+        Assert.Equal(New String() {"Alpha", "Bravo"}, Subjects(oSecond.Page))
+        oSecond.Submit(sList, Fields("__EVENTTARGET", sSortSubject, "__EVENTARGUMENT", ""))
+        Assert.Equal(New String() {"Charlie", "Bravo"}, Subjects(oSecond.Page))
+        oSecond.Submit(sList, Fields("__EVENTTARGET", "ddlPages", "__EVENTARGUMENT", "", "ddlPages", "2"))
+        Assert.Equal(New String() {"Alpha"}, Subjects(oSecond.Page))
+
+        ' Its row opens in the preview and the read window, and stays unread in the first mailbox.
+        Dim sRows As String = oSecond.Page
+        For Each sWindow As String In New String() {"preview", "read"}
+            oSecond.Request(sForms & "MAI/" & Net.WebUtility.HtmlDecode(Regex.Match(sRows, "href=""(" & sWindow & "\.aspx\?[^""]+)""").Groups(1).Value))
+            Assert.Contains("Text of Alpha", oSecond.Page)
+        Next
+        Assert.All(IO.Directory.GetFiles(IO.Path.Combine(Site.MailboxFolder, "Inbox"), "*.MAI"), Sub(f) Assert.Contains("X-Read: 0", IO.File.ReadAllText(f)))
+
+        ' A mailbox that shares nothing is refused.
+        m_Browser.Request(sForms & "MAI/preview.aspx?ID=A.MAI&URI=" & Uri.EscapeDataString("SF:example.com/demo2/Inbox"))
+        Assert.Contains("/AccessDenied.aspx?URI=", m_Browser.Location)
+    End Sub
+
+    <Fact>
+    Public Sub ConnectedCalendarShowsAndOpensItsAppointment()
+        Dim sCal As String = Site.FormsUrl("enterprise") & "CAL/"
+        Dim sDay As String = sCal & "Appointments.aspx?Mode=Day&Date=2031-03-05-00-00"
+        m_Browser.LogIn("enterprise")
+        m_Browser.Request(sDay)
+        m_Browser.Submit(sDay, Fields("__EVENTTARGET", "EventCalendar", "__EVENTARGUMENT", "H:203103050900"))
+        m_Browser.Submit(sCal & "compose.aspx", Fields("txtDescription", "Budget meeting", "txtNotes", "Bring the figures", "ddlFrom", "demo@example.com",
+            "ddlDay", "5", "ddlMonth", "3", "ddlYear", "2031", "ddlStartTime", "09:00", "ddlFinishTime", "10:00", "btnSave", "Save"))
+        Dim sID As String = Regex.Match(m_Browser.Request(sDay), "href=""Read\.aspx\?ID=([^""]+)""").Groups(1).Value
+
+        ' demo2 sees it in the week view of the connected calendar and opens it.
+        Dim oSecond As Browser = ShareAndConnect("\Calendar", "CAL")
+        oSecond.Request(sCal & "Appointments.aspx?Mode=Week&Date=2031-03-05-00-00&URI=" & Uri.EscapeDataString("SF:example.com/demo/Calendar"))
+        oSecond.Request(sCal & Net.WebUtility.HtmlDecode(Regex.Match(oSecond.Page, "href=""(Read\.aspx\?URI=[^""]+)""[^>]*>09:00-10:00 Budget meeting<").Groups(1).Value))
+        Assert.Contains("Bring the figures", oSecond.Page)
+
+        ' A mailbox that shares nothing is refused; demo deletes its appointment.
+        m_Browser.Request(sCal & "Read.aspx?ID=" & sID & "&URI=" & Uri.EscapeDataString("SF:example.com/demo2/Calendar"))
+        Assert.Contains("/AccessDenied.aspx?URI=", m_Browser.Location)
+        m_Browser.Request(sCal & "Read.aspx?ID=" & sID)
+        m_Browser.Submit(sCal & "Read.aspx?ID=" & sID, Fields("btnDelete", "Delete"))
+        Assert.DoesNotContain("Budget meeting", m_Browser.Request(sDay))
     End Sub
 
 End Class
