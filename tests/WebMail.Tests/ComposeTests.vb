@@ -107,6 +107,16 @@ Public Class ComposeTests
     End Sub
 
     <Fact>
+    Public Sub EachReplyAllIsQueuedAsAMessageOfItsOwn()
+        Dim sID As String = Site.PutMessage("Inbox", Original)
+        m_Browser.LogIn("enterprise")
+        Compose("enterprise", "Mode=ReplyAll&Folder=%5CInbox&ID=" & sID, New Dictionary(Of String, String))
+        Compose("enterprise", "Mode=ReplyAll&Folder=%5CInbox&ID=" & sID, New Dictionary(Of String, String))
+
+        Assert.Equal(2, Files(Queue).Length)
+    End Sub
+
+    <Fact>
     Public Sub DraftIsSavedFoundInDraftsReopenedAndSent()
         m_Browser.LogIn("default")
         Compose("default", "Mode=Add", New Dictionary(Of String, String) From {{"txtMsgTo", "ann@example.com"}, {"txtMsgSubject", "Plans"},

@@ -480,6 +480,7 @@ Public Class compose
                     Body = oMsg.Body
                     ReplyTo = oMsg.ReplyTo
                     Recipient = oMsg.Recipient
+                    MessageID = oMsg.GetUniqueMessageID()
                     FrmMsgTo = oMsg.FromRecipientsEmail
                     FrmMsgSubject = "Re: " & Subject
                     FrmMsgCc = CCRecipients
