@@ -92,11 +92,11 @@ Public Class Mailbox
     End Function
 
     ''' <summary>
-    ''' The character set of the user's messages and pages; utf-8 when none is set.
+    ''' The character set of the user's messages and pages; UTF-8 when none is set.
     ''' </summary>
     Public Function GetCharset() As String
         GetCharset = GetSetting(Postoffice, Mailbox, "WebMail-Charset")
-        If Len(GetCharset) = 0 Then GetCharset = "utf-8"
+        If Len(GetCharset) = 0 Then GetCharset = "UTF-8"
     End Function
 
     Public Function SetCharset(ByVal Charset As String) As Boolean

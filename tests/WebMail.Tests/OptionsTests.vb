@@ -82,6 +82,29 @@ Public Class OptionsTests
     End Sub
 
     <Fact>
+    Public Sub ChangingOnlyTheDisplayNameKeepsTheDefaultCharacterSet()
+        Const Forms As String = "enterprise/lang/EN/Forms/"
+        Dim sDrafts As String = IO.Path.Combine(Site.MailboxFolder, "..", "demo2", "Drafts")
+        m_Browser.LogIn("enterprise", "demo2@example.com", "demo2")
+        m_Browser.Request(Forms & "Settings.aspx")
+        Dim oForm As New Dictionary(Of String, String) From {{"txtFriendlyName", "Demo Two"}, {"txtNumberOfMessagesDisplayed", Value("txtNumberOfMessagesDisplayed")}, {"btnSubmit", "Update"}}
+        For Each sList As String In New String() {"dlDefaultAddress", "dlCharSet", "dlTimeZone", "ddlMessageFormat"}
+            ' As a browser does: the selected option, else the first.
+            oForm(sList) = If(Selected(sList) <> "", Selected(sList), Regex.Match(m_Browser.Page, "name=""" & sList & """[^>]*>\s*<option value=""([^""]*)""").Groups(1).Value)
+        Next
+        Post(Forms & "Settings.aspx", oForm)
+        Assert.Contains("Details updated successfully.", m_Browser.Page)
+
+        m_Browser.Request(Forms & "MAI/compose.aspx?Mode=Add")
+        Post(Forms & "MAI/compose.aspx?Mode=Add", New Dictionary(Of String, String) From {{"__EVENTTARGET", "lbtSaveAsDraft"}, {"__EVENTARGUMENT", ""},
+            {"ddlMsgFrom", "demo2@example.com"}, {"ddlPriority", "3"}, {"txtMsgTo", "ann@example.com"}, {"txtMsgBody", "Café"}})
+        Dim sDraft As String = IO.File.ReadAllText(IO.Directory.GetFiles(sDrafts, "*.MAI").Single())
+        Array.ForEach(IO.Directory.GetFiles(sDrafts), Sub(f) IO.File.Delete(f))
+        Assert.Contains("charset=""UTF-8""", sDraft)
+        Assert.Contains("Caf=C3=A9", sDraft)
+    End Sub
+
+    <Fact>
     Public Sub PasswordChangeChecksTheOldOneAndTheConfirmation()
         Const Page As String = "enterprise/lang/EN/Forms/MailOptions.aspx"
         m_Browser.LogIn("enterprise")
