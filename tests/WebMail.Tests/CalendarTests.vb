@@ -66,6 +66,19 @@ Public Class CalendarTests
     End Sub
 
     <Fact>
+    Public Sub DayOfNextYearChosenInTheSmallMonthShowsItsAppointments()
+        Dim sDay As String = "D:" & (Date.Today.Year + 1) & "01020000"
+        AddAppointment(New Dictionary(Of String, String) From {{"txtDescription", "New year lunch"}, {"ddlDay", "2"}, {"ddlMonth", "1"}, {"ddlYear", CStr(Date.Today.Year + 1)}})
+        m_Browser.Request(CAL & "Appointments.aspx?Mode=Day")
+        Do Until m_Browser.Page.Contains(sDay) OrElse m_Browser.Status <> 200
+            m_Browser.Submit(CAL & "Appointments.aspx?Mode=Day", New Dictionary(Of String, String) From {{"__EVENTTARGET", "NavCalendar"}, {"__EVENTARGUMENT", Regex.Match(m_Browser.Page, "(M:\d+)&#39;\)"">&gt;").Groups(1).Value}})
+        Loop
+        m_Browser.Submit(CAL & "Appointments.aspx?Mode=Day", New Dictionary(Of String, String) From {{"__EVENTTARGET", "NavCalendar"}, {"__EVENTARGUMENT", sDay}})
+
+        Assert.Equal(New String() {"09:00-10:00 New year lunch"}, AppointmentLinks(m_Browser.Page))
+    End Sub
+
+    <Fact>
     Public Sub AppointmentIsChangedAndDeleted()
         AddAppointment(New Dictionary(Of String, String) From {{"txtDescription", "Budget meeting"}, {"txtLocation", "Room 1"}, {"txtNotes", "Bring the figures"}})
         Dim sID As String = Regex.Match(View("Day"), "href=""Read\.aspx\?ID=([^""]+)""").Groups(1).Value

@@ -280,6 +280,7 @@ Public Class Appointments
     Sub NavCalendar_Click(ByVal sender As Object, ByVal e As Quickwebsoft.Web.UI.WebControls.DateEventArgs)
 
         Dim CalDate As Date = e.Date
+        EventCalendar.TodaysDate = CalDate
         BindAppointments()
         NavCalendar.DataBind()
         EventCalendar.SelectedDate = e.Date
