@@ -62,6 +62,22 @@ Public Class ContactsTests
     End Sub
 
     <Fact>
+    Public Sub ThePanesContactsLinkTurnsTheToolbarToContacts()
+        Const Forms As String = "default/lang/EN/Forms/"
+        m_Browser.LogIn("default")
+        m_Browser.Request(Forms & "folders.aspx")
+        Assert.Contains("href=""MAI/list.aspx?ID=%5cInbox"" target=""Messages"" onclick=""window.parent.right.frames[0].location='top.aspx?View=MAI'""", m_Browser.Page)
+        Dim sToolbar As String = Regex.Match(m_Browser.Page, "href=""VCF/list.aspx"" target=""Messages"" onclick=""window.parent.right.frames\[0\].location='([^']*)'""").Groups(1).Value
+        Assert.Equal("top.aspx?View=VCF", sToolbar)
+
+        m_Browser.Request(Forms & sToolbar)
+        Dim sCompose As String = Regex.Match(m_Browser.Page, "id=""hlCompose"" onclick=""OpenNewWindow\(&#39;([^&]*)&amp;").Groups(1).Value
+        Assert.Equal("VCF/compose.aspx?Mode=Add", sCompose)
+        m_Browser.Request(Forms & sCompose)
+        Assert.Contains("name=""TXT_FULLNAME""", m_Browser.Page)
+    End Sub
+
+    <Fact>
     Public Sub ASecondContactWithTheSameAddressIsRefused()
         m_Browser.LogIn("default")
         AddContact("ann@example.org", "Ann Smith", "555-1000")
