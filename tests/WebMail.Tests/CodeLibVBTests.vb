@@ -1,4 +1,5 @@
 Imports System.Data
+Imports System.Text.RegularExpressions
 Imports System.Web
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
@@ -51,6 +52,34 @@ Public Class CodeLibVBTests
         Assert.Contains("<a href=""mailto:ann@example.com"">ann@example.com</a>", sCells(6))
         Assert.Matches("<input type=""text"" value=""ann@example.com"" name=""[^""]+"" style=""width:200px;"" />", sCells(7))
         Assert.Contains("alt=""Invalid Image""", sCells(8))
+    End Sub
+
+    ''' <summary>
+    ''' A page of the test's own, put in the site for the length of the test, gives the picture
+    ''' control a JPEG's bytes.
+    ''' </summary>
+    <Fact>
+    Public Sub PictureIsServedFromTempImages()
+        Dim sWeb As String = IO.Path.Combine(Site.RootFolder, "002_NetWebMail", "web")
+        Dim oJpeg As New IO.MemoryStream
+        Using oBitmap As New Drawing.Bitmap(4, 4)
+            oBitmap.Save(oJpeg, Drawing.Imaging.ImageFormat.Jpeg)
+        End Using
+        IO.File.WriteAllBytes(IO.Path.Combine(sWeb, "PictureTest.jpg"), oJpeg.ToArray())
+        IO.File.WriteAllText(IO.Path.Combine(sWeb, "PictureTest.aspx"), "<%@ Page Language=""C#"" %><script runat=""server"">protected override void OnLoad(EventArgs e) { " & _
+            "var p = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(p); p.Picture = System.IO.File.ReadAllBytes(MapPath(""PictureTest.jpg"")); }</script>")
+        Try
+            Dim sSrc As String = Regex.Match(New Browser().Request("PictureTest.aspx"), "<img src=""([^""]+)""").Groups(1).Value
+            Assert.Matches("^TempImages/\w+\.jpg$", sSrc)
+            Using oClient As New Net.WebClient
+                oClient.DownloadData(Site.Url & sSrc)
+                Assert.Equal("image/jpeg", oClient.ResponseHeaders("Content-Type"))
+            End Using
+        Finally
+            IO.File.Delete(IO.Path.Combine(sWeb, "PictureTest.aspx"))
+            IO.File.Delete(IO.Path.Combine(sWeb, "PictureTest.jpg"))
+            If IO.Directory.Exists(IO.Path.Combine(sWeb, "TempImages")) Then IO.Directory.Delete(IO.Path.Combine(sWeb, "TempImages"), True)
+        End Try
     End Sub
 
     Private Shared Function Render(ByVal oControl As Control) As String

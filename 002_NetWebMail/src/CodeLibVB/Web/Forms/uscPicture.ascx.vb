@@ -64,10 +64,10 @@ Namespace CodeLibVB.Web.Forms
                         ' Unreadable data throws and reaches the Catch block.
                         oBitmap = New System.Drawing.Bitmap(oStream)
 
-                        oDirectoryInfo = New DirectoryInfo(Context.Server.MapPath(Nothing) & "\" & TempImageDirectory)
+                        oDirectoryInfo = New DirectoryInfo(Path.Combine(Context.Server.MapPath(Nothing), TempImageDirectory))
                         ' The file name is the current time with \ / - space and : removed. It
                         ' therefore follows the culture's format and changes only once per second.
-                        sTempPath = oDirectoryInfo.FullName & "\" & DateTime.Now.ToString.Replace("\", "").Replace("/", "").Replace("-", "").Replace(" ", "").Replace(":", "") & ".jpg"
+                        sTempPath = Path.Combine(oDirectoryInfo.FullName, DateTime.Now.ToString.Replace("\", "").Replace("/", "").Replace("-", "").Replace(" ", "").Replace(":", "") & ".jpg")
 
                         Dim oFileInfo As FileInfo = New FileInfo(sTempPath)
 
@@ -75,7 +75,7 @@ Namespace CodeLibVB.Web.Forms
                         ' moves past an existing name.
                         While oFileInfo.Exists
 
-                            sTempPath = oDirectoryInfo.FullName & "\" & DateTime.Now.ToString.Replace("\", "").Replace("/", "").Replace("-", "").Replace(" ", "").Replace(":", "") & ".jpg"
+                            sTempPath = Path.Combine(oDirectoryInfo.FullName, DateTime.Now.ToString.Replace("\", "").Replace("/", "").Replace("-", "").Replace(" ", "").Replace(":", "") & ".jpg")
                             oFileInfo = New FileInfo(sTempPath)
 
                         End While
@@ -84,7 +84,7 @@ Namespace CodeLibVB.Web.Forms
                         ' before Save.
                         oDirectoryInfo.Create()
                         oBitmap.Save(sTempPath, System.Drawing.Imaging.ImageFormat.Jpeg)
-                        Me.ImageUrl = sTempPath
+                        Me.ImageUrl = TempImageDirectory & "/" & Path.GetFileName(sTempPath)
 
                         ' Each save also sweeps out older files.
                         Call DeleteOldImages(oDirectoryInfo)
