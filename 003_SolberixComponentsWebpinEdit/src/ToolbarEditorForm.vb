@@ -485,7 +485,7 @@ Public Class ToolbarEditorForm
                     Exit Sub
                 Case Else
 
-                    tvwToolbar.Nodes.Remove(nodInfo)
+                    nodInfo.Remove()
                     ' The node does not record which set it belongs to, so the Id is removed from
                     ' both. The shared counter keeps Ids unique across the two sets.
                     objToolbarsTop.Remove(nodInfo.Tag)

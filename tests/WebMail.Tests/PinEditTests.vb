@@ -81,6 +81,17 @@ Public Class PinEditTests
                              Click(f, "btnCancel")
                          End Sub
         Assert.Equal("T01", Edit(oDialog, "T01"))
+
+        ' Remove Toolbar takes the toolbar's node out of the tree as well.
+        oDialog = New EditorService
+        oDialog.Script = Sub(f)
+                             Dim oTree As WinForms.TreeView = CType(f.Controls("tvwToolbar"), WinForms.TreeView)
+                             oTree.SelectedNode = oTree.Nodes(0).Nodes(1)
+                             oTree.ContextMenu.MenuItems(1).PerformClick()
+                             Assert.Equal(1, oTree.Nodes(0).Nodes.Count)
+                             Click(f, "btnOK")
+                         End Sub
+        Assert.Equal("T01", Edit(oDialog, "T01;T53"))
     End Sub
 
     Private Shared Function Edit(ByVal oDialog As EditorService, ByVal sToolbar As String) As String
