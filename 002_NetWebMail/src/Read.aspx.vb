@@ -184,14 +184,8 @@ Partial Public Class Read
                     oWebmailOptions = Nothing
                     oMessage.CurrentLanguage = Session("lang")
                     oMessage.CurrentBase = "default"
-                    ' A connection's URI (passed on by the list) reads the message from the other
-                    ' mailbox after uscAccess's read check, and leaves it unread there.
-                    uscAccess.CheckAccess()
-                    If Len(Request("URI")) > 0 Then
-                        oMessage.UserName = uscAccess.SelectedMailbox
-                        oMessage.RelativeFolderPath = "\" & uscAccess.oSecurity.GetResourceFromURI(Request("URI"))
-                        oMessage.MarkAsRead = False
-                    End If
+                    ' A connection's URI reads the message from the other mailbox after the read check.
+                    uscAccess.SelectMessage(oMessage)
                     If oMessage.GetMessage(True) Then
                         Session("POSTOFFICE_ROOT_PATH") = oMessage.PostofficeRootPath
                         Importance = oMessage.Importance

@@ -288,14 +288,8 @@ Public Class preview
             If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then
                 oMessage.PostofficeRootPath = Session("POSTOFFICE_ROOT_PATH")
             End If
-            ' A connection's URI (passed on by the list) reads the message from the other mailbox
-            ' after uscAccess's read check, and leaves it unread there.
-            uscAccess.CheckAccess()
-            If Len(Request("URI")) > 0 Then
-                oMessage.UserName = uscAccess.SelectedMailbox
-                oMessage.RelativeFolderPath = "\" & uscAccess.oSecurity.GetResourceFromURI(Request("URI"))
-                oMessage.MarkAsRead = False
-            End If
+            ' A connection's URI reads the message from the other mailbox after the read check.
+            uscAccess.SelectMessage(oMessage)
 
             bDisplayHTMLMessages = oWebmailOptions.GetOptionValue("PreviewHTML", gPostoffice, gUserName) = 1
             oMessage.HTMLFormattingEnabled = bDisplayHTMLMessages

@@ -110,5 +110,18 @@ Public Class uscAccess
         Return 1
     End Function
 
+    ''' <summary>
+    ''' Makes the read check and, with a connection's URI (passed on by the list), points the message at
+    ''' the other mailbox's folder, leaving it unread there.
+    ''' </summary>
+    Public Sub SelectMessage(ByVal oMessage As CylaTia.Messages.MailMessage)
+        CheckAccess()
+        If Len(Request("URI")) > 0 Then
+            oMessage.UserName = SelectedMailbox
+            oMessage.RelativeFolderPath = "\" & oSecurity.GetResourceFromURI(Request("URI"))
+            oMessage.MarkAsRead = False
+        End If
+    End Sub
+
 End Class
 End Namespace
