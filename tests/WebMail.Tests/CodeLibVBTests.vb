@@ -55,30 +55,29 @@ Public Class CodeLibVBTests
     End Sub
 
     ''' <summary>
-    ''' A page of the test's own, put in the site for the length of the test, gives the picture
-    ''' control a JPEG's bytes.
+    ''' A page of the test's own, put in a folder below the site's root for the length of the test,
+    ''' gives the picture control a JPEG's bytes.
     ''' </summary>
     <Fact>
     Public Sub PictureIsServedFromTempImages()
-        Dim sWeb As String = IO.Path.Combine(Site.RootFolder, "002_NetWebMail", "web")
+        Dim sFolder As String = IO.Path.Combine(Site.RootFolder, "002_NetWebMail", "web", "PictureTest")
         Dim oJpeg As New IO.MemoryStream
         Using oBitmap As New Drawing.Bitmap(4, 4)
             oBitmap.Save(oJpeg, Drawing.Imaging.ImageFormat.Jpeg)
         End Using
-        IO.File.WriteAllBytes(IO.Path.Combine(sWeb, "PictureTest.jpg"), oJpeg.ToArray())
-        IO.File.WriteAllText(IO.Path.Combine(sWeb, "PictureTest.aspx"), "<%@ Page Language=""C#"" %><script runat=""server"">protected override void OnLoad(EventArgs e) { " & _
+        IO.Directory.CreateDirectory(sFolder)
+        IO.File.WriteAllBytes(IO.Path.Combine(sFolder, "PictureTest.jpg"), oJpeg.ToArray())
+        IO.File.WriteAllText(IO.Path.Combine(sFolder, "PictureTest.aspx"), "<%@ Page Language=""C#"" %><script runat=""server"">protected override void OnLoad(EventArgs e) { " & _
             "var p = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(p); p.Picture = System.IO.File.ReadAllBytes(MapPath(""PictureTest.jpg"")); }</script>")
         Try
-            Dim sSrc As String = Regex.Match(New Browser().Request("PictureTest.aspx"), "<img src=""([^""]+)""").Groups(1).Value
+            Dim sSrc As String = Regex.Match(New Browser().Request("PictureTest/PictureTest.aspx"), "<img src=""([^""]+)""").Groups(1).Value
             Assert.Matches("^TempImages/\w+\.jpg$", sSrc)
             Using oClient As New Net.WebClient
-                oClient.DownloadData(Site.Url & sSrc)
+                oClient.DownloadData(Site.Url & "PictureTest/" & sSrc)
                 Assert.Equal("image/jpeg", oClient.ResponseHeaders("Content-Type"))
             End Using
         Finally
-            IO.File.Delete(IO.Path.Combine(sWeb, "PictureTest.aspx"))
-            IO.File.Delete(IO.Path.Combine(sWeb, "PictureTest.jpg"))
-            If IO.Directory.Exists(IO.Path.Combine(sWeb, "TempImages")) Then IO.Directory.Delete(IO.Path.Combine(sWeb, "TempImages"), True)
+            IO.Directory.Delete(sFolder, True)
         End Try
     End Sub
 

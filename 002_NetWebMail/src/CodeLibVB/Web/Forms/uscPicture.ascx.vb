@@ -22,7 +22,7 @@ Namespace CodeLibVB.Web.Forms
 
         Private _Picture() As Byte
         ''' <summary>
-        ''' Directory name, joined to the mapped path of the current request.
+        ''' Directory name, mapped relative to the current request's folder.
         ''' </summary>
         Private _TempImageDirectory As String = "TempImages"
 
@@ -64,7 +64,7 @@ Namespace CodeLibVB.Web.Forms
                         ' Unreadable data throws and reaches the Catch block.
                         oBitmap = New System.Drawing.Bitmap(oStream)
 
-                        oDirectoryInfo = New DirectoryInfo(Path.Combine(Context.Server.MapPath(Nothing), TempImageDirectory))
+                        oDirectoryInfo = New DirectoryInfo(Context.Server.MapPath(TempImageDirectory))
                         ' The file name is the current time with \ / - space and : removed. It
                         ' therefore follows the culture's format and changes only once per second.
                         sTempPath = Path.Combine(oDirectoryInfo.FullName, DateTime.Now.ToString.Replace("\", "").Replace("/", "").Replace("-", "").Replace(" ", "").Replace(":", "") & ".jpg")
