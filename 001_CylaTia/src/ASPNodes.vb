@@ -223,6 +223,10 @@ ExitAdd:
 
 ErrRelative:
         ' The node goes back to the caller even though it is not in the collection.
+        If Not objRelative Is Nothing Then
+            objRelative.Children -= 1
+            If objRelative.Child Is objNewMember Then objRelative.Child = Nothing
+        End If
         Add = objNewMember
         Resume ExitAdd
 
@@ -259,7 +263,7 @@ ErrRelative:
 
         Next
         '!--- Clear the private varible containing prevnode
-        objPrevNode.Unload()
+        If Not objPrevNode Is Nothing Then objPrevNode.Unload()
         objPrevNode = Nothing
 
         'destroy collection variable
