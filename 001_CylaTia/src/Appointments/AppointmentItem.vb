@@ -130,6 +130,7 @@ Namespace Appointments
             AppointmentItem.Postoffice = CString(Postoffice)
             AppointmentItem.MessageID = CString(MessageID)
             lRet = AppointmentItemDelete(AppointmentItem)
+            AppointmentItemDelete = lRet
 
         End Function
 
