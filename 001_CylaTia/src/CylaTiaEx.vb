@@ -88,5 +88,6 @@ ErrorHandle:
         LogAction(CStr(11), "LANGUAGE_TOKENS-GET_TOKEN_VALUE_ERROR", "SYSTEM", "NONE", "Token: " & sToken & " Error(" & Err.Number & "): " & Err.Description, 0, 0)
         Err.Number = 0
         On Error Resume Next
+        Return (sToken)
     End Function
 End Class
