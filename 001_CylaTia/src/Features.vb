@@ -112,7 +112,7 @@ Public Class Features
                     sSuffix = GetListItem(sStringTemp, vbTab, 2)
 
                     byteSize = Utf8Encode(sSuffix, utfByteArray)
-                    sSuffix = ByteArrayToString(utfByteArray)
+                    If byteSize > 0 Then sSuffix = ByteArrayToString(utfByteArray)
 
                     If Len(sString) > 0 Then
                         sString = sString & "<OPTION VALUE='" & sPrefix & "'>" & sSuffix & "</OPTION>"
@@ -178,10 +178,10 @@ PROC_ERR:
                     sIsoText = GetListItem(sTextData, vbTab, 2)
 
                     bytelength = Utf8Encode(sIsoText, utfByteArray)
-                    sIsoText = ByteArrayToString(utfByteArray)
+                    If bytelength > 0 Then sIsoText = ByteArrayToString(utfByteArray)
 
                     bytelength = Utf8Encode(sLanguageId, utfByteArray)
-                    sLanguageId = LCase(ByteArrayToString(utfByteArray))
+                    If bytelength > 0 Then sLanguageId = LCase(ByteArrayToString(utfByteArray))
 
                     ' SortedList.Add raises on a duplicate key. Resume Next swallows that, so the
                     ' first line for an id wins.
@@ -391,7 +391,7 @@ PROC_EXIT:
 PROC_ERR:
         LogAction(LogEventEnum.EventType_Error, "ERROR", "SYSTEM", "NONE", "GetSiteSkinName:: (" & Err.Number & ") " & Err.Description, 0, 0)
         On Error Resume Next
-        GetSiteSkinName = False
+        GetSiteSkinName = ""
         Resume PROC_EXIT
     End Function
 
@@ -426,7 +426,7 @@ PROC_ERR:
 
                     sData = strStreamReader.ReadLine
 
-                    ' Unlike the other site lookups, this match needs a tab after the name, so
+                    ' Unlike the skin and base lookups, this match needs a tab after the name, so
                     ' "mail" does not match "mailhost".
                     If InStr(1, sData, SiteName & vbTab, CompareMethod.Binary) = 1 Then
                         Dim sLang As String
@@ -529,8 +529,8 @@ PROC_ERR:
     End Function
 
     ''' <summary>
-    ''' The first SITE-POSTOFFICE.TAB line starting with the site name gives the post office. With
-    ''' no match, no file or an empty name, the result is Nothing.
+    ''' The first SITE-POSTOFFICE.TAB line starting with the site name and a tab gives the post
+    ''' office. With no match, no file or an empty name, the result is Nothing.
     ''' </summary>
     Public Function GetSitePostoffice(ByVal SiteName As String)
         Dim sData As String
@@ -554,7 +554,7 @@ PROC_ERR:
 
                     sData = strStreamReader.ReadLine
 
-                    If InStr(1, sData, SiteName, CompareMethod.Binary) = 1 Then
+                    If InStr(1, sData, SiteName & vbTab, CompareMethod.Binary) = 1 Then
                         GetSitePostoffice = Mid(sData, InStr(1, sData, vbTab) + 1)
                         Exit While
                     End If
