@@ -114,7 +114,7 @@ Public Class FileUpload
 
 #Region "Private Functions and Methods"
     Private Function AppPath() As String
-        Dim sPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().CodeBase)
+        Dim sPath As String = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
         If Right(sPath, 1) <> "\" Then
             sPath = sPath & "\"
         End If
@@ -314,6 +314,8 @@ Public Class FileUpload
         Exit Function
 TryAnother:
         psError = Err.Description
+        On Error Resume Next
+        FileClose(iFileHandle)
         'Fatal Error
     End Function
 
