@@ -159,6 +159,10 @@ Public Class Filter
         Filter.Postoffice = CString(Trim(Postoffice))
         Filter.Mailbox = CString(Trim(Mailbox))
 
+        Filter.Order = Order
+        Filter.Logic = CString(Logic)
+        Filter.ScoreMode = ScoreMode
+        Filter.Score = Score
         Ret = FilterAdd(Filter)
         FilterEntryID = NonCString(Filter.FilterEntryID)
         CriteriaID = NonCString(Filter.CriteriaID)
