@@ -145,8 +145,12 @@ Public Class MailFolder
 
             If ((LCase(RelativeFolderPath) <> "\") And (LCase(RelativeFolderPath) <> "\inbox") And (LCase(RelativeFolderPath) <> "\drafts")) Then
                 Ret = StoreFolderEdit(Folder, TargetFolder)
-                MoveFolder = True
-                Call MakeMailboxFoldersDirty(Postoffice, UserName, Password)
+                If Ret = 1 Then
+                    MoveFolder = True
+                    Call MakeMailboxFoldersDirty(Postoffice, UserName, Password)
+                Else
+                    MoveFolder = False
+                End If
             End If
         Catch
             MoveFolder = False
