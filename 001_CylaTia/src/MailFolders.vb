@@ -359,6 +359,10 @@ Public Class MailFolders
             FolderPath = PostOfficeRoot + Mid(RelativeFolderPath, 2, Len(RelativeFolderPath) - 1)
         End If
 
+        If Right(FolderPath, 1) <> "\" Then
+            FolderPath = FolderPath + "\"
+        End If
+
         ' Add the essential folders
         AddDataRow(dt, PostOfficeRoot, FolderPath, "\", "Contacts")
         GetSubFoldersEx3(oDir, Postoffice, UserName, Password, PostOfficeRoot, "\Contacts", True, dt)
@@ -472,7 +476,7 @@ BailOutRecordSet:
                 RelativeFolderPath = ""
             Else
                 ' request for a sub folder in the public tree
-                PostOfficeRoot = GetPostofficeRootPath(Postoffice) + "\PUBROOT\" + Mid(RelativeFolderPath, 8)
+                PostOfficeRoot = GetPostofficeRootPath(Postoffice) + "\PUBROOT"
                 RelativeFolderPath = Mid(RelativeFolderPath, 8)
             End If
         Else
@@ -481,8 +485,9 @@ BailOutRecordSet:
             ' This rejects a user name that resolves outside MAILROOT, such as one containing
             ' "..\". For public folders InFolderBase starts as True and only the checks below
             ' apply.
-            InFolderBase = IsPathWithin(GetPostofficeRootPath(Postoffice) + "\MAILROOT", FolderBase)
-            PostOfficeRoot = GetPostofficeRootPath(Postoffice) + "\MAILROOT\" + UserName + RelativeFolderPath
+            InFolderBase = IsPathWithin(GetPostofficeRootPath(Postoffice) + "\MAILROOT", FolderBase) AndAlso _
+                Not IsPathWithin(FolderBase, GetPostofficeRootPath(Postoffice) + "\MAILROOT")
+            PostOfficeRoot = GetPostofficeRootPath(Postoffice) + "\MAILROOT\" + UserName
         End If
 
         ' Both the derived root and the root joined again with RelativeFolderPath must stay under
