@@ -91,6 +91,11 @@ Namespace MailboxContact
 
             On Error GoTo HandleError
 
+            ' An empty path means the Contacts folder, as in SaveContact and DeleteContact.
+            If Len(RelativeFolderPath) <= 0 Then
+                RelativeFolderPath = "\Contacts"
+            End If
+
             ' The folder path is checked before use, so ".." in UserName, RelativeFolderPath or
             ' MessageID cannot reach files outside this user's root.
             Dim ContactMessageFile As String = GetPostofficeRootPath() & "\MAILROOT\" & UserName & RelativeFolderPath
@@ -105,6 +110,9 @@ Namespace MailboxContact
                 On Error Resume Next
 
                 MailFileReader = File.OpenText(ContactMessagePath)
+                If MailFileReader Is Nothing Then
+                    GoTo HandleError
+                End If
                 FileLine = MailFileReader.ReadLine()
                 ContactData = FileLine
 
@@ -253,6 +261,7 @@ HandleError:
             ' written.
             If (Err.Number <> 0) Then
 
+                Err.Clear()
                 MailFileWriter = File.CreateText(sourceFilePath)
 
                 ' Every field is written even when empty, so later updates find a line to replace.
@@ -279,6 +288,7 @@ HandleError:
                 'Create a temporary file and write changes to it.
                 MailFileWriter = File.CreateText(destinationFilePath)
                 If MailFileWriter Is Nothing Then
+                    MailFileReader.Close()
                     Return -1
                 End If
 
@@ -322,10 +332,18 @@ HandleError:
                 MailFileReader.Close()
                 MailFileWriter.Close()
 
+                If Err.Number <> 0 Then
+                    Return -1
+                End If
+
                 ' Between Kill and Rename, the card exists only under the "D" name.
                 Kill(sourceFilePath)
                 Rename(destinationFilePath, sourceFilePath)
 
+            End If
+
+            If Err.Number <> 0 Then
+                Return -1
             End If
 
             ' Runs after both the create and update paths so the folder is flagged as changed.
