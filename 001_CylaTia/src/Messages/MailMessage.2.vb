@@ -85,6 +85,7 @@ Partial Public Class MailMessage
             Me.Body = QuotedPrintableEncode(MessageBody)
         End If
 
+        Err.Clear()
         oReader = New StreamReader(FileName, Encoding.Default)
 
         If Err.Number <> 0 Then
@@ -201,10 +202,10 @@ Partial Public Class MailMessage
                             ' only the new To line is written.
                             While (Left(sLine, 1) = vbTab Or Left(sLine, 1) = " ") And Not EndOfHeader(sLine) And Not oReader.Peek = -1
                                 tempString = tempString & Replace(Trim(sLine), vbTab, "")
+                                MessageHeader = MessageHeader & vbCrLf & sLine
 
                                 sLine = oReader.ReadLine
                                 bReadToMBOX = True
-                                MessageHeader = MessageHeader & vbCrLf & sHeader
 
                             End While
                             ' sLine now holds the first line after the folded To header and is
@@ -308,8 +309,11 @@ Partial Public Class MailMessage
                             End If
 
                             If Len(Me.ContentType) = 0 And UCase(Trim(sContentType)) = "TEXT/HTML" Then
-                                oWriter.WriteLine("Content-Type: text;")
+                                oWriter.WriteLine("Content-Type: text/html;")
                             ElseIf UCase(Me.ContentType) = "MULTIPART/ALTERNATIVE" Then
+                                If Len(sBoundary) <= 0 Then
+                                    sBoundary = GetNewMIMEBoundary()
+                                End If
                                 If Len(sBoundary) > 0 Then
                                     oWriter.WriteLine("Content-Type: multipart/mixed; boundary=""" & sBoundary & """")
                                 Else
@@ -380,7 +384,7 @@ Partial Public Class MailMessage
             End If
 
             If Not bHasSubject Then
-                oWriter.WriteLine("Subject: " & StripHeaderLineBreaks(Me.Subject))
+                oWriter.WriteLine("Subject: " & EncodeMIMEHeader(Me.Subject, sCharset))
             End If
 
             If Not bHasDate Then
@@ -469,7 +473,7 @@ Partial Public Class MailMessage
 
                     If InStr(1, sLine, vbCrLf) <> 1 Then
                         sHeader = sHeader & sLine
-                        If InStr(LCase(sLine), "content-transfer-encoding: quoted-printable") > 0 Then
+                        If InStr(LCase(sLine), "content-transfer-encoding: quoted-printable") > 0 And Me.ContentType <> "multipart/alternative" Then
                             ' The stored part header already declares quoted-printable. Clearing
                             ' the flag keeps the encoding header from being written a second time
                             ' when sHeader is copied at 518.
