@@ -73,11 +73,16 @@ Partial Public Class MailMessage
                     MsgBoundary = InStr(1, FileLine, "boundary=", CompareMethod.Text)
                     If MsgBoundary > 0 Then
 
-                        ' Expects a quoted value that ends the line: the start skips the opening
-                        ' quote and the length drops the closing one. For the line boundary="abc"
-                        ' (14 chars) the start is 1 + 9 + 1 = 11 and the length is 14 - 11 = 3,
-                        ' giving abc.
-                        MIMEBoundary = Mid(FileLine, MsgBoundary + Len("boundary=") + 1, Len(FileLine) - (MsgBoundary + Len("boundary=") + 1))
+                        ' A quoted value ends at its closing quote. An unquoted value ends at the
+                        ' next ";" or at the end of the line.
+                        MIMEBoundary = Mid(FileLine, MsgBoundary + Len("boundary="))
+                        If Left(MIMEBoundary, 1) = """" Then
+                            MIMEBoundary = Mid(MIMEBoundary, 2)
+                            If InStr(1, MIMEBoundary, """") > 0 Then MIMEBoundary = Left(MIMEBoundary, InStr(1, MIMEBoundary, """") - 1)
+                        Else
+                            If InStr(1, MIMEBoundary, ";") > 0 Then MIMEBoundary = Left(MIMEBoundary, InStr(1, MIMEBoundary, ";") - 1)
+                            MIMEBoundary = Trim(MIMEBoundary)
+                        End If
                     End If
                 End If
             Loop
@@ -172,10 +177,12 @@ Partial Public Class MailMessage
             FileWriter.Close()
 
             ' Replace the original file with the newly written one
-            Kill(FullPath)
+            If Err.Number = 0 Then
+                Kill(FullPath)
 
-            FileCopy(TempFileName, FullPath)
-            Kill(TempFileName)
+                FileCopy(TempFileName, FullPath)
+                If Err.Number = 0 Then Kill(TempFileName)
+            End If
         End If
 
         Call LogAction(12, "COMPLETED", Postoffice, UserName, "Compose_RemoveAttachment::" & RelativeFolderPath & "\" & MessageID, 0, 0)
@@ -336,8 +343,8 @@ ErrorHandler:
                     LineRead = FileStream.ReadLine
                     Do While (Left(LineRead, 1) = vbTab Or Left(LineRead, 1) = " ") And Not EndOfHeader(LineRead) And Not FileStream.Peek = -1
 
-                        LineRead = FileStream.ReadLine
                         FileWriter.WriteLine(LineRead)
+                        LineRead = FileStream.ReadLine
                     Loop
 
 
@@ -349,7 +356,11 @@ ErrorHandler:
             FCount = FCount + 1
             ' When the header runs past MAX_ITERATIONS lines, this returns 0 with the destination
             ' only partly written and without the COMPLETED log.
-            If FCount > MAX_ITERATIONS Then Exit Function
+            If FCount > MAX_ITERATIONS Then
+                FileStream.Close()
+                FileWriter.Close()
+                Exit Function
+            End If
         Loop
 
         ' did we get a content type?
@@ -593,6 +604,9 @@ ErrorHandler:
 ErrorHandler:
         CopyForwardFile = 1
         Call LogAction(11, "MESSAGE-COPY_FORWARD_FILE_ERROR", Postoffice, UserName, "Source: " & SourceFile & " Destination: " & DestinationFile, 0, 0)
+        On Error Resume Next
+        If Not FileStream Is Nothing Then FileStream.Close()
+        If Not FileWriter Is Nothing Then FileWriter.Close()
     End Function
 
     Sub GetMessageDetails()
@@ -644,11 +658,11 @@ ErrorHandler:
 
 
             FileLine = FileStream.ReadLine
-            LineCount = LineCount + 1
 
             ' // set a limit on the number of lines processed
             LineCount = LineCount + 1
             If LineCount > 200 Then
+                FileStream.Close()
                 Exit Sub
             End If
 
@@ -675,7 +689,7 @@ ErrorHandler:
             If InStr(1, FileLine, "Content-Type: ") = 1 Then
                 ' // Set the attachment flag to true if it's a MIME type of 
                 ' // content instead of text                
-                Attachment = Not (LCase(GetListItem(FileLine, ": ", 2)) = "text/plain;")
+                Attachment = Not (LCase(Trim(Split(GetListItem(FileLine, ": ", 2), ";")(0))) = "text/plain")
             End If
 
             If InStr(1, FileLine, "X-Read: ") = 1 Then
