@@ -90,8 +90,8 @@ Partial Public Class MailMessage
             If z = "?" Then
                 UseLength = UseLength - 1
             End If
-            If z = ">" Then
-                UseLength = UseLength - 1
+            If z = ";" And Mid(retstr, UseLength - 4, 4) = "&gt;" Then
+                UseLength = UseLength - 4
             End If
             If z = "]" Then
                 UseLength = UseLength - 1
@@ -118,6 +118,8 @@ Partial Public Class MailMessage
         Dim z2 As Integer
         Dim Lenz As Integer
         Dim emailDot As Boolean
+        Dim LinkStart As Integer
+        Dim CharPos As Integer
         Lenz = Len(retstr)
         While InStr(ResultPos, retstr, "@", CompareMethod.Text) <> 0
             z1 = InStr(ResultPos, retstr, "@", CompareMethod.Text)
@@ -145,7 +147,20 @@ Partial Public Class MailMessage
             emailDot = False
             If (x < z1 And z2 > z1) Then
                 'found something, check for basic validity
-                If InStr(1, Mid(retstr, z1, z2 - z1), ".") <> 0 Then emailDot = True
+                If InStr(1, Mid(retstr, z1, z2 - z1), ".") <> 0 Then
+                    'only link the address if it is not part of a preceding web link
+                    LinkStart = InStrRev(retstr, "http://", x, CompareMethod.Text)
+                    If LinkStart <> 0 Then
+                        For CharPos = x To LinkStart Step -1
+                            If InStr(1, "<> """ & vbCrLf, Mid(retstr, CharPos, 1), CompareMethod.Text) > 0 Then
+                                emailDot = True
+                                Exit For
+                            End If
+                        Next
+                    Else
+                        emailDot = True
+                    End If
+                End If
             End If
             If emailDot Then
                 If x - ResultPos > 0 Then
@@ -247,8 +262,8 @@ Partial Public Class MailMessage
             If z = "?" Then
                 UseLength = UseLength - 1
             End If
-            If z = ">" Then
-                UseLength = UseLength - 1
+            If z = ";" And Mid(retstr, UseLength - 4, 4) = "&gt;" Then
+                UseLength = UseLength - 4
             End If
             If z = "]" Then
                 UseLength = UseLength - 1
@@ -276,7 +291,6 @@ Partial Public Class MailMessage
         Dim Lenz As Long
         Dim emailDot As Boolean
         Dim LinkStart As Long
-        Dim CharCount As Long
         Dim CharPos As Long
         Lenz = Len(retstr)
         While InStr(ResultPos, retstr, "@") <> 0
@@ -310,14 +324,8 @@ Partial Public Class MailMessage
                     'only link the address if it is not part of a preceding web link
                     LinkStart = InStrRev(retstr, "http://", x, CompareMethod.Text)
                     If LinkStart <> 0 Then
-                        CharCount = 0
                         For CharPos = x To LinkStart Step -1
-                            CharCount = CharCount + 1
-                            If CharCount > 100 Then
-                                emailDot = True
-                                Exit For
-                            End If
-                            If InStr(1, "<> ""'," & vbCrLf & vbTab, Mid(retstr, CharPos, 1), CompareMethod.Text) > 0 Then
+                            If InStr(1, "<> """ & vbCrLf, Mid(retstr, CharPos, 1), CompareMethod.Text) > 0 Then
                                 emailDot = True
                                 Exit For
                             End If
