@@ -126,7 +126,7 @@ Partial Public Class MailMessage
             sContentType = LCase(GetSubString(SectionHeaders, UpcasedLineStr, HeaderLine))
 
 
-            If Len(sContentType) = 0 Then
+            If Len(sContentType) = 0 Or InStr(1, sContentType, vbCrLf) > 0 Then
                 TestStr = SectionHeaders & vbCrLf
                 UpcasedLineStr = "Content-Type: "
                 HeaderLine = vbCrLf
@@ -411,16 +411,16 @@ Partial Public Class MailMessage
                         Loop
                     Case Is = "IMPORTANCE:"
                         Me.Importance = Mid$(HeaderLine, Len(HeaderToken) + 1)
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                     Case Is = "X-READ:"
                         If Trim(Mid$(HeaderLine, Len(HeaderToken) + 1)) = "1" Then
                             Me.FlagStatus = "1"
                         Else
                             Me.FlagStatus = "0"
                         End If
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                     Case Is = "CONTENT-TYPE:"
                         sTmp = Mid$(HeaderLine, Len(HeaderToken) + 1)
                         ' Only the first line of the top-level Content-Type is checked. Either
@@ -429,20 +429,20 @@ Partial Public Class MailMessage
                         If Me.Attachment = False Then
                             Me.Attachment = InStr(1, sTmp, "application/", vbTextCompare) > 0
                         End If
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                     Case Is = "FROM:"
                         Me.FromRecipients = DecodeMIMEHeader(Mid$(HeaderLine, Len(HeaderToken) + 1), "")
                         Me.FromRecipients = SplitAddresses(Me.FromRecipients)
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                     Case Is = "DATE:"
                         Me.MessageDate = Mid$(HeaderLine, Len(HeaderToken) + 1)
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                     Case Is = "RECEIVED:"
-                        ' Only the first Received header, the top-most, is kept. Later ones are
-                        ' skipped.
+                        ' Only the first Received header, the top-most, is kept in Received. Later
+                        ' ones go only into the header text.
                         If Not ReceivedBlockFound Then
                             Me.Received = Mid$(HeaderLine, Len(HeaderToken) + 1)
                             HeaderLine = FilePtr.ReadLine
@@ -455,11 +455,12 @@ Partial Public Class MailMessage
                             ReceivedBlockFound = True
                         Else
                             HeaderLine = FilePtr.ReadLine
+                            Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         End If
 
                     Case Else
-                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                         HeaderLine = FilePtr.ReadLine
+                        Me.MessageHeader = Me.MessageHeader & vbCrLf & HeaderLine
                 End Select
             Loop
             On Error Resume Next
@@ -573,7 +574,7 @@ Problem:
 
         Select Case UCase(RelativeFolderPath)
             Case Is = "\DELETED ITEMS"
-                Kill(MailboxPath & "\*.MAI")
+                If Dir(MailboxPath & "\*.MAI") <> "" Then Kill(MailboxPath & "\*.MAI")
                 FileNames = "*"
             Case Else
                 Dim MailboxTo As String
@@ -613,6 +614,8 @@ Problem:
             If InStr(1, RelativeFolderPath, "inbox", vbTextCompare) <> 0 Then
                 Kill(GetPostofficeRootPath() & "\MAILROOT\" & UserName & "\INBOX\_DIRSIZE.TMP")
             End If
+            ' As in DeleteMessage, a missing _DIRSIZE.TMP does not change the result.
+            Err.Clear()
 
         End If
         DeleteMessages = Err.Number = 0
