@@ -68,7 +68,8 @@ Partial Public Class MailMessage
 
 	''' <summary>
 	''' Copies the message into the outbound queue with a control file, and optionally into Sent
-	''' Items. It returns 1 once the steps have run.
+	''' Items. It returns 1 once the message is queued, and 0 with the message left in place when
+	''' the queue copy or the control file fails.
 	''' </summary>
 	Public Function SendMessage() As Integer
 		
@@ -114,8 +115,8 @@ Partial Public Class MailMessage
             ' changes the paths used below.
             Me.AddHeader("Reply-To", strReplyTo)
         End If
-        ' From here on errors are skipped, so a failed copy does not stop the queue step, the
-        ' delete or the return of 1.
+        ' From here on errors are skipped, so a failed Sent Items copy does not stop the queue
+        ' step.
         On Error Resume Next
 
 
@@ -134,6 +135,7 @@ Partial Public Class MailMessage
 
 
 		'-- now remove the BCC and create the SF file
+		Err.Clear()
 		strTempFile = strPostOfficeRoot & "\MAILROOT\" & Me.UserName & Me.RelativeFolderPath & "\" & Me.MessageID
 		' The message body goes to SF\Inbound\Messages and the control file of the same name to
 		' SF\Inbound. The body is written first.
@@ -141,6 +143,9 @@ Partial Public Class MailMessage
 		NewMessageID = GetQueueDirectory() & "\SF\Inbound\" & Me.MessageID
 
 		CopyAndRemoveBCC(strTempFile, strQueueFile, Me.ClientIP)
+		If Err.Number <> 0 Or Not System.IO.File.Exists(strQueueFile) Then
+			Exit Function
+		End If
 		'-- fire the message event
 		Event_SendMessage("")
 
@@ -172,6 +177,11 @@ Partial Public Class MailMessage
 
 		objStreamWriter.Close()
 		objStreamWriter = Nothing
+
+		If Err.Number <> 0 Then
+			System.IO.File.Delete(NewMessageID)
+			Exit Function
+		End If
 
 		'-- now we have to delete the file
 		varRetVal = DeleteMessage()
@@ -295,13 +305,18 @@ Partial Public Class MailMessage
 			msRead.Close()
 			msWrite.Close()
 
+			If Err.Number <> 0 Then
+				AddHeader = False
+				Exit Function
+			End If
+
 			' The original is deleted before the rename, so between the two steps only the "D"
 			' file holds the message.
 			Kill(msFile)
 			Rename(msDirtyFile, msFile)
 
 
-			AddHeader = True
+			AddHeader = (Err.Number = 0)
 		Else
 			AddHeader = False
 		End If
@@ -395,12 +410,17 @@ Partial Public Class MailMessage
 			msRead.Close()
 			msWrite.Close()
 
+			If Err.Number <> 0 Then
+				RemoveHeader = False
+				Exit Function
+			End If
+
 			Kill(msFile)
 			Rename(msDirtyFile, msFile)
 
 
 			' True stored in an Integer is -1, so success returns -1, not 1.
-			RemoveHeader = True
+			RemoveHeader = (Err.Number = 0)
 		Else
 			RemoveHeader = False
 		End If
@@ -506,6 +526,11 @@ Partial Public Class MailMessage
             End If
         Else
             MoveMessage = False
+            Exit Function
+        End If
+
+        If UCase(msNewFile) = UCase(msFile) Then
+            MoveMessage = 1
             Exit Function
         End If
 
