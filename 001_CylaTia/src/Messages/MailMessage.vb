@@ -100,7 +100,7 @@ Namespace Messages
             On Error Resume Next
             Dim iStart As Integer
             Dim iLen As Integer
-            iStart = InStr(1, MessageHeader, HeaderTag & ": ", CompareMethod.Text)
+            iStart = InStr(1, Chr(13) & Chr(10) & MessageHeader, Chr(13) & Chr(10) & HeaderTag & ": ", CompareMethod.Text)
             If iStart > 0 Then
                 iStart = iStart + Len(HeaderTag & ": ")
                 iLen = InStr(iStart, MessageHeader, Chr(13) & Chr(10), CompareMethod.Text)
