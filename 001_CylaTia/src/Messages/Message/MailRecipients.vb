@@ -28,13 +28,13 @@ Public Class MailRecipients
         For intLoop = 1 To RecipientCount
             Recipient = GetListItem(AddressList, Recipient_Delimiter, intLoop)
 
-            ' An item counts as a duplicate when it already appears followed by a delimiter,
+            ' An item counts as a duplicate when it already appears as an item followed by a delimiter,
             ' equals the whole list, or ends it. Example: with "a;b" kept, "b" gives InStrRev = 2
             ' = 3 - 1, so it is skipped.
             If InStr(1, Recipients, Recipient_Delimiter & Recipient & Recipient_Delimiter, CompareMethod.Text) >= 1 _
-                Or InStr(1, Recipients, Recipient & Recipient_Delimiter, CompareMethod.Text) >= 1 _
+                Or InStr(1, Recipients, Recipient & Recipient_Delimiter, CompareMethod.Text) = 1 _
                 Or LCase(Recipients) = LCase(Recipient) _
-                Or InStrRev(Recipients, Recipient_Delimiter & Recipient, -1, CompareMethod.Text) = Len(Recipients) - Len(Recipient) Then
+                Or (InStrRev(Recipients, Recipient_Delimiter & Recipient, -1, CompareMethod.Text) = Len(Recipients) - Len(Recipient) And Len(Recipients) > Len(Recipient)) Then
 
             Else
                 If Len(Recipients) <= 0 Then
