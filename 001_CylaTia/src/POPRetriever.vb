@@ -91,6 +91,7 @@ Public Class POPRetriever
         FindFirstPOPRetreiver = POPRetreiverFindFirst(lpPOPRetreiver)
 
         LocalMailbox = lpPOPRetreiver.LocalMailbox
+        DownloadedMessagesFile = lpPOPRetreiver.DownloadedMessagesFile
         LocalPostoffice = lpPOPRetreiver.LocalPostoffice
         MailServer = lpPOPRetreiver.MailServer
         Port = lpPOPRetreiver.Port
@@ -128,6 +129,7 @@ Public Class POPRetriever
         FindNextPOPRetreiver = POPRetreiverFindNext(lpPOPRetreiver)
 
         LocalMailbox = lpPOPRetreiver.LocalMailbox
+        DownloadedMessagesFile = lpPOPRetreiver.DownloadedMessagesFile
         LocalPostoffice = lpPOPRetreiver.LocalPostoffice
         MailServer = lpPOPRetreiver.MailServer
         Port = lpPOPRetreiver.Port
@@ -162,10 +164,12 @@ Public Class POPRetriever
         lpPOPRetreiver.DownloadNewOnly = DownloadNewOnly
         lpPOPRetreiver.CheckEvery = CheckEvery
         lpPOPRetreiver.LastUsed = LastUsed
+        lpPOPRetreiver.DownloadedMessagesFile = DownloadedMessagesFile
 
         AddPOPRetreiver = POPRetreiverAdd(lpPOPRetreiver)
 
         LocalMailbox = lpPOPRetreiver.LocalMailbox
+        DownloadedMessagesFile = lpPOPRetreiver.DownloadedMessagesFile
         LocalPostoffice = lpPOPRetreiver.LocalPostoffice
         MailServer = lpPOPRetreiver.MailServer
         Port = lpPOPRetreiver.Port
@@ -203,6 +207,7 @@ Public Class POPRetriever
         GetPOPRetreiver = POPRetreiverGet(lpPOPRetreiver)
 
         LocalMailbox = lpPOPRetreiver.LocalMailbox
+        DownloadedMessagesFile = lpPOPRetreiver.DownloadedMessagesFile
         LocalPostoffice = lpPOPRetreiver.LocalPostoffice
         MailServer = lpPOPRetreiver.MailServer
         Port = lpPOPRetreiver.Port
@@ -299,6 +304,7 @@ Public Class POPRetriever
         NewPOPRetreiver.DownloadNewOnly = NewDownloadNewOnly
         NewPOPRetreiver.CheckEvery = NewCheckEvery
         NewPOPRetreiver.LastUsed = NewLastUsed
+        NewPOPRetreiver.DownloadedMessagesFile = DownloadedMessagesFile
 
         EditPOPRetreiver = POPRetreiverEdit(TargetPOPRetreiver, NewPOPRetreiver)
 
