@@ -10,8 +10,8 @@ Public Class RegistryAccess
 
     Public Function GetRegistryString(ByVal sKeyName As String, ByVal szValueName As String) As String
 
-        If ProcessorArchitecture = 0 Then
-            If IntPtr.Size > 4 Then
+        If ProcessorArchitecture = 0 OrElse ProcessorArchitecture = 2 Then
+            If IntPtr.Size > 4 OrElse ProcessorArchitecture = 2 Then
                 GetRegistryString = modConfig.GetRegistryString(Replace(sKeyName, "SOFTWARE\CylaTia", "SOFTWARE\Wow6432Node\CylaTia"), szValueName)
             Else
                 GetRegistryString = modConfig.GetRegistryString(sKeyName, szValueName)
@@ -23,8 +23,8 @@ Public Class RegistryAccess
     End Function
 
     Public Function GetRegistryLong(ByVal sKeyName As String, ByVal szValueName As String) As Integer
-        If ProcessorArchitecture = 0 Then
-            If IntPtr.Size > 4 Then
+        If ProcessorArchitecture = 0 OrElse ProcessorArchitecture = 2 Then
+            If IntPtr.Size > 4 OrElse ProcessorArchitecture = 2 Then
                 GetRegistryLong = modConfig.GetRegistryLong(Replace(sKeyName, "SOFTWARE\CylaTia", "SOFTWARE\Wow6432Node\CylaTia"), szValueName)
             Else
                 GetRegistryLong = modConfig.GetRegistryLong(sKeyName, szValueName)
@@ -36,8 +36,8 @@ Public Class RegistryAccess
     End Function
 
     Public Function UpdateKey(ByRef KeyRoot As Integer, ByRef KeyName As String, ByRef SubKeyName As String, ByRef SubKeyValue As String, ByVal lType As Integer) As Boolean
-        If ProcessorArchitecture = 0 Then
-            If IntPtr.Size > 4 Then
+        If ProcessorArchitecture = 0 OrElse ProcessorArchitecture = 2 Then
+            If IntPtr.Size > 4 OrElse ProcessorArchitecture = 2 Then
                 UpdateKey = modConfig.UpdateKey(KeyRoot, Replace(KeyName, "CylaTia\CylaTia", "Wow6432Node\CylaTia\CylaTia"), SubKeyName, SubKeyValue, lType)
             Else
                 UpdateKey = modConfig.UpdateKey(KeyRoot, KeyName, SubKeyName, SubKeyValue, lType)
