@@ -30,7 +30,7 @@ Public Class Security
                                   Optional ByVal RequestedAccess As String = "R") As Boolean
         Dim sBuffer As String
 
-        sBuffer = UCase(CurrentPostoffice) + "/" + UCase(CurrentUser)
+        sBuffer = UCase(User)
         UserHasAccess = False
 
         Dim sFileTo As Object
@@ -220,6 +220,7 @@ Public Class Security
 
                 End If
                 xmlConnect.Save(sFileTo)
+                SetAccess = True
 
             Catch ex As Exception
 
@@ -449,7 +450,7 @@ Public Class Security
 
     Public Function GetUserShare(ByVal Postoffice As String, ByVal Mailbox As String, ByVal Resource As String) As Long
         Dim sFileTo As Object
-        sFileTo = GetPostofficeRootPath(CurrentPostoffice) + "\MAILROOT\" + CurrentUser + "\_Shares.xml"
+        sFileTo = modConfig.GetPostofficeRoot(Postoffice) + "\MAILROOT\" + Mailbox + "\_Shares.xml"
 
         Dim xmlShare As Xml.XmlDocument
         xmlShare = New Xml.XmlDocument
@@ -467,8 +468,6 @@ Public Class Security
             Else
                 GetUserShare = -1
             End If
-
-            GetUserShare = -1
 
         Catch ex As Exception
             GetUserShare = 0
@@ -501,8 +500,6 @@ Public Class Security
 
                 RemoveShare = -1
             End If
-
-            RemoveShare = -1
 
         Catch ex As Exception
             RemoveShare = 0
