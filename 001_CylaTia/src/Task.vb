@@ -146,8 +146,6 @@ Public Class Task
         TargetTask.Status = Status
         TargetTask.TaskType = CString(TaskType)
         TargetTask.Description = CString(Description)
-        TargetTask.Postoffice = CString(Postoffice)
-        TargetTask.Description = CString(Mailbox)
         iReturn = TaskRemove(TargetTask)
 
         RemoveTask = iReturn
