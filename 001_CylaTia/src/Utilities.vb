@@ -76,8 +76,8 @@ Public Class Utilities
 
     ' Encodes a javascript string.
     Public Function EscapeJS(ByRef InString As String) As String
-        ' Only single quotes are escaped, for use inside single-quoted script strings.
-        EscapeJS = Replace(InString, "'", "\'")
+        ' Backslashes, single quotes, line breaks and "</" are escaped, for use inside single-quoted script strings.
+        EscapeJS = Replace(Replace(Replace(Replace(Replace(InString, "\", "\\"), "'", "\'"), vbCr, "\r"), vbLf, "\n"), "</", "<\/")
     End Function
 
     ' Returns the no of fields for delimited string.
@@ -89,7 +89,7 @@ Public Class Utilities
         Do
             lPosition = InStr(lPosition + 1, InString, FieldDelimiter)
             lFieldCount = lFieldCount + 1
-        Loop While lPosition > 0 And lFieldCount < 50
+        Loop While lPosition > 0
         GetFieldCount = lFieldCount
     End Function
 
