@@ -48,10 +48,6 @@ Public Class WMAppointment
         Dim rc As Integer
         Dim Item As New CylaTia.Appointments.AppointmentItem
 
-        ' Timezone adjust the data.
-        NewStartDate = ApplyTimeZoneOffsetToDate(NewStartDate, "", CInt(TimezoneOffset) * -1)
-        NewFinishDate = ApplyTimeZoneOffsetToDate(NewFinishDate, "", CInt(TimezoneOffset) * -1)
-
 
         Appointment.MessageID = MessageID
         Appointment.Postoffice = Postoffice
@@ -61,14 +57,14 @@ Public Class WMAppointment
         ' afterwards.
         modCalendar.RemoveAppointment(Appointment)
 
-        ' Unlike AddAppointment, StartDate and FinishDate here keep the offset-adjusted values.
+        ' As in AddAppointment, StartDate and FinishDate keep the unadjusted values.
         StartDate = NewStartDate
         FinishDate = NewFinishDate
 
-
-        Appointment.StartDate = StartDate
-        Appointment.FinishDate = FinishDate
-        modCalendar.AddAppointment(Appointment)
+        ' Timezone adjust the data.
+        Appointment.StartDate = ApplyTimeZoneOffsetToDate(StartDate, "", CInt(TimezoneOffset) * -1)
+        Appointment.FinishDate = ApplyTimeZoneOffsetToDate(FinishDate, "", CInt(TimezoneOffset) * -1)
+        rc = modCalendar.AddAppointment(Appointment)
 
 
         MoveAppointment = rc
