@@ -162,13 +162,14 @@ Public Class WMAppointmentItem
         'Search for the header name.  If not found, append it to the headers
         'If found, obtain the current header
         If InStr(1, Headers, HeaderName & ": ") <> 0 Then
-            CurrentHeaderValue = GetSubString(Headers, HeaderName & ": ", vbCr)
-            Headers = Replace(Headers, HeaderName & ": " & CurrentHeaderValue & vbCr & vbLf, HeaderName & ": " & HeaderValue & vbCr & vbLf)
+            CurrentHeaderValue = GetSubString(Headers & vbCrLf, HeaderName & ": ", vbCr)
+            Headers = Replace(Headers & vbCrLf, HeaderName & ": " & CurrentHeaderValue & vbCr & vbLf, HeaderName & ": " & HeaderValue & vbCr & vbLf)
+            Headers = Left(Headers, Len(Headers) - 2)
         Else
-            ' A value without its own trailing CRLF is put on a new line by a leading CRLF
-            ' instead.
+            ' A trailing CRLF on the value is dropped, and the header is put on a new line by a
+            ' leading CRLF.
             If Right(HeaderValue, 2) = vbCrLf Then
-                Headers = Headers & HeaderName & ": " & HeaderValue & vbCrLf
+                Headers = Headers & vbCrLf & HeaderName & ": " & Left(HeaderValue, Len(HeaderValue) - 2)
             Else
                 Headers = Headers & vbCrLf & HeaderName & ": " & HeaderValue
             End If
