@@ -137,15 +137,14 @@ Public Class WMCalendar
 
         AppointmentItems.MessageID = ""
 
-        ' Only month numbers are compared, and every month uses StartDate.Year. A range crossing a
-        ' year end reads nothing, and the day parts of StartDate and FinishDate are ignored, so
-        ' whole months are read.
-        If StartDate.Month <= FinishDate.Month Then
-            For iMonth = StartDate.Month To FinishDate.Month
+        ' Months are counted as year * 12 + month, so a range may cross a year end. The day parts
+        ' of StartDate and FinishDate are ignored, so whole months are read.
+        If (FinishDate.Year * 12 + FinishDate.Month) >= (StartDate.Year * 12 + StartDate.Month) Then
+            For iMonth = StartDate.Year * 12 + StartDate.Month - 1 To FinishDate.Year * 12 + FinishDate.Month - 1
 
-                For iDay = 1 To DateTime.DaysInMonth(StartDate.Year, iMonth)
+                For iDay = 1 To DateTime.DaysInMonth(iMonth \ 12, iMonth Mod 12 + 1)
 
-                    Dim DayDate As New Date(StartDate.Year, iMonth, iDay)
+                    Dim DayDate As New Date(iMonth \ 12, iMonth Mod 12 + 1, iDay)
 
                     ' Day key is "Y", a two-digit year, "M", a two-digit month, then "D" and a
                     ' two-digit day. Day 5 of month 3 ends in "M03D05".
@@ -172,7 +171,7 @@ Public Class WMCalendar
                     End If
                 Next iDay
 
-                Dim MonthDate As New Date(StartDate.Year, iMonth, 1)
+                Dim MonthDate As New Date(iMonth \ 12, iMonth Mod 12 + 1, 1)
                 ' Items filed under the month key without a day are read after the day keys, so
                 ' month-level appointments are listed too. Unlike GetAppointmentArray, nothing
                 ' here is filtered by time.
@@ -395,9 +394,8 @@ Public Class WMCalendar
                 ' one.
                 TempStartTime = DateAdd(TimeUnit, ((IntervalIndex + 1) * TimeUnitSize), Me.StartDate)
 
-                ' "hh" is the 12-hour clock with no AM/PM marker, so 13:30 and 01:30 both show as
-                ' 01:30.
-                Calendar(IntervalIndex).StartTime = TempTime.ToString("hh:mm")
+                ' "HH" is the 24-hour clock, so 13:30 and 01:30 show differently.
+                Calendar(IntervalIndex).StartTime = TempTime.ToString("HH:mm")
                 ' CStr of a Boolean gives "True" or "False". Only the appointment's first slot
                 ' gets "True".
                 Calendar(IntervalIndex).FirstListItem = AppendValue(Calendar(IntervalIndex).FirstListItem, vbTab, CStr(IntervalIndex = AppointmentStartIndex))
