@@ -21,8 +21,8 @@ Module modBinHex
 
         ' FILL THE INARRAY
         ReDim InArray(Len(InString))
-        ' Code is sized to the input character count. The I <= DataMax checks below keep writes
-        ' inside it.
+        ' Code is sized to the input character count and grows as runs are expanded. The
+        ' I <= UBound(Code) checks below keep writes inside it.
         Dim Code(Len(InString)) As Byte
         ' Each character becomes its position in BINHEX_table minus one, a 6-bit value from 0 to
         ' 63. A character not in the table, line breaks included, gives -1. That overflows Byte
@@ -144,11 +144,12 @@ Module modBinHex
 
         While I < DataFork
 
-            If I <= DataMax Then
+            If I <= UBound(Code) Then
                 If BitCount = 1 Then
                     Code(I) = (InArray(InCounter) * 4 + ((InArray(InCounter + 1)) \ 16))
                     If NoFill Then
                         NoFill = False
+                        ExpandRun(Code, I)
                     Else
                         If Code(I) = &H90 Then NoFill = True
                         I = I + 1
@@ -156,11 +157,12 @@ Module modBinHex
                     BitCount = 2
                 End If
             End If
-            If I <= DataMax Then
+            If I <= UBound(Code) Then
                 If BitCount = 2 Then
                     Code(I) = (((InArray(InCounter + 1) Or &H30S) - &H30S) * 16 + ((InArray(InCounter + 2) \ 4)))
                     If NoFill Then
                         NoFill = False
+                        ExpandRun(Code, I)
                     Else
                         If Code(I) = &H90 Then NoFill = True
                         I = I + 1
@@ -168,11 +170,12 @@ Module modBinHex
                     BitCount = 3
                 End If
             End If
-            If I <= DataMax Then
+            If I <= UBound(Code) Then
                 If BitCount = 3 Then
                     Code(I) = ((InArray(InCounter + 2) Or &H3CS) - &H3CS) * 64 + InArray(InCounter + 3)
                     If NoFill Then
                         NoFill = False
+                        ExpandRun(Code, I)
                     Else
                         If Code(I) = &H90 Then NoFill = True
                         I = I + 1
@@ -199,5 +202,19 @@ ErrHandler:
         Exit Function
 
     End Function
+
+    ' Code(I) holds the count read after the &H90 marker at Code(I - 1). A count of 0
+    ' leaves a literal &H90. Otherwise the byte before the marker appears Count times
+    ' in all, and I moves past the copies.
+    Private Sub ExpandRun(ByRef Code() As Byte, ByRef I As Integer)
+        Dim Count As Integer = Code(I)
+        If Count = 0 Then Exit Sub
+        ReDim Preserve Code(UBound(Code) + Count)
+        Dim K As Integer
+        For K = I - 1 To I + Count - 3
+            Code(K) = Code(I - 2)
+        Next
+        I = I + Count - 2
+    End Sub
 
 End Module
