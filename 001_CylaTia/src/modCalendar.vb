@@ -67,10 +67,10 @@ Friend Module modCalendar
 
         sDate = wmAppointmentItem.GetHeader("X-StartTime")
 
-        If Len(sDate) > 0 Then StartDate = CDate(sDate)
+        If Len(sDate) > 0 Then StartDate = CDate(sDate) Else Exit Function
 
         sDate = wmAppointmentItem.GetHeader("X-FinishTime")
-        If Len(sDate) > 0 Then FinishDate = CDate(sDate)
+        If Len(sDate) > 0 Then FinishDate = CDate(sDate) Else Exit Function
 
         Dim oAppointmentItems As New CylaTia.AppointmentItems
 
@@ -92,7 +92,8 @@ Friend Module modCalendar
 
             ' The message item is removed only when the index removal returns 1. Any other result
             ' leaves the message item in place.
-            If .RemoveAppointment() = 1 Then
+            RemoveAppointment = .RemoveAppointment()
+            If RemoveAppointment = 1 Then
                 wmAppointmentItem.RemoveAppointmentItem()
             End If
 
