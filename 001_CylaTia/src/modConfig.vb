@@ -7,7 +7,7 @@ Option Explicit On
 Module modConfig
 
     Private Declare Function GetComputerName Lib "kernel32" Alias "GetComputerNameA" (ByVal lpBuffer As String, ByRef nSize As Integer) As Integer
-    Private Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Integer) As Integer
+    Private Declare Function RegOpenKeyEx Lib "advapi32.dll" Alias "RegOpenKeyExA" (ByVal hKey As Integer, ByVal lpSubKey As String, ByVal ulOptions As Integer, ByVal samDesired As Integer, ByRef phkResult As Long) As Integer
     Private Declare Function RegQueryValueExNULL Lib "advapi32.dll" Alias "RegQueryValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData As Integer, ByRef lpcbData As Integer) As Integer
     Private Declare Function RegQueryValueExString Lib "advapi32.dll" Alias "RegQueryValueExA" (ByVal hKey As Integer, ByVal lpValueName As String, ByVal lpReserved As Integer, ByRef lpType As Integer, ByVal lpData As String, ByRef lpcbData As Integer) As Integer
     Private Declare Function RegCloseKey Lib "advapi32.dll" (ByVal hKey As Integer) As Integer
@@ -56,9 +56,9 @@ Module modConfig
     Private Structure SYSTEM_INFO
         Dim dwOemID As Integer
         Dim dwPageSize As Integer
-        Dim lpMinimumApplicationAddress As Integer
-        Dim lpMaximumApplicationAddress As Integer
-        Dim dwActiveProcessorMask As Integer
+        Dim lpMinimumApplicationAddress As IntPtr
+        Dim lpMaximumApplicationAddress As IntPtr
+        Dim dwActiveProcessorMask As IntPtr
         Dim dwNumberOrfProcessors As Integer
         Dim dwProcessorType As Integer
         Dim dwAllocationGranularity As Integer
@@ -182,7 +182,7 @@ Module modConfig
                 Case REG_DWORD
                     rc = RegSetValueExLong(hKey, SubKeyName, 0, lType, CInt(SubKeyValue), 4)
                 Case Else
-                    rc = RegSetValueEx(hKey, SubKeyName, 0, lType, SubKeyValue, Len(StrConv(SubKeyValue, VbStrConv.None))) ' Set Key's value
+                    rc = RegSetValueEx(hKey, SubKeyName, 0, lType, SubKeyValue, Len(StrConv(SubKeyValue, VbStrConv.None)) + 1) ' Set Key's value
             End Select
 
             ' The handle is closed on both paths: here on success, and below when either call
@@ -422,7 +422,7 @@ UpgradeTest:
     End Function
 
     Public Function LaunchDocument(ByRef DocumentName As String) As Integer
-        LaunchDocument = ShellExecute(0, "open", DocumentName, CStr(0), CStr(0), SW_SHOWNORMAL)
+        LaunchDocument = ShellExecute(0, "open", DocumentName, vbNullString, vbNullString, SW_SHOWNORMAL)
     End Function
 
     Public Function WebOptionEnabled(ByVal FeatureName As String, ByVal Account As String, ByVal User As String) As Boolean
