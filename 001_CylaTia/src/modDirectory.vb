@@ -136,10 +136,10 @@ Here:
                 ' Reads ANSI characters up to the first null, so lSize does not limit how much is
                 ' read.
                 VB_DirectoryEntry_GetProperty = Marshal.PtrToStringAnsi(ptr)
-                ' Must run after the copy above, because the managed string is built from this
-                ' native buffer.
-                lRet = DirectoryEntry_FreeProperty(lpResult)
             End If
+            ' Must run after the copy above, because the managed string is built from this
+            ' native buffer.
+            lRet = DirectoryEntry_FreeProperty(lpResult)
         End If
     End Function
 
