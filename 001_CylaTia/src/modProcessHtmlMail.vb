@@ -18,14 +18,14 @@ Module modProcessHTMLMail
         End If
 
         If Left(sTag, 4) = "<!--" Then
-            ' Comments are not processed
-            Return sTag
+            ' Comments are dropped
+            Return ""
         End If
 
         ' Find the tag name (i.e. everything before a space)
         For nPos = 1 To Len(sTag)
             sChar = Mid(sTag, nPos, 1)
-            If sChar = " " Or sChar = ">" Or sChar = vbTab Or sChar = vbCr Or sChar = vbCrLf Or sChar = "/" Then
+            If sChar = " " Or sChar = ">" Or sChar = vbTab Or sChar = vbCr Or sChar = vbLf Or sChar = vbCrLf Or sChar = "/" Then
                 bFound = True
                 Exit For
             End If
@@ -163,6 +163,7 @@ ParseTag_Error:
                 If Mid(sOut, nPos, 4) = "<!--" Then
                     ' This is a comment, look for the enclosing tag
                     nPosEnd = InStr(nPos, sOut, "-->")
+                    If nPosEnd > 0 Then nPosEnd = nPosEnd + 2
                 Else
                     nPosEnd = InStr(nPos, sOut, ">")
                 End If
@@ -176,6 +177,11 @@ ParseTag_Error:
                     ' Remove the old tag and insert the new tag.
                     sOut = Left(sOut, nPos - 1) & sNewTag & Right(sOut, Len(sOut) - nPosEnd)
                     nPos = nPos + Len(sNewTag)
+                    If Left(sNewTag, 6) = "<STYLE" Then
+                        nPosEnd = InStr(nPos, sOut, "</style", CompareMethod.Text)
+                        If nPosEnd = 0 Then nPosEnd = Len(sOut) + 1
+                        If IsScriptValue("style=", Mid(sOut, nPos, nPosEnd - nPos)) Then sOut = Left(sOut, nPos - 1) & Mid(sOut, nPosEnd) Else nPos = nPosEnd
+                    End If
                 Else
                     ' Missing the end of the tag.
                     bEnd = True
@@ -699,7 +705,7 @@ FilterTagMETA_Error:
 
         nPos = InStr(nPos, sBuf, "<style", vbTextCompare)
         If nPos > 0 Then
-            nEnd = InStr(nPos + 7, sBuf, "</style>")
+            nEnd = InStr(nPos + 7, sBuf, "</style>", vbTextCompare)
             If nEnd > nPos Then
                 sBuf = Replace(sBuf, Mid(sBuf, nPos, nEnd - nPos + 8), "", Compare:=vbTextCompare)
             End If
@@ -710,7 +716,7 @@ FilterTagMETA_Error:
 
         nPos = InStr(nPos, sBuf, "<script", vbTextCompare)
         If nPos > 0 Then
-            nEnd = InStr(nPos + 7, sBuf, "</script>")
+            nEnd = InStr(nPos + 7, sBuf, "</script>", vbTextCompare)
             If nEnd > nPos Then
                 sBuf = Replace(sBuf, Mid(sBuf, nPos, nEnd - nPos + 9), "", Compare:=vbTextCompare)
             End If
