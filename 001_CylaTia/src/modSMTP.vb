@@ -43,7 +43,7 @@ Module modSMTP
         CloseSymbol = InStr(1, RequestData, ">")
         AddressResult = -1
 
-        If OpenSymbol > 0 And CloseSymbol > 0 Then
+        If OpenSymbol > 0 And CloseSymbol > OpenSymbol Then
             'Get data surrounded by brackets
             SMTPAddress = Mid(RequestData, OpenSymbol + 1, CloseSymbol - OpenSymbol - 1)
             AddressResult = ValidSMTPAddress(SMTPAddress)
@@ -67,6 +67,7 @@ Module modSMTP
         ElseIf OpenSymbol = 0 And CloseSymbol = 0 Then
             'Check for string without angle brackets if test not
             'specifically for valid syntax
+            SMTPAddress = RequestData
             AddressResult = ValidSMTPAddress(SMTPAddress)
         Else
             'Display SMTP format error message
