@@ -397,7 +397,7 @@ FileOpenError:
             Dim FullPath As String = System.IO.Path.GetFullPath(MailRoot & UserName & RelativePath)
             ' Case is ignored to match Windows file names. A UserName or folder path whose ".."
             ' climbs out of the mailbox ends here with an empty string.
-            If Not MailboxRoot.StartsWith(MailRoot, StringComparison.OrdinalIgnoreCase) OrElse Not FullPath.StartsWith(MailboxRoot, StringComparison.OrdinalIgnoreCase) Then
+            If Not MailboxRoot.StartsWith(MailRoot, StringComparison.OrdinalIgnoreCase) OrElse MailboxRoot.Length <= MailRoot.Length OrElse Not FullPath.StartsWith(MailboxRoot, StringComparison.OrdinalIgnoreCase) Then
                 Return ""
             End If
             Return FullPath
@@ -428,12 +428,12 @@ FileOpenError:
         On Error Resume Next
         TimeStamp = System.IO.File.GetLastWriteTimeUtc(FileName)
 
-        If Err.Number = 0 Then
+        If Err.Number = 0 AndAlso System.IO.File.Exists(FileName) Then
             MailboxFoldersAreDirty = DateDiff(DateInterval.Second, #1/1/1970#, CType(TimeStamp, Date))
             Exit Function
         Else
             On Error Resume Next
-            ' When the read raises, the marker is written and read again so that a stamp can still
+            ' When the read raises or the marker is missing, it is written and read again so that a stamp can still
             ' be returned.
             MakeMailboxFoldersDirty(Postoffice, UserName, Password)
             TimeStamp = System.IO.File.GetLastWriteTimeUtc(FileName)
