@@ -261,8 +261,8 @@ Module modTime
 	
 	''' <summary>
 	''' Turns a header date such as "Sun, 26 Aug 2001 13:10:29 -0500" into UTC text
-	''' "2001-08-26T18:10:29". Fields are split on single spaces, so the day-name field must be
-	''' present.
+	''' "2001-08-26T18:10:29". Fields are split on single spaces, and the leading day-name field
+	''' may be omitted.
 	''' </summary>
 	Public Function ConvertMimeDateToUTDate(ByVal sDate As String) As String
 		On Error Resume Next
@@ -274,6 +274,7 @@ Module modTime
 		Dim sTime As String
 		Dim sTZOffset As String
 		Dim bConv As Date
+		Dim iFirst As Integer
 		
 		On Error Resume Next
 		' Only the text after the first semicolon is kept, as in a Received header.
@@ -287,11 +288,16 @@ Module modTime
 		'Sun, 26 Aug 2001 13:10:29 -0500
 		'0   1     2    3     4         5
 		sSplit = Split(sDate, " ")
-		sDay = sSplit(1)
-		sMonth = sSplit(2)
-		sYear = sSplit(3)
-		sTime = sSplit(4)
-		sTZOffset = sSplit(5)
+		If IsNumeric(sSplit(0)) Then
+			iFirst = 0
+		Else
+			iFirst = 1
+		End If
+		sDay = sSplit(iFirst)
+		sMonth = sSplit(iFirst + 1)
+		sYear = sSplit(iFirst + 2)
+		sTime = sSplit(iFirst + 3)
+		sTZOffset = sSplit(iFirst + 4)
 		' Without an offset the time is kept as written.
 		If Len(sTZOffset) > 0 Then
 			bConv = ApplyTimeZoneOffsetToDate(GetDateFromDateElements(sYear, sMonth, sDay, sTime), sTZOffset, 0)
