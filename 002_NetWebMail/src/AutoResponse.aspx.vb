@@ -108,8 +108,8 @@ Public Class AutoResponse
         End If
 
 
-        ' Every postback saves. There is no separate button handler.
-        If Me.Page.IsPostBack Then
+        ' Every postback saves when the administrator allows it. There is no separate button handler.
+        If Me.Page.IsPostBack AndAlso oOptions.CanConfigureAutoResponder(Session("POSTOFFICE"), Session("AUTH_USERNAME")) Then
 
             'Get the reply to address.
             strReplyTo = oOptions.GetReplyAddress(gPostOffice, gUserName)
