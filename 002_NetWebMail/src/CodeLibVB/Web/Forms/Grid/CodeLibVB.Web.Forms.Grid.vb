@@ -232,7 +232,7 @@ Namespace CodeLibVB.Web.Forms.Grid
 
 			If Format <> "" Then
 				Try
-					MyLabel.Text = CType(DataBinder.Eval(container.DataItem, MappingName).format(Format), String)
+					MyLabel.Text = CType(DataBinder.Eval(container.DataItem, MappingName), DateTime).ToString(Format)
 				Catch
 				End Try
 			Else
@@ -312,7 +312,7 @@ Namespace CodeLibVB.Web.Forms.Grid
 			End If
 
 			MyLabel.Style.Add("cursor", "hand")
-			MyLabel.ToolTip = Server.HtmlEncode(CType(DataBinder.Eval(container.DataItem, MappingName), String))
+			MyLabel.ToolTip = Server.HtmlEncode(Convert.ToString(DataBinder.Eval(container.DataItem, MappingName)))
 			Dim link As String = "window.open('preview.aspx?ID=" & Server.UrlEncode(Convert.ToString(DataBinder.Eval(container.DataItem, "MessageID"))) & "&Folder=" & Server.UrlEncode(RelativeFolderPath) & "','PreviewPane');return false;"
             MyLabel.Attributes.Add("onclick", link)
 
@@ -368,7 +368,7 @@ Namespace CodeLibVB.Web.Forms.Grid
 
 			Dim Value As String = CType(DataBinder.Eval(container.DataItem, MappingName), String)
 			MyLabel.Text = HttpUtility.HtmlEncode(Value)
-			MyLabel.NavigateUrl = NavigateURL & Value
+			MyLabel.NavigateUrl = NavigateURL & Replace(Uri.EscapeDataString(Value), "%40", "@")
 
 		End Sub
 
