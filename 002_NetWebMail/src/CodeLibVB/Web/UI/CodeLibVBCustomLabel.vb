@@ -16,10 +16,11 @@ Public Class CodeLibVBCustomLabel
             Else
                 writer.WriteAttribute(s, Attributes(s), True)
             End If
-            RenderChildren(writer)
         End While
 
-        writer.Write(">" + Text + "</span>")
+        writer.Write(">")
+        RenderChildren(writer)
+        writer.Write(Text + "</span>")
 
     End Sub
 End Class
