@@ -85,7 +85,8 @@ Public Class Connections
             Me.RebindData()
             Me.RefreshFolderList()
         Else
-            Response.Redirect("AccessDenied.aspx?URI=" & uri)
+            ' The URI's ":" and "/" are kept as they are; other reserved characters are encoded.
+            Response.Redirect("AccessDenied.aspx?URI=" & Replace(Replace(Server.UrlEncode(uri), "%3a", ":"), "%2f", "/"))
         End If
     End Sub
 
