@@ -25,7 +25,7 @@ Public Class GetAttachment
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         'Put user code to initialize the page here
-        On Error Resume Next
+        On Error GoTo 0
         Dim gPostoffice, gUserName, gPassword, gMessageID, sDownloadFolder, sFileNameData As String
         Dim sFilename, sRelativeFolderPath, sLoadImages As String
         Dim sSelectedFolder As String
