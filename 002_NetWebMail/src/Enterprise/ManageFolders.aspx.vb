@@ -83,7 +83,7 @@ Public Class ManageFolders
         Dim tmpFullName As String
         Dim dr As DataRow
         Dim dsFolderNames As DataSet
-        Dim iFolderNum As Byte
+        Dim iFolderNum As Integer
         Dim tFolderName, tFolderPath As String
         Dim gUsername As String
         Dim gPostOffice As String
@@ -125,7 +125,7 @@ Public Class ManageFolders
                                 If tmpFullName <> "\DRAFTS" Then
                                     If tmpFullName <> "\CALENDAR" Then
                                         iNoOfSlashes = oUitilities.GetFieldCount(dr("FolderParentRelativePath"), "\") - 2
-                                        iFolderNum = CType(iFolderNum + 1, Byte)
+                                        iFolderNum = iFolderNum + 1
                                         tFolderName = dr("FolderName").ToString
                                         tFolderPath = dr("FolderParentRelativePath").ToString & tFolderName
                                         lbFolders.Items.Add(New ListItem(oUitilities.GetIndentSpaces(iNoOfSlashes) & tFolderName, tFolderPath))
