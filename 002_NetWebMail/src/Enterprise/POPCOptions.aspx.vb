@@ -319,15 +319,9 @@ Partial Public Class POPCOptions : Inherits System.Web.UI.Page
                         ViewState("Port") = .Port
                         ViewState("Username") = .UserName
                         'Checkboxes
-                        If .APOP = 1 Then
-                            chkAPOPAuth.Checked = True
-                        End If
-                        If .LeaveOnServer = 1 Then
-                            chkDownldNew.Checked = True
-                        End If
-                        If .Status = 1 Then
-                            chkEnabled.Checked = True
-                        End If
+                        chkAPOPAuth.Checked = (.APOP = 1)
+                        chkDownldNew.Checked = (.LeaveOnServer = 1)
+                        chkEnabled.Checked = (.Status = 1)
                     End With
 
                 End If
@@ -458,6 +452,7 @@ Partial Public Class POPCOptions : Inherits System.Web.UI.Page
             RemoveDataRow(oNewPOP)
         Else
             liValidateStatus.Text = "<CENTER><B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotremovethePOPRetrieveraccount.Oneofthefieldsisincorrect.]") & "</B>"
+            liValidateStatus.Visible = True
         End If
         oPOP = Nothing
         oNewPOP = Nothing
