@@ -116,7 +116,7 @@ Public Class readContact
                     Response.End()
                 End If
                 hlEmail.Attributes.Add("HREF", "#")
-                hlEmail.Attributes.Add("onclick", "OpenNewWindow('" & oPaths.GetVirtualDirectoryName(Request, "enterprise", Application("MEWebPath")) & "/enterprise/lang/" & Session("lang") & "/Forms/MAI/compose.aspx?MsgTo=" & Replace(EMail, "'", "&#39;") & "',720,700)")
+                hlEmail.Attributes.Add("onclick", "OpenNewWindow('" & oPaths.GetVirtualDirectoryName(Request, "enterprise", Application("MEWebPath")) & "/enterprise/lang/" & Session("lang") & "/Forms/MAI/compose.aspx?MsgTo=" & Replace(Server.UrlEncode(EMail), "'", "%27") & "',720,700)")
                 hlEmail.Text = Server.HtmlEncode(EMail)
             End If
         End If
