@@ -499,7 +499,7 @@ Public Class compose
                     litWindowTitle.Text = oLanguageTokens.GetTokenValue("[ME_TXT-Reply]") + " - " & Subject
                 Else
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]") + "<BR>")
-                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("here") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
+                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("[ME_TXT-Here]") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
                     Response.End()
                 End If
 
@@ -567,7 +567,7 @@ Public Class compose
                     litWindowTitle.Text = oLanguageTokens.GetTokenValue("[ME_TXT-Forwardthismessage]") + " - " & Subject
                 Else
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]") + "<BR>")
-                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("here") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
+                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("[ME_TXT-Here]") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
                     Response.End()
                 End If
                 oMsg = Nothing
@@ -628,7 +628,7 @@ Public Class compose
                     End If
                 Else
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]") + "<BR>")
-                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("here") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
+                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("[ME_TXT-Here]") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
                     Response.End()
                 End If
                 oMsg = Nothing
@@ -723,6 +723,7 @@ Public Class compose
                     litWindowTitle.Text = "Compose-" & FrmMsgSubject
                     gDefaultAddress = GetDefaultSender()
                     Dim sPriority As String = oMsg.GetHeaderField("X-Priority")
+                    FrmPriority = sPriority
                     If sPriority = "High" Then
                         ddlPriority.SelectedValue = "1"
                     ElseIf sPriority = "Normal" Then
@@ -743,7 +744,7 @@ Public Class compose
                     End If
                 Else
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]") + "<BR>")
-                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("here") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
+                    Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Pleaseclick]") + " <a href='read.aspx?Mode=Close'>" + oLanguageTokens.GetTokenValue("[ME_TXT-Here]") + "</a> " + oLanguageTokens.GetTokenValue("[ME_TXT-toclosethiswindow]"))
                     Response.End()
                 End If
                 oMsg = Nothing
@@ -844,7 +845,7 @@ Public Class compose
         oAddressMap.Scope = ""
         If oAddressMap.FindFirstAddressMap = 1 Then
             Do
-                If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") And Not InStr(1, oAddressMap.SourceAddress, "*")) Then
+                If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") > 0 And InStr(1, oAddressMap.SourceAddress, "*") = 0) Then
                     SourceAddress = Mid(oAddressMap.SourceAddress, 7, Len(oAddressMap.SourceAddress) - 7)
                     ddlMsgFrom.Items.Add(SourceAddress)
                     If Len(From) > 0 And From = SourceAddress Then
