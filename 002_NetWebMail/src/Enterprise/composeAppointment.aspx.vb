@@ -146,7 +146,7 @@ Public Class composeAppointment
 
         If oAddressMap.FindFirstAddressMap = 1 Then
             Do
-                If InStr(1, oAddressMap.SourceAddress, "[SMTP:") And Not InStr(1, oAddressMap.SourceAddress, "*") Then
+                If InStr(1, oAddressMap.SourceAddress, "[SMTP:") > 0 And InStr(1, oAddressMap.SourceAddress, "*") = 0 Then
                     ' This strips the six-character "[SMTP:" prefix and the closing bracket. For
                     ' example, a 20-character entry yields the 13 characters between them.
                     ddlFrom.Items.Add(Mid(oAddressMap.SourceAddress, 7, Len(oAddressMap.SourceAddress) - 7))
