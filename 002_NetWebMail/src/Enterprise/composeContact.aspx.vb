@@ -180,7 +180,7 @@ Public Class composeContact
                         If .GetContact() Then
                             'If there is already a contact by this name in this folder
                             Session("POSTOFFICE_ROOT_PATH") = .PostofficeRootPath
-                            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-AcontactalreadyexistsforthespecifiedemailaddressYoucanupdateitbelow.]") & "<B><BR><BR>"
+                            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-AcontactalreadyexistsforthespecifiedemailaddressYoucanupdateitbelow.]") & "</B><BR><BR>"
                             Email = .EMail
                             LastName = .LastName
                             FirstName = .FirstName
@@ -212,7 +212,7 @@ Public Class composeContact
         End If
 
         FormMode = "Compose"
-        RelativeFolderPath = "\Contacts"
+        If Len(RelativeFolderPath) <= 0 Then RelativeFolderPath = "\Contacts"
     End Sub
 
     Private Sub LoadContactDetails()
@@ -282,11 +282,11 @@ Public Class composeContact
         If InStr(1, txtEmail.Text, "@") > 1 Then
             If mContact.SaveContact <> 1 Then
                 'If we can't save the contact then show the error message
-                WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotsavethecontactAnerroroccured...]") & "<B><BR><BR>"
+                WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotsavethecontactAnerroroccured...]") & "</B><BR><BR>"
             End If
             Session("POSTOFFICE_ROOT_PATH") = mContact.PostofficeRootPath
         Else
-            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "<B><BR><BR>"
+            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "</B><BR><BR>"
         End If
         mContact = Nothing
     End Sub
