@@ -113,8 +113,11 @@ Public Class import
             On Error Resume Next
             Kill(strFileName)
         End If
+        On Error GoTo SaveFailed
         txtFile.PostedFile.SaveAs(strFileName)
         Return True
+SaveFailed:
+        Return False
 
     End Function
 
