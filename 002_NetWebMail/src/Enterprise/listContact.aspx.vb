@@ -264,10 +264,12 @@ Public Class listContact
 
             Dim sPageNumber As String = Request("Page")
             If Len(sPageNumber) > 0 And IsNumeric(sPageNumber) Then
-                If ContactsGrid.PageCount - 1 >= CInt(sPageNumber) Then
+                If CInt(sPageNumber) < 0 Then
+                    ContactsGrid.CurrentPageIndex() = 0
+                ElseIf ContactsGrid.PageCount - 1 >= CInt(sPageNumber) Then
                     ContactsGrid.CurrentPageIndex() = CInt(sPageNumber)
                 Else
-                    ContactsGrid.CurrentPageIndex() = CInt(sPageNumber) - 1
+                    ContactsGrid.CurrentPageIndex() = System.Math.Max(ContactsGrid.PageCount - 1, 0)
                 End If
 
                 ContactsGrid.PageSize = gContactsPerPage
@@ -308,13 +310,13 @@ Public Class listContact
             Return "OpenNewWindow('compose.aspx?ID=" & sContactID & _
                                          "&Mode=View&Folder=" & Server.UrlEncode("$DIRECTORY") & _
                                          "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                         "&URI=" & Request("URI") & _
+                                         "&URI=" & Server.UrlEncode(Request("URI")) & _
                                          "&SortMode=" & ViewState("SortMode") & "',640,450);return false;"
         Else
             Return "OpenNewWindow('compose.aspx?ID=" & sContactID & _
                                          "&Mode=Edit&Folder=" & Server.UrlEncode(RelativeFolderPath) & _
                                          "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                         "&URI=" & Request("URI") & _
+                                         "&URI=" & Server.UrlEncode(Request("URI")) & _
                                          "&SortMode=" & ViewState("SortMode") & "',640,450);return false;"
         End If
     End Function
@@ -326,13 +328,13 @@ Public Class listContact
             Return "OpenNewWindow('compose.aspx?ID=" & sContactID & _
                                          "&Mode=View&Folder=" & Server.UrlEncode("$DIRECTORY") & _
                                          "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                         "&URI=" & Request("URI") & _
+                                         "&URI=" & Server.UrlEncode(Request("URI")) & _
                                          "&SortMode=" & ViewState("SortMode") & "',640,450);return false;"
         Else
             Return "OpenNewWindow('compose.aspx?ID=" & sContactID & _
                                          "&Mode=View&Folder=" & Server.UrlEncode(RelativeFolderPath) & _
                                          "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                         "&URI=" & Request("URI") & _
+                                         "&URI=" & Server.UrlEncode(Request("URI")) & _
                                          "&SortMode=" & ViewState("SortMode") & "',640,450);return false;"
         End If
     End Function
@@ -636,12 +638,12 @@ Public Class listContact
         If bAllowNewWindows Then
             lbtAddContact.Attributes.Add("onclick", "OpenNewWindow('compose.aspx?Mode=Add&TS=" & Now.ToFileTimeUtc() & _
                                                     "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                                    "&URI=" & Request("URI") & _
+                                                    "&URI=" & Server.UrlEncode(Request("URI")) & _
                                                     "&SortMode=" & ViewState("SortMode") & "',570,450)")
         Else
             lbtAddContact.Attributes.Add("HREF", "compose.aspx?Mode=Add&TS=" & Now.ToFileTimeUtc() & _
                                                     "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                                    "&URI=" & Request("URI") & _
+                                                    "&URI=" & Server.UrlEncode(Request("URI")) & _
                                                     "&SortMode=" & ViewState("SortMode"))
         End If
         lbtImportContacts.Attributes.Add("HREF", "import.aspx?Page=" & ContactsGrid.CurrentPageIndex)
@@ -649,9 +651,9 @@ Public Class listContact
 
         imgAddContact.Attributes.Add("onclick", "OpenNewWindow('compose.aspx?Mode=Add&TS=" & Now.ToFileTimeUtc() & _
                                                 "&Page=" & ContactsGrid.CurrentPageIndex & _
-                                                "&URI=" & Request("URI") & _
+                                                "&URI=" & Server.UrlEncode(Request("URI")) & _
                                                 "&SortMode=" & ViewState("SortMode") & "',570,450)")
-        imgImportContacts.Attributes.Add("onclick", "window.open('import.aspx?Page=" & ContactsGrid.CurrentPageIndex & "&URI=" & Request("URI") & "', 'Messages', '', true)")
+        imgImportContacts.Attributes.Add("onclick", "window.open('import.aspx?Page=" & ContactsGrid.CurrentPageIndex & "&URI=" & Server.UrlEncode(Request("URI")) & "', 'Messages', '', true)")
 
         imgDeleteSelected.Attributes.Add("onclick", "javascript:__doPostBack('lbtDeleteSelected','')")
 
