@@ -163,14 +163,14 @@ Namespace Enterprise
                             dtFinish = Now()
                         End If
 
-                        ' Builds "HH:mm" strings to match the LoadHours items. For example, 9:30
-                        ' gives "09:30". Only times on a half-hour boundary have a matching item.
+                        ' Builds "HH:mm" strings to match the LoadHours items. Minutes are rounded
+                        ' down to the half hour, so 9:30 and 9:40 both give "09:30".
                         strHours = Format(dtStart.Hour, "00")
-                        strMinutes = Format(dtStart.Minute, "00")
+                        strMinutes = Format((dtStart.Minute \ 30) * 30, "00")
                         Dim strStartTime As String = strHours & ":" & strMinutes
 
                         strHours = Format(dtFinish.Hour, "00")
-                        strMinutes = Format(dtFinish.Minute, "00")
+                        strMinutes = Format((dtFinish.Minute \ 30) * 30, "00")
                         Dim strFinishTime As String = strHours & ":" & strMinutes
 
                         ' The finish time shares the start date. Only its time of day is shown.
@@ -487,7 +487,9 @@ Namespace Enterprise
             Dim dtAppointmentDate As DateTime
             Dim strScript As String
 
-            dtAppointmentDate = New DateTime(CType(ddlYear.SelectedValue, Integer), CType(ddlMonth.SelectedValue, Integer), CType(ddlDay.SelectedValue, Integer))
+            If ddlYear.Items.Count > 0 Then
+                dtAppointmentDate = New DateTime(CType(ddlYear.SelectedValue, Integer), CType(ddlMonth.SelectedValue, Integer), CType(ddlDay.SelectedValue, Integer))
+            End If
 
             If bAllowNewWindows = True Then
                 strScript = "<script language='JavaScript'>"
@@ -506,7 +508,9 @@ Namespace Enterprise
         ''' </summary>
         Private Sub btnClose_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnClose.Click
             Dim dtAppointmentDate As DateTime
-            dtAppointmentDate = New DateTime(CType(ddlYear.SelectedValue, Integer), CType(ddlMonth.SelectedValue, Integer), CType(ddlDay.SelectedValue, Integer))
+            If ddlYear.Items.Count > 0 Then
+                dtAppointmentDate = New DateTime(CType(ddlYear.SelectedValue, Integer), CType(ddlMonth.SelectedValue, Integer), CType(ddlDay.SelectedValue, Integer))
+            End If
 
             If bAllowNewWindows = True Then
                 ' The script is written into the response ahead of the rendered page markup.
