@@ -328,7 +328,7 @@ Namespace Enterprise
             If oAddressMap.FindFirstAddressMap() = 1 Then
                 Do
                     'Remove the smtp prefix from the display
-                    If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") And (Not InStr(1, oAddressMap.SourceAddress, "*"))) Then
+                    If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") > 0) And (InStr(1, oAddressMap.SourceAddress, "*") = 0) Then
                         If sDefaultAddress = Mid(oAddressMap.SourceAddress, 7, Len(oAddressMap.SourceAddress) - 7) Then
                             ' If our default address is one of the addressmaps then add that to the Combobox
                             dlDefaultAddress.Items.Add(sDefaultAddress)
@@ -405,7 +405,7 @@ Namespace Enterprise
             dlCharSet.Items.Add(New ListItem("ISO 8859-6 (arabic)", "ISO-8859-6"))
             dlCharSet.Items.Add(New ListItem("ISO 8859-7 (Greek)", "ISO-8859-7"))
             dlCharSet.Items.Add(New ListItem("ISO 8859-8 (Hebrew)", "ISO-8859-8"))
-            dlCharSet.Items.Add(New ListItem("ISO 8859-9 (Latin-5)", "ISO-8859"))
+            dlCharSet.Items.Add(New ListItem("ISO 8859-9 (Latin-5)", "ISO-8859-9"))
             dlCharSet.Items.Add(New ListItem("ISO-8859-15 (Latin 9)", "ISO-8859-15"))
             dlCharSet.Items.Add(New ListItem("KOI8-R", "KOI8-R"))
             dlCharSet.Items.Add(New ListItem("Mac OS Arabic", "x-mac-arabic"))
