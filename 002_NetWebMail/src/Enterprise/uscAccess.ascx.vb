@@ -98,7 +98,7 @@ Public Class uscAccess
                     oWebPath = New CylaTia.WebPath
                     sFormsPath = oWebPath.GetFormsWebPath(Request)
                     ' Redirect ends the request, so a denied user never gets a selected mailbox.
-                    Response.Redirect(sFormsPath & "AccessDenied.aspx?URI=" & Request("URI"))
+                    Response.Redirect(sFormsPath & "AccessDenied.aspx?URI=" & Server.UrlEncode(Request("URI")))
                     tblAccess.Visible = False
                 End If
             Else
