@@ -159,8 +159,7 @@ Public Class uscDisplayUsage
             tblInner.Attributes.Add("cellspacing", "0")
             tblInner.Attributes.Add("style", "background-color:yellow; border:black 1px solid; padding:0px; padding-right: 0px; padding-left: 0px;")
             If lSize = 0 Then
-                tblInnerCell1.Text &= "<div style='height:7px; width:100%; font-size:1px; background-color:blue'></div>"
-                tblInnerCell1.Text &= "<center> 0 kbytes / " & CInt(lQuota) & " kbytes <center>"
+                tblInnerCell1.Text &= "<div style='height:7px; width:0%; font-size:1px; background-color:blue'></div>"
             Else
                 ' Percent of quota used. For example, 5,242,880 / 1024 = 5120 kb against a 10240
                 ' kb quota gives 50. Results above 100 are capped.
