@@ -48,7 +48,7 @@ Public Class uscStyleHeader
         End If
         ' The skin value is a path prefix with "me.css" appended directly, so it must end with a
         ' separator, e.g. "skins/blue/" gives "skins/blue/me.css".
-        ltHeader.Text = "<LINK REL=""stylesheet"" TYPE=""text/css"" HREF=""" & Session("skin").ToString() & "me.css"" > "
+        ltHeader.Text = "<LINK REL=""stylesheet"" TYPE=""text/css"" HREF=""" & Convert.ToString(Session("skin")) & "me.css"" > "
 
     End Sub
 
