@@ -597,6 +597,8 @@ Public Class FilterDetails
         Dim sCriteriaID As String
         Dim sFilterID As String
 
+        If ValidForm() = False Then Exit Sub
+
         sFilterID = Session("FilterID")
         sCriteriaID = sFilterID
         sCriteriaID = Replace(sCriteriaID, "FLT", "CRT")
