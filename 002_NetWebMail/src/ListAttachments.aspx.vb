@@ -243,10 +243,10 @@ Public Class listAttachments
                                     Select Case Request("PRIORITY")
                                         Case "1"
                                             oMessage.AddHeader("X-MSMail-Priority", "High")
-                                        Case "2"
-                                            oMessage.AddHeader("X-MSMail-Priority", "Normal")
                                         Case "3"
-                                            oMessage.AddHeader("X-MSMail-Priority", "Medium")
+                                            oMessage.AddHeader("X-MSMail-Priority", "Normal")
+                                        Case "5"
+                                            oMessage.AddHeader("X-MSMail-Priority", "Low")
                                     End Select
                                 End If
                                 If Request("Mode") <> "Read" Then
@@ -289,7 +289,7 @@ Public Class listAttachments
 
                 oUpload = New CylaTia.FileUpload
 
-                If txtFile.PostedFile Is System.DBNull.Value Then
+                If txtFile.PostedFile Is Nothing Then
                     '### ATTACHMENT UPLOAD WAS NOT FOUND...
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Error:AnErrorOccurredWhileReceivingFileFromBrowserUpload.]") + "<BR>")
                     Response.End()
@@ -300,6 +300,7 @@ Public Class listAttachments
                     Response.Write(oLanguageTokens.GetTokenValue("[ME_TXT-Error]") & " (" & Err.Number & "), " & oLanguageTokens.GetTokenValue("[ME_TXT-Source]") & ": " & Err.Source & ", " & oLanguageTokens.GetTokenValue("[ME_TXT-Description]") & ": " & Err.Description & ".<BR>")
                     Response.End()
                 End If
+                On Error GoTo 0
 
 
                 gMode = Request("Mode")
@@ -367,6 +368,8 @@ Public Class listAttachments
         If Dir(FileName) <> "" Then
             On Error Resume Next
             Kill(FileName)
+            If Err.Number <> 0 Then Return False
+            On Error GoTo 0
         End If
 
         txtFile.PostedFile.SaveAs(FileName)
