@@ -83,10 +83,10 @@ Public Class ManageShare
         btnShare.Visible = False
       Else
 
+        Resource.Enabled = True
         Call ListFolders(Resource)
         ' Selecting the first folder lets RebindData show its access list on first load.
         Resource.SelectedIndex = 0
-        Resource.Enabled = True
         btnShare.Visible = True
 
         Call RebindData()
@@ -273,7 +273,7 @@ Public Class ManageShare
 
       Dim dsFolders As DataSet
       Dim row As DataRow
-      Dim i As Byte
+      Dim i As Integer
       Dim lIndents As Integer
       Dim PostOffice As String
       Dim AuthUser As String
@@ -310,12 +310,11 @@ Public Class ManageShare
           FolderPath = row("FolderParentRelativePath").ToString & FolderName
           lbFolders.Items.Add(New ListItem(oUitilities.GetIndentSpaces(lIndents) & FolderName, FolderPath))
         Next
+      End If
 
-        If i <= 0 Then
-          lbFolders.Items.Add(New ListItem(oLanguageTokens.GetTokenValue("[ME_TXT-NoFolders]"), oLanguageTokens.GetTokenValue("[ME_TXT-NoFolders]")))
-          lbFolders.Enabled = False
-        End If
-
+      If i <= 0 Then
+        lbFolders.Items.Add(New ListItem(oLanguageTokens.GetTokenValue("[ME_TXT-NoFolders]"), oLanguageTokens.GetTokenValue("[ME_TXT-NoFolders]")))
+        lbFolders.Enabled = False
       End If
 
   End Sub
