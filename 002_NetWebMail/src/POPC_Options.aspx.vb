@@ -438,15 +438,9 @@ Public Class POPCOptions
                     Me.ViewState.Add("Port", .Port)
                     Me.ViewState.Add("Username", .UserName)
 
-                    If .APOP = 1 Then
-                        chkAPOPAuth.Checked = True
-                    End If
-                    If .LeaveOnServer = 1 Then
-                        chkDownldNew.Checked = True
-                    End If
-                    If .Status = 1 Then
-                        chkEnabled.Checked = True
-                    End If
+                    chkAPOPAuth.Checked = (.APOP = 1)
+                    chkDownldNew.Checked = (.LeaveOnServer = 1)
+                    chkEnabled.Checked = (.Status = 1)
                 End If
             End With
         End If
