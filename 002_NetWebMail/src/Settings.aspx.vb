@@ -214,9 +214,8 @@ Public Class Settings
         If (oAddressMap.FindFirstAddressMap() = 1) Then
             Do
                 ' InStr returns a 1-based position, or 0 when the text is absent. This test
-                ' combines those positions with the bitwise And and Not rather than comparing each
-                ' to zero.
-                If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") And Not InStr(1, oAddressMap.SourceAddress, "*")) Then
+                ' compares each position to zero.
+                If (InStr(1, oAddressMap.SourceAddress, "[SMTP:") > 0 AndAlso InStr(1, oAddressMap.SourceAddress, "*") = 0) Then
                     ' got a smtp address
                     ' see if current address is their one, if so, display it first
                     If (sDefaultAddress = Mid(oAddressMap.SourceAddress, 7, Len(oAddressMap.SourceAddress) - 7)) Then
@@ -283,7 +282,7 @@ Public Class Settings
         dlCharSet.Items.Add(New ListItem("ISO 8859-6 (arabic)", "ISO-8859-6"))
         dlCharSet.Items.Add(New ListItem("ISO 8859-7 (Greek)", "ISO-8859-7"))
         dlCharSet.Items.Add(New ListItem("ISO 8859-8 (Hebrew)", "ISO-8859-8"))
-        dlCharSet.Items.Add(New ListItem("ISO 8859-9 (Latin-5)", "ISO-8859"))
+        dlCharSet.Items.Add(New ListItem("ISO 8859-9 (Latin-5)", "ISO-8859-9"))
         dlCharSet.Items.Add(New ListItem("ISO-8859-15 (Latin 9)", "ISO-8859-15"))
         dlCharSet.Items.Add(New ListItem("KOI8-R", "KOI8-R"))
         dlCharSet.Items.Add(New ListItem("Mac OS Arabic", "x-mac-arabic"))
