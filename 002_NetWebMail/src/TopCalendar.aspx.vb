@@ -49,10 +49,10 @@ Public Class TopCalendar
         ' JavaScriptStringEncode stops a quote in URI from ending the single-quoted script
         ' string. frames[1] relies on the appointments frame being second in the parent
         ' frameset.
-        lbtDay.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Day&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(Request("URI")) + "'")
-        lbtWeek.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Week&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(Request("URI")) + "'")
-        lbtMonth.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Month&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(Request("URI")) + "'")
-        lbtYear.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Year&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(Request("URI")) + "'")
+        lbtDay.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Day&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(Request("URI"))) + "'")
+        lbtWeek.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Week&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(Request("URI"))) + "'")
+        lbtMonth.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Month&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(Request("URI"))) + "'")
+        lbtYear.Attributes.Add("onclick", "window.parent.frames[1].location='Appointments.aspx?Mode=Year&URI=" + System.Web.HttpUtility.JavaScriptStringEncode(System.Web.HttpUtility.UrlEncode(Request("URI"))) + "'")
     End Sub
 
 End Class
