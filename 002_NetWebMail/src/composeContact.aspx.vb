@@ -178,7 +178,9 @@ Public Class composeContact
 
                     If InStr(1, Request("TXT_EMAIL"), "@") > 1 Then
 
-                        oContact.SaveContact()
+                        If oContact.SaveContact() <> 1 Then
+                            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotsavethecontactAnerroroccured...]") & "</B><BR><BR>"
+                        End If
 
                         ' Copy the postoffice path so it won't have to be retrieved
                         ' again (it takes a bit of time)
@@ -203,7 +205,7 @@ Public Class composeContact
 
                         WindowTitle = oLanguageTokens.GetTokenValue("[ME_TXT-ContactDetails]") & " - " & Server.HtmlEncode(FullName)
 
-                        WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "<B><BR><BR>"
+                        WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "</B><BR><BR>"
                     End If
 
                 Case "Edit"
@@ -285,7 +287,7 @@ Public Class composeContact
                         ' again (it takes a bit of time)
                         Session("POSTOFFICE_ROOT_PATH") = oContact.PostofficeRootPath
 
-                        WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-AcontactalreadyexistsforthespecifiedemailaddressYoucanupdateitbelow.]") & "<B><BR><BR>"
+                        WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-AcontactalreadyexistsforthespecifiedemailaddressYoucanupdateitbelow.]") & "</B><BR><BR>"
 
                         EMail = oContact.EMail
                         LastName = oContact.LastName
@@ -359,7 +361,7 @@ Public Class composeContact
         If InStr(1, Request("TXT_EMAIL"), "@") > 1 Then
 
             If oContact.SaveContact() <> 1 Then
-                WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotsavethecontactAnerroroccured...]") & "<B><BR><BR>"
+                WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotsavethecontactAnerroroccured...]") & "</B><BR><BR>"
             End If
 
             ' Copy the postoffice path so it won't have to be retrieved
@@ -367,7 +369,7 @@ Public Class composeContact
             Session("POSTOFFICE_ROOT_PATH") = oContact.PostofficeRootPath
 
         Else
-            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "<B><BR><BR>"
+            WindowMessage = "<BR>&nbsp;&nbsp;<B>" & oLanguageTokens.GetTokenValue("[ME_TXT-YoumustspecifyavalidSMTPmailaddressforeachcontact]") & "</B><BR><BR>"
 
         End If
 
