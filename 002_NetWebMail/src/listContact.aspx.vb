@@ -284,7 +284,7 @@ Public Class listContact
 
     ''' <summary>
     ''' Counts the rows of the underlying table rather than of the view, and returns 0 for no rows.
-    ''' With a page size of 10, 20 rows give 2 and 21 rows give 2.1 + 1 = 3.1, which converts to 3.
+    ''' With a page size of 10, 20 rows give 2 and 21 rows give 2 + 1 = 3.
     ''' </summary>
     Private Function GetGridPageCount() As Integer
         Dim recCount As Integer = CType(ContactsGrid.DataSource, DataView).Table.Rows.Count
@@ -293,7 +293,7 @@ Public Class listContact
         If recCount Mod ContactsGrid.PageSize = 0 Then
             Return CType(recCount / ContactsGrid.PageSize, Integer)
         ElseIf recCount Mod ContactsGrid.PageSize > 0 Then
-            Return CType(recCount / ContactsGrid.PageSize + 1, Integer)
+            Return CType(recCount \ ContactsGrid.PageSize + 1, Integer)
         End If
     End Function
 
