@@ -170,15 +170,14 @@ Public Class preview
                 Result = oMessage.DeleteMessage()
                 Session("POSTOFFICE_ROOT_PATH") = oMessage.PostofficeRootPath
                 If Result = 1 Then
-                    UpdateResponseStream(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]"))
-
                     Dim sScript As New StringBuilder()
                     sScript.Append("<script language='JavaScript'>" & vbCrLf)
                     sScript.Append("<!--" & vbCrLf)
                     sScript.Append("window.parent.parent.left.location.reload();" & vbCrLf)
                     sScript.Append("// -->" & vbCrLf)
                     sScript.Append("</script>")
-                    RegisterStartupScript("RefreshUsage", sScript.ToString())
+                    Response.Write(sScript.ToString())
+                    UpdateResponseStream(oLanguageTokens.GetTokenValue("[ME_TXT-Messagehasbeendeletedandnolongerexists.]"))
                 End If
             End If
         End If
