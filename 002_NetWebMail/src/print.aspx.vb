@@ -128,6 +128,7 @@ Public Class PrintPreview
                         Attachments = oMessage.Attachment
                         sFromAlias = oMessage.FromRecipientsAlias
                         Subject = oMessage.Subject
+                        WindowTitle = oLanguageTokens.GetTokenValue("[ME_TXT-Read-]") + Server.HTMLEncode(Subject)
                         Received = oMessage.MessageDate
                         Body = oMessage.Body
                         HTMLBody = oMessage.Body
