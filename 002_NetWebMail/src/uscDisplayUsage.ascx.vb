@@ -161,8 +161,7 @@ Public Class uscDisplayUsage
         Table.Attributes.Add("style", "background-color:yellow; border:black 1px solid; padding:0px; padding-right: 0px; padding-left: 0px;")
 
         If lngMailBoxSize = 0 Then
-            oColumn.Text += "<div style='height:7px; width:100%; font-size:1px; background-color:blue'></div>"
-            oColumn.Text += "<center> 0 kbytes / " & CInt(lngMailBoxQuota) & " kbytes <center>"
+            oColumn.Text += "<div style='height:7px; width:0%; font-size:1px; background-color:blue'></div>"
 
         Else
             ' 1536000 bytes against a quota of 1000 gives 150, which is capped to 100. A full bar
