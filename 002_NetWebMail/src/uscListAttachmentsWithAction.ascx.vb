@@ -78,6 +78,10 @@ Public Class uscListAttachmentsWithAction
         Else
             gRelativeFolderPath = "\Inbox"
         End If
+        If ClimbsOut(gRelativeFolderPath) OrElse ClimbsOut(gMessageID) Then
+            lblAttachFeedback.Text = "(" + oLanguageTokens.GetTokenValue("[ME_TXT-NoAttachmentsAvailable]") + ")"
+            Exit Sub
+        End If
         oMessage.RelativeFolderPath = gRelativeFolderPath
         If Len(Session("POSTOFFICE_ROOT_PATH")) > 0 Then oMessage.PostofficeRootPath = Session("POSTOFFICE_ROOT_PATH")
 
@@ -90,4 +94,14 @@ Public Class uscListAttachmentsWithAction
             lblAttachFeedback.Text = "(" + oLanguageTokens.GetTokenValue("[ME_TXT-NoAttachmentsAvailable]") + ")"
         End If
     End Sub
+
+    Private Function ClimbsOut(ByVal sPath As String) As Boolean
+        If sPath Is Nothing Then Return False
+        If sPath.IndexOf(":") >= 0 Then Return True
+        Dim sPart As String
+        For Each sPart In sPath.Split("\"c, "/"c)
+            If sPart.IndexOf("..") >= 0 AndAlso sPart.Trim(" "c, "."c).Length = 0 Then Return True
+        Next
+        Return False
+    End Function
 End Class
