@@ -63,7 +63,6 @@ Public Class uscListFolders
         Session("POSTOFFICE_ROOT_PATH") = oMailFolders.PostofficeRootPath
 
         If ds.Tables("Folders").Rows.Count = 0 Then
-            liMessage = New Literal
             liMessage.Text = "<TABLE width=""100%""><TR><TD>" + oLanguageTokens.GetTokenValue("[ME_TXT-NoFolders]") + "</TD></TR></TABLE>"
         Else
             rptFolders.DataSource = ds.Tables("Folders")
@@ -106,6 +105,7 @@ Public Class uscListFolders
                 Case Else
                     Return sPhysicalName
             End Select
+            Return sPhysicalName
         End If
     End Function
 End Class
