@@ -39,7 +39,7 @@ Public Class uscStyleHeader
             End If
         End If
 
-        ltHeader.Text = "<LINK REL=""stylesheet"" TYPE=""text/css"" HREF=""" & Session("skin").ToString & "me.css"" > "
+        ltHeader.Text = "<LINK REL=""stylesheet"" TYPE=""text/css"" HREF=""" & Convert.ToString(Session("skin")) & "me.css"" > "
 
     End Sub
 End Class
