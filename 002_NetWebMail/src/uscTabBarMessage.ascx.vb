@@ -79,18 +79,18 @@ Public Class uscTabBarMessage
         lPosition = lPosition + 1
 
         If Request("Mode") = "Read" Then
-            oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Message]"), "Read.aspx?SelectedIndex=" & lPosition & "&Mode=" & Request("Mode") & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(Request("Folder")) & "&Page=" & Request("Page") & "&SortMode=" & Request("SortMode"))
+            oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Message]"), "Read.aspx?SelectedIndex=" & lPosition & "&Mode=" & Server.UrlEncode(Request("Mode")) & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(Request("Folder")) & "&Page=" & Server.UrlEncode(Request("Page")) & "&SortMode=" & Server.UrlEncode(Request("SortMode")))
         Else
-            oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Message]"), "compose.aspx?SelectedIndex=" & lPosition & "&Mode=Compose&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(Request("Folder")) & "&ComposeMode=" & sCurrentTab & "&Page=" & Request("Page") & "&SortMode=" & Request("SortMode"))
+            oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Message]"), "compose.aspx?SelectedIndex=" & lPosition & "&Mode=Compose&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(Request("Folder")) & "&ComposeMode=" & sCurrentTab & "&Page=" & Server.UrlEncode(Request("Page")) & "&SortMode=" & Server.UrlEncode(Request("SortMode")))
         End If
 
         lPosition = lPosition + 1
 
 
-        oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Attachments]"), "listAttachments.aspx?SelectedIndex=" & lPosition & "&Mode=" & Request("Mode") & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(sRelativeFolderPath) & "&ComposeMode=" & sCurrentTab & "&Page=" & Request("Page") & "&SortMode=" & Request("SortMode"))
+        oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Attachments]"), "listAttachments.aspx?SelectedIndex=" & lPosition & "&Mode=" & Server.UrlEncode(Request("Mode")) & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(sRelativeFolderPath) & "&ComposeMode=" & sCurrentTab & "&Page=" & Server.UrlEncode(Request("Page")) & "&SortMode=" & Server.UrlEncode(Request("SortMode")))
 
         lPosition = lPosition + 1
-        oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Options]"), "MessageOptions.aspx?SelectedIndex=" & lPosition & "&Mode=" & Request("Mode") & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(sRelativeFolderPath) & "&ComposeMode=" & sCurrentTab & "&Page=" & Request("Page") & "&SortMode=" & Request("SortMode"))
+        oTabBar.AddNode(oLanguageTokens.GetTokenValue("[ME_TXT-Options]"), "MessageOptions.aspx?SelectedIndex=" & lPosition & "&Mode=" & Server.UrlEncode(Request("Mode")) & "&ID=" & Session("MessageID") & "&Folder=" & Server.UrlEncode(sRelativeFolderPath) & "&ComposeMode=" & sCurrentTab & "&Page=" & Server.UrlEncode(Request("Page")) & "&SortMode=" & Server.UrlEncode(Request("SortMode")))
 
 
         litTabBar.Text = oTabBar.Show(True)
