@@ -27,13 +27,17 @@ Public Class ToolbarEditor
 
         If Not objWindowsFormsEditorService Is Nothing Then
             Dim objToolbarEditorForm As New ToolbarEditorForm
-            objToolbarEditorForm.Toolbar = value
+            Try
+                objToolbarEditorForm.Toolbar = value
 
-            objWindowsFormsEditorService.ShowDialog(objToolbarEditorForm)
+                objWindowsFormsEditorService.ShowDialog(objToolbarEditorForm)
 
-            ' The form's Toolbar is returned after the dialog closes, whatever button closed
-            ' it, and becomes the property's new value.
-            Return objToolbarEditorForm.Toolbar
+                ' The form's Toolbar is returned after the dialog closes, whatever button closed
+                ' it, and becomes the property's new value.
+                Return objToolbarEditorForm.Toolbar
+            Finally
+                objToolbarEditorForm.Dispose()
+            End Try
         Else
             ' Without a provider or editor service no dialog can be shown, so the value is
             ' left unchanged.
