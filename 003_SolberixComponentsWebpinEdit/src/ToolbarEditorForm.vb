@@ -556,6 +556,11 @@ Public Class ToolbarEditorForm
 
         If lvwToolbar.SelectedItems.Count > 0 Then
 
+            If selectedToolbarId = "" Then
+                MsgBox("Please select a toolbar item !", MsgBoxStyle.Information, "pinEdit Toolbar Designer")
+                Exit Sub
+            End If
+
             Dim objLVItem As ListViewItem
             For Each objLVItem In lvwToolbar.SelectedItems
 
