@@ -3,6 +3,7 @@ Imports System.Net
 Imports System.Web
 Imports System.Web.UI
 Imports System.ComponentModel
+Imports System.Text.RegularExpressions
 <DefaultProperty("Text"), ToolboxData("<{0}:pinEdit runat=server></{0}:pinEdit>"), Designer(GetType(pinEditDesign)), ValidationProperty("Text"), DefaultEvent("Change")> Public Class pinEdit
     Inherits System.Web.UI.WebControls.WebControl
     Implements System.Web.UI.IPostBackDataHandler
@@ -448,11 +449,9 @@ Imports System.ComponentModel
             End If
 
             'UPDATE EVENT
-            If (Me.EnableViewState) Then
-                pageScript = "__editEditorUpdate('" + Me.ClientID + "');"
-                Me.Page.RegisterOnSubmitStatement(Me.ClientID, pageScript)
-                Me.Page.RegisterHiddenField(Me.HelperID, "")
-            End If
+            pageScript = "__editEditorUpdate('" + Me.ClientID + "');"
+            Me.Page.RegisterOnSubmitStatement(Me.ClientID, pageScript)
+            Me.Page.RegisterHiddenField(Me.HelperID, "")
 
             ' UPDATE JS
             If (Not (Me.Page.IsClientScriptBlockRegistered("pinEditUpdateEvent"))) Then
@@ -493,8 +492,8 @@ Imports System.ComponentModel
     Public Function LoadPostData(ByVal postDataKey As String, ByVal postCollection As System.Collections.Specialized.NameValueCollection) As Boolean Implements System.Web.UI.IPostBackDataHandler.LoadPostData
         Try
             'Text changed ?
-            If (Not (IsNothing(Me.ViewState("TEXT")))) Then
-                If Me.ViewState("TEXT") <> postCollection.Item(Me.HelperID) Then
+            If (Not (IsNothing(postCollection.Item(Me.HelperID)))) Then
+                If Me.Text <> postCollection.Item(Me.HelperID) Then
                     Me.ViewState("TEXT") = postCollection.Item(Me.HelperID)
                     m_bChanged = True
                 End If
@@ -694,6 +693,8 @@ Imports System.ComponentModel
                 strBuffer = Me.ReadFileFromUrl(Me.m_sStyleSheetUrl)
                 If (Not (strBuffer = "")) Then
                     strTempCode = "<style>" + strBuffer + "</style>" + Me.m_sText
+                Else
+                    strTempCode = Me.m_sText
                 End If
             Else
                 strTempCode = Me.m_sText
@@ -707,8 +708,8 @@ Imports System.ComponentModel
 
 
             'Replace "</textarea>" with ###TEXTAREA### to prevent error in control
-            If (strTempCode.IndexOf("</textarea>") <> 0) Then
-                strTempCode = strTempCode.Replace("</textarea>", "###TEXTAREA###")
+            If (strTempCode.ToLower().IndexOf("</textarea>") <> -1) Then
+                strTempCode = Regex.Replace(strTempCode, "</textarea>", "###TEXTAREA###", RegexOptions.IgnoreCase)
                 strTempCode = strTempCode.Replace("</TEXTAREA>", "###TEXTAREA###")
             End If
             strTempCode = strTempCode.Replace ("&lt;","&amp;lt;")
