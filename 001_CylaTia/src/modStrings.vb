@@ -183,12 +183,12 @@ L0:
 		
 		loc = 0
 		Do 
-			' The count is delimiters plus one, capped at 50. An empty string counts 1, and
+			' The count is delimiters plus one. An empty string counts 1, and
 			' "a,b,c" counts 3.
 			loc = InStr(loc + 1, InString, FieldDelimiter)
 			count = count + 1
 			
-		Loop While (loc) > 0 And count < 50
+		Loop While (loc) > 0
 		GetFieldCount = count
 		
 		
