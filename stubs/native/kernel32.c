@@ -11,10 +11,11 @@
 
 typedef struct { uint32_t low, high; } FILETIME;
 typedef struct { short wYear, wMonth, wDayOfWeek, wDay, wHour, wMinute, wSecond, wMilliseconds; } SYSTEMTIME;
-/* The layout modConfig.vb declares: nine 32-bit Integers. */
+/* The layout modConfig.vb declares: the two addresses and the processor mask are pointer-sized. */
 typedef struct {
-    int dwOemID, dwPageSize, lpMinimumApplicationAddress, lpMaximumApplicationAddress,
-        dwActiveProcessorMask, dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity, dwReserved;
+    int dwOemID, dwPageSize;
+    intptr_t lpMinimumApplicationAddress, lpMaximumApplicationAddress, dwActiveProcessorMask;
+    int dwNumberOfProcessors, dwProcessorType, dwAllocationGranularity, dwReserved;
 } SYSTEM_INFO;
 
 #define TICKS 10000000LL                 /* 100 ns ticks in a second */
