@@ -101,7 +101,7 @@ Public Class ManageFolders
 		' Stored back so later requests reuse the same root path.
 		Session("POSTOFFICE_ROOT_PATH") = olFolders.PostofficeRootPath
 		
-		Dim iCounter As Byte
+		Dim iCounter As Integer
 		If oData.Tables(0).Rows.Count > 0 Then
 			
 			Dim oRow As DataRow

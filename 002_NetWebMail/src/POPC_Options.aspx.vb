@@ -565,6 +565,7 @@ Public Class POPCOptions
         'Remove the POP details in the database
         If oOldPOP.RemovePOPRetreiver <> 1 Then
             liValidateStatus.Text = "<CENTER><B>" & oLanguageTokens.GetTokenValue("[ME_TXT-CouldnotremovethePOPRetrieveraccount.Oneofthefieldsisincorrect.]") & "</B>"
+            liValidateStatus.Visible = True
         Else
             DisplayMainPage()
             RemoveDataRow(oNewPOP)
