@@ -90,7 +90,7 @@ Public Class previewContact
 
                 oContact = Nothing
                 hlEmail.Attributes.Add("HREF", "#")
-                hlEmail.Attributes.Add("onclick", "OpenNewWindow('" & oPaths.GetVirtualDirectoryName(Request, "default", Application("MEWebPath")) & "/default/lang/" & Session("lang") & "/Forms/MAI/compose.aspx?MsgTo=" & Replace(Server.HtmlEncode(EMail), "'", "&#39;") & "',720,700)")
+                hlEmail.Attributes.Add("onclick", "OpenNewWindow('" & oPaths.GetVirtualDirectoryName(Request, "default", Application("MEWebPath")) & "/default/lang/" & Session("lang") & "/Forms/MAI/compose.aspx?MsgTo=" & Replace(EMail, "'", "%27") & "',720,700)")
                 hlEmail.Text = Server.HtmlEncode(EMail)
             Else
                 oContact = Nothing
