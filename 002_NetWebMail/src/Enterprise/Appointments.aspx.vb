@@ -222,7 +222,7 @@ Public Class Appointments
 		Dim sLink As String = "Read.aspx"
 		' The URI parameter is carried into the Read.aspx link of each listed appointment.
 		If Not Request("URI") = "" Then
-			sLink = sLink & "?URI=" & Request("URI")
+			sLink = sLink & "?URI=" & Server.UrlEncode(Request("URI"))
 		End If
 
 		Dim dsAppointments As DataSet = oCalendar.ListAppointments(bAllowNewWindows, sLink)
