@@ -379,10 +379,12 @@ Public Class List
             Page = Request.Item("Page")
             ' First check request is a page number
             If Len(Page) > 0 And IsNumeric(Page) = True Then
-                If MessagesGrid.PageCount - 1 >= CInt(Page) Then
+                If CInt(Page) < 0 Then
+                    MessagesGrid.CurrentPageIndex = 0
+                ElseIf MessagesGrid.PageCount - 1 >= CInt(Page) Then
                     MessagesGrid.CurrentPageIndex = CInt(Page)
                 Else
-                    MessagesGrid.CurrentPageIndex = CInt(Page) - 1
+                    MessagesGrid.CurrentPageIndex = System.Math.Max(MessagesGrid.PageCount - 1, 0)
                 End If
                 MessagesGrid.DataBind()
 
