@@ -267,13 +267,14 @@ Partial Public Class MailMessage
                                 sContentType = GetSubString(sLine & vbCrLf, "Content-Type: ", vbCrLf)
                             End If
 
-                            ' The boundary may be quoted or bare on the Content-Type line. For the
-                            ' bare form everything up to the end of the line is taken, so CRLF is
+                            ' The boundary may be quoted or bare on the Content-Type line. The bare
+                            ' form ends at the next ";" or at the end of the line, so CRLF is
                             ' appended first to give the search an end marker.
                             If InStr(1, sLine, "boundary=", CompareMethod.Text) And Not bUseMBoundary Then
                                 sBoundary = GetSubString(sLine, "boundary=""", """")
                                 If Len(sBoundary) = 0 Then
                                     sBoundary = GetSubString(sLine & vbCrLf, "boundary=", vbCrLf)
+                                    If InStr(sBoundary, ";") > 0 Then sBoundary = Left(sBoundary, InStr(sBoundary, ";") - 1)
                                     If Len(sBoundary) > 0 Then
                                         bUseMBoundary = True
                                     End If
@@ -294,6 +295,7 @@ Partial Public Class MailMessage
                                             sBoundary = GetSubString(sLine, "boundary=""", """")
                                             If Len(sBoundary) = 0 Then
                                                 sBoundary = GetSubString(sLine & vbCrLf, "boundary=", vbCrLf)
+                                                If InStr(sBoundary, ";") > 0 Then sBoundary = Left(sBoundary, InStr(sBoundary, ";") - 1)
                                                 If Len(sBoundary) > 0 Then
                                                     bUseMBoundary = True
                                                 End If

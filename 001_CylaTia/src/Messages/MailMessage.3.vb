@@ -295,6 +295,7 @@ ErrorHandler:
                         MIMEBoundary = GetSubString(LineRead, "boundary=""", """")
                         If Len(MIMEBoundary) = 0 Then
                             MIMEBoundary = GetSubString(LineRead & vbCrLf, "boundary=", vbCrLf)
+                            If InStr(MIMEBoundary, ";") > 0 Then MIMEBoundary = Left(MIMEBoundary, InStr(MIMEBoundary, ";") - 1)
                             If Len(MIMEBoundary) > 0 Then FoundContentBoundary = True
                         Else
                             FoundContentBoundary = True

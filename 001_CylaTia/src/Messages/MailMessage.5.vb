@@ -370,6 +370,7 @@ Partial Public Class MailMessage
 
                     If Len(lsBoundary) = 0 Then
                         lsBoundary = GetSubString(LCase(MessageHeader), "boundary=", vbCrLf)
+                        If InStr(lsBoundary, ";") > 0 Then lsBoundary = Left(lsBoundary, InStr(lsBoundary, ";") - 1)
                     End If
 
                     lsEncoding = GetSubString(MessageHeader, "Content-Transfer-Encoding: ", vbCrLf)

@@ -648,6 +648,7 @@ Error_Handler2:
             If LCase(mContentType) Like "multipart/*" Then
                 ContentBoundary = GetSubString(LCase(sMimeHeaders), "boundary=""", """")
                 If Len(ContentBoundary) = 0 Then ContentBoundary = GetSubString(LCase(sMimeHeaders), "boundary=", vbCrLf)
+                If InStr(ContentBoundary, ";") > 0 Then ContentBoundary = Left(ContentBoundary, InStr(ContentBoundary, ";") - 1)
                 Call AddBoundaryToStack(ContentBoundary, sRecordBoundary)
 
                 While mFile.Peek <> -1
@@ -668,6 +669,7 @@ Error_Handler2:
                         'do something about the subheaders.
                         ContentBoundary = GetSubString(LCase(sContentType), "boundary=""", """")
                         If Len(ContentBoundary) = 0 Then ContentBoundary = GetSubString(LCase(sContentType), "boundary=", vbCrLf)
+                        If InStr(ContentBoundary, ";") > 0 Then ContentBoundary = Left(ContentBoundary, InStr(ContentBoundary, ";") - 1)
                         Call AddBoundaryToStack(ContentBoundary, sRecordBoundary)
 
 
