@@ -226,7 +226,7 @@ Public Class Attachment
                             sBoundaryMimeFilename = GetAttributeFromHeader(sContentType, "content-type:", "name")
 
                             sAttachmentType = GetSubString(LCase(sContentType), "content-type: ", ";")
-                            If Len(sAttachmentType) = 0 Then
+                            If Len(sAttachmentType) = 0 Or InStr(1, sAttachmentType, vbCrLf) > 0 Then
                                 sAttachmentType = GetSubString(LCase(sContentType), "content-type: ", vbCrLf)
                             End If
 
