@@ -318,6 +318,7 @@ Partial Public Class MailMessage
 
                 If lReleaseLock = True Then
                     lPath = lsPath & "\_" & MessageID
+                    Err.Clear()
                     lTestStream = New System.IO.StreamWriter(lPath, False, Encoding.Default)
                     lTestStream.WriteLine(MessageHeader)
 
@@ -565,9 +566,11 @@ Partial Public Class MailMessage
             If lReleaseLock = True Then
                 lTestStream.Close()
                 lTestStream = Nothing
-                Rename(lsMessagePath, lsLockPath)
-                Rename(lPath, lsMessagePath)
-                Kill(lsLockPath)
+                If Err.Number = 0 Then
+                    Rename(lsMessagePath, lsLockPath)
+                    Rename(lPath, lsMessagePath)
+                    If Err.Number = 0 Then Kill(lsLockPath)
+                End If
 
                 Dim lResult As Integer
                 ' A non-zero result is only logged; the message still counts as read and updated.
