@@ -349,6 +349,8 @@ Partial Public Class MailMessage
                                 ' CompareMethod.Text, which ignores case, so they still match the
                                 ' stored delimiter lines.
                                 sBoundary = GetSubString(LCase(sLine), "boundary=""", """")
+                                If Len(sBoundary) = 0 Then sBoundary = GetSubString(LCase(sLine) & vbCrLf, "boundary=", vbCrLf)
+                                If InStr(sBoundary, ";") > 0 Then sBoundary = Left(sBoundary, InStr(sBoundary, ";") - 1)
                                 bUseMBoundary = True
                                 If UCase(Me.ContentType) <> "MULTIPART/ALTERNATIVE" Then
                                     oWriter.WriteLine(sLine)
