@@ -130,6 +130,9 @@ Public Class ContactsTests
 
         m_Browser.Request(EVCF & "list.aspx")
         Assert.Equal(New String() {"Cook, Carl carl@example.org 555-4000 Edit", "Dora Dee dora@example.org 555-5000 Edit"}, Rows())
+        ' A page number past the last page shows the last page.
+        m_Browser.Request(EVCF & "list.aspx?Page=2")
+        Assert.Equal(2, Rows().Length)
     End Sub
 
     <Theory>
