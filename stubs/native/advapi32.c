@@ -1,5 +1,5 @@
 /* Stand-in for the Windows registry functions of advapi32.dll (Lib "advapi32.dll" and
-   Lib "Advapi32" in 001_CylaTia/src/modConfig.vb), over a text file instead of the registry.
+   Lib "Advapi32" in CylaTia/src/modConfig.vb), over a text file instead of the registry.
 
    The file is $WEBMAIL_DATA/registry.txt and holds keys of HKEY_LOCAL_MACHINE only:
      [SOFTWARE\Wow6432Node\CylaTia\CylaTia]

@@ -1,4 +1,4 @@
-/* Stand-in for MEAIAM.DLL, the mail server's address map library (001_CylaTia/src/AddressMap.vb):
+/* Stand-in for MEAIAM.DLL, the mail server's address map library (CylaTia/src/AddressMap.vb):
    AddressMapFindFirst and AddressMapFindNext over $WEBMAIL_DATA/records/addressmaps.txt.
 
    One address map a line, fields in IADDRESSMAPTYPE order separated by a tab (\t, \n and \\

@@ -1,4 +1,4 @@
-/* Stand-in for MEAICP.DLL, the mail server's calendar library (001_CylaTia/src/AppointmentItems.vb,
+/* Stand-in for MEAICP.DLL, the mail server's calendar library (CylaTia/src/AppointmentItems.vb,
    Appointments/AppointmentItem.vb, Appointments/FreeBusy.vb).
 
    The appointment index is $WEBMAIL_DATA/records/appointments.txt, one appointment a line, fields

@@ -1,5 +1,5 @@
 /* Stand-in for MEAIDP.DLL, the mail server's directory (global address list) library
-   (001_CylaTia/src/Directory.vb, modDirectory.vb): the find functions of both its interfaces over
+   (CylaTia/src/Directory.vb, modDirectory.vb): the find functions of both its interfaces over
    $WEBMAIL_DATA/records/directory.txt.
 
    One entry a line, fields separated by a tab (\t, \n and \\ escape a tab, a line break and a

@@ -1,4 +1,4 @@
-/* Stand-in for MEAILG.DLL, the mail server's login library (001_CylaTia/src/Login.vb):
+/* Stand-in for MEAILG.DLL, the mail server's login library (CylaTia/src/Login.vb):
    LoginGet and LoginEdit over $WEBMAIL_DATA/records/logins.txt.
 
    One login a line, fields in ILOGINTYPE order separated by a tab (\t, \n and \\ escape a tab,

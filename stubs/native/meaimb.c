@@ -1,4 +1,4 @@
-/* Stand-in for MEAIMB.DLL, the mail server's mailbox library (001_CylaTia/src/Mailbox.vb):
+/* Stand-in for MEAIMB.DLL, the mail server's mailbox library (CylaTia/src/Mailbox.vb):
    MailboxGet and MailboxEdit over $WEBMAIL_DATA/records/mailboxes.txt.
 
    One mailbox a line, fields in IMAILBOXTYPE order separated by a tab (\t, \n and \\ escape a

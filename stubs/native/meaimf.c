@@ -1,4 +1,4 @@
-/* Stand-in for MEAIMF.DLL, the mail server's mail filter library (001_CylaTia/src/Filter.vb,
+/* Stand-in for MEAIMF.DLL, the mail server's mail filter library (CylaTia/src/Filter.vb,
    Criteria.vb, Task.vb): FilterGet, FindFirst, FindNext, Add, Edit and Remove, and the same for
    Criteria and Task, over three record files in $WEBMAIL_DATA/records:
      filters.txt   FilterEntryID, CriteriaID, ActionID, Status, Description, Note, Postoffice,

@@ -1,4 +1,4 @@
-/* Stand-in for MEAIPC.DLL, the mail server's POP retrieval library (001_CylaTia/src/POPRetriever.vb):
+/* Stand-in for MEAIPC.DLL, the mail server's POP retrieval library (CylaTia/src/POPRetriever.vb):
    POPRetreiverGet, FindFirst, FindNext, Add, Edit and Remove over
    $WEBMAIL_DATA/records/popretrievers.txt.
 

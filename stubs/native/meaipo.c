@@ -1,4 +1,4 @@
-/* Stand-in for MEAIPO.DLL, the mail server's post office library (001_CylaTia/src/Postoffice.vb):
+/* Stand-in for MEAIPO.DLL, the mail server's post office library (CylaTia/src/Postoffice.vb):
    PostofficeGet over $WEBMAIL_DATA/records/postoffices.txt.
 
    One post office a line, fields in IPOSTOFFICETYPE order separated by a tab (\t, \n and \\

@@ -1,5 +1,5 @@
 /* Stand-in for MEAIPS.DLL, the mail server's library of POP3 access rules
-   (001_CylaTia/src/POPAccess.vb): POPAccessGet, POPAccessFindFirst/Next, POPAccessAdd,
+   (CylaTia/src/POPAccess.vb): POPAccessGet, POPAccessFindFirst/Next, POPAccessAdd,
    POPAccessEdit and POPAccessRemove over $WEBMAIL_DATA/records/popaccess.txt.
 
    One rule a line, fields in IPOPACCESSTYPE order (access_rule_t in common.h) separated by a tab

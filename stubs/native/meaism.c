@@ -1,5 +1,5 @@
 /* Stand-in for MEAISM.DLL, the mail server's library of SMTP access rules
-   (001_CylaTia/src/SMTPAccess.vb): SMTPAccessGet, SMTPAccessFindFirst/Next, SMTPAccessAdd,
+   (CylaTia/src/SMTPAccess.vb): SMTPAccessGet, SMTPAccessFindFirst/Next, SMTPAccessAdd,
    SMTPAccessEdit and SMTPAccessRemove over $WEBMAIL_DATA/records/smtpaccess.txt, whose lines and
    searches are those of the POP3 access rules (meaips.c). */
 #include "common.h"

@@ -1,4 +1,4 @@
-/* Stand-in for MEAISO.DLL, the mail server's system option library (001_CylaTia/src/SystemOption.vb,
+/* Stand-in for MEAISO.DLL, the mail server's system option library (CylaTia/src/SystemOption.vb,
    CylaTiaEx.vb Licensing): GetOption, SetOption, SetCurrentHost and LicenseGranted.
 
    Options are records in $WEBMAIL_DATA/records/options.txt, one a line, fields separated by a tab

@@ -1,4 +1,4 @@
-/* Stand-in for MEAISP.DLL, the mail server's store library (001_CylaTia/src/modStore.vb,
+/* Stand-in for MEAISP.DLL, the mail server's store library (CylaTia/src/modStore.vb,
    WMFolders.vb, MailFolders.vb, Folders/MailFolder.vb). It works on the mail store on disk:
      <post office root>/MAILROOT/<mailbox>/<folder>/...   a relative path "\PUBLIC\x" is
      <post office root>/PUBROOT/x
@@ -322,7 +322,7 @@ API int StoreFolderRemove(ISTOREFOLDERTYPE *f)
     return nftw(path, remove_entry, 16, FTW_DEPTH | FTW_PHYS) == 0;
 }
 
-/* ScanContacts: the contacts index of a folder of vCards (001_CylaTia/src/MailboxContact/contacts.vb
+/* ScanContacts: the contacts index of a folder of vCards (CylaTia/src/MailboxContact/contacts.vb
    reads it). Writes <folder>/_index.xml, one ELEMENT a <name>.VCF file, with the card's fields
    under the names contacts.vb reads:
      <BASEELEMENT><ELEMENT ID="x.VCF"><FN/><EMAIL_PREF_INTERNET/><LASTNAME/><FIRSTNAME/>

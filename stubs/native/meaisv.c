@@ -1,4 +1,4 @@
-/* Stand-in for MEAISV.DLL, the mail server's server list library (001_CylaTia/src/Server.vb):
+/* Stand-in for MEAISV.DLL, the mail server's server list library (CylaTia/src/Server.vb):
    ServerGet, ServerFindFirst/Next, ServerAdd, ServerEdit and ServerRemove over
    $WEBMAIL_DATA/records/servers.txt.
 

@@ -60,7 +60,7 @@ Public Class CodeLibVBTests
     ''' </summary>
     <Fact>
     Public Sub PictureIsServedFromTempImages()
-        Dim sFolder As String = IO.Path.Combine(Site.RootFolder, "002_NetWebMail", "web", "PictureTest")
+        Dim sFolder As String = IO.Path.Combine(Site.RootFolder, "NetWebMail", "web", "PictureTest")
         Dim oJpeg As New IO.MemoryStream
         Using oBitmap As New Drawing.Bitmap(4, 4)
             oBitmap.Save(oJpeg, Drawing.Imaging.ImageFormat.Jpeg)
