@@ -293,7 +293,7 @@ Public Class listContact
         If recCount Mod ContactsGrid.PageSize = 0 Then
             Return CType(recCount / ContactsGrid.PageSize, Integer)
         ElseIf recCount Mod ContactsGrid.PageSize > 0 Then
-            Return CType(recCount \ ContactsGrid.PageSize + 1, Integer)
+            Return recCount \ ContactsGrid.PageSize + 1
         End If
     End Function
 
