@@ -17,7 +17,7 @@ Public Class Site
     Public Shared ReadOnly QueueFolder As String = IO.Path.Combine(RootFolder, "var", "queue", "SF", "Inbound")
 
     Private Shared Function FindRoot() As String
-        Dim sFolder As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim sFolder As String = IO.Path.GetDirectoryName(GetType(Site).Assembly.Location)
         While Not IO.File.Exists(IO.Path.Combine(sFolder, "start"))
             sFolder = IO.Path.GetDirectoryName(sFolder.TrimEnd(IO.Path.DirectorySeparatorChar))
         End While
