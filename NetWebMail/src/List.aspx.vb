@@ -409,7 +409,8 @@ Public Class List
                 Me.RefreshFolderList()
         End Select
 
-        If Request("Cmd") = "PurgeFolder" Then
+        ' The purge link is a GET; a postback to the same address must not purge again.
+        If Request("Cmd") = "PurgeFolder" And Not Page.IsPostBack Then
             Call DeleteAllMessages()
             If UCase(RelativeFolderPath) = "\DELETED ITEMS" Then
                 RefreshFolderList()

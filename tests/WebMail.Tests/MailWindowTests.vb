@@ -122,6 +122,10 @@ Public Class MailWindowTests
 
         m_Browser.Request(MAI & "list.aspx?ID=%5CDeleted%20Items&Cmd=PurgeFolder")
         Assert.Empty(FolderFiles("Deleted Items"))
+        ' The purged list posts back to its own address: a message deleted since stays.
+        Dim sCherry As String = Site.PutMessage("Deleted Items", Message("Cherry"))
+        m_Browser.PostBack(New Dictionary(Of String, String))
+        Assert.Equal(New String() {sCherry}, FolderFiles("Deleted Items"))
     End Sub
 
     <Fact>
@@ -141,6 +145,14 @@ Public Class MailWindowTests
         Assert.Contains("Plain hello", m_Browser.Page)
         Assert.Contains("Text of Plain hello", m_Browser.Page)
         Assert.Contains("X-Read: 1", IO.File.ReadAllText(IO.Path.Combine(Site.MailboxFolder, "Inbox", sPlain)))
+
+        ' A Base64 body in its own charset; a header of more than 200 fields is kept whole.
+        Dim sLatin As String = Site.PutMessage("Inbox", "Subject: Latin" & vbLf & "Content-Type: text/plain; charset=""iso-8859-1""" & vbLf & "Content-Transfer-Encoding: base64" & vbLf & _
+            "X-Read: 0" & vbLf & String.Concat(Enumerable.Range(1, 205).Select(Function(i) "X-Field-" & i & ": " & i & vbLf)) & vbLf & _
+            Convert.ToBase64String(Text.Encoding.GetEncoding("iso-8859-1").GetBytes("Caf" & ChrW(233) & " au lait")) & vbLf)
+        m_Browser.Request(MAI & "preview.aspx?ID=" & sLatin & "&Folder=%5CInbox")
+        Assert.Contains("Café au lait", Net.WebUtility.HtmlDecode(m_Browser.Page))
+        Assert.Contains("X-Field-205: 205", IO.File.ReadAllText(IO.Path.Combine(Site.MailboxFolder, "Inbox", sLatin)))
     End Sub
 
     <Fact>

@@ -192,10 +192,12 @@ Partial Public Class MailMessage
 
                 liCount += 1
                 ' liCount counts header fields, not lines. After 200 fields the rest of the header
-                ' is skipped, and the skipped lines are not added to MessageHeader.
+                ' is not parsed, but its lines are still added to MessageHeader, which is written
+                ' back when the message is marked read.
                 If liCount > 200 Then
                     While Not EndOfHeader(lDataLine)
                         lDataLine = lStream.ReadLine()
+                        Me.MessageHeader &= vbCrLf & lDataLine
                     End While
                 End If
             End While
@@ -594,16 +596,16 @@ Partial Public Class MailMessage
             End If
 
 
-            ' Base64 is decoded after the trim. Convert.FromBase64String ignores the line breaks.
-            ' If the text is not valid Base64, the error is skipped under Resume Next and the
-            ' encoded text stays.
+            ' Base64 is decoded after the trim, in the message's charset as quoted-printable text is.
+            ' Convert.FromBase64String ignores the line breaks. If the text is not valid Base64, the
+            ' error is skipped under Resume Next and the encoded text stays.
             If lIsPlainBase64Encoded Then
-                lPlainTextBody = System.Text.Encoding.Default().GetString(System.Convert.FromBase64String(lPlainTextBody))
+                lPlainTextBody = MakeUTF8ResponseString(LocalizeStringToByteArray(CharSet, System.Convert.FromBase64String(lPlainTextBody)), "")
             End If
 
 
             If lbIsMimeEncodedBody Then
-                lMessageBody = System.Text.Encoding.Default().GetString(System.Convert.FromBase64String(lMessageBody))
+                lMessageBody = MakeUTF8ResponseString(LocalizeStringToByteArray(CharSet, System.Convert.FromBase64String(lMessageBody)), "")
             End If
 
             ' With HTML formatting on, the HTML body is used whenever one exists; otherwise the
