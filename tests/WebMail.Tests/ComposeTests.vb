@@ -93,6 +93,14 @@ Public Class ComposeTests
         Assert.Empty(Files(IO.Path.Combine(Site.MailboxFolder, "Sent Items")))
     End Sub
 
+    <Fact>
+    Public Sub QuotedFriendlyNameIsResolvedToItsAddress()
+        m_Browser.LogIn("enterprise")
+        Compose("enterprise", "Mode=Add", New Dictionary(Of String, String) From {{"txtMsgTo", """Ann Smith"" <ann@example.com>"}, {"txtMsgSubject", "Hello"}})
+
+        Assert.Contains("Recipients=[SMTP:ann@example.com]" & vbLf, ReadFile(Queue, Files(Queue).Single()))
+    End Sub
+
     <Theory>
     <InlineData("default", "ofrmReply", "Re: Lunch", "ann@example.com", "")>
     <InlineData("enterprise", "ofrmReplyToAll", "Re: Lunch", "ann@example.com", "bob@example.com")>

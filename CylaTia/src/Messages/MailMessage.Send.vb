@@ -596,6 +596,9 @@ Partial Public Class MailMessage
         ' Stored as True. An empty list leaves it True and the output lists unchanged.
         ResolveAddressList = 1
 
+        ' A quoted friendly name ("Ann Smith" <ann@example.com>) is dropped first, so the split at
+        ' spaces below leaves only its address.
+        FrmMsgTo = System.Text.RegularExpressions.Regex.Replace(FrmMsgTo, """[^""]*""", "")
         FrmMsgTo = Replace(Trim(FrmMsgTo), ",", ";")
         FrmMsgTo = Replace(FrmMsgTo, " ", ";")
         FrmMsgTo = Replace(FrmMsgTo, vbTab, ";")
@@ -672,6 +675,7 @@ Partial Public Class MailMessage
         Dim strReply As String
 
         ' Same splitting as ResolveAddressList, and the caller's variable is rewritten here too.
+        FrmMsgTo = System.Text.RegularExpressions.Regex.Replace(FrmMsgTo, """[^""]*""", "")
         FrmMsgTo = Replace(Trim(FrmMsgTo), ",", ";")
         FrmMsgTo = Replace(FrmMsgTo, " ", ";")
         FrmMsgTo = Replace(FrmMsgTo, vbTab, ";")
