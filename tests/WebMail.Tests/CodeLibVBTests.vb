@@ -68,10 +68,18 @@ Public Class CodeLibVBTests
         IO.Directory.CreateDirectory(sFolder)
         IO.File.WriteAllBytes(IO.Path.Combine(sFolder, "PictureTest.jpg"), oJpeg.ToArray())
         IO.File.WriteAllText(IO.Path.Combine(sFolder, "PictureTest.aspx"), "<%@ Page Language=""C#"" %><script runat=""server"">protected override void OnLoad(EventArgs e) { " & _
-            "var p = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(p); p.Picture = System.IO.File.ReadAllBytes(MapPath(""PictureTest.jpg"")); }</script>")
+            "var p = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(p); p.Picture = System.IO.File.ReadAllBytes(MapPath(""PictureTest.jpg"")); " & _
+            "var q = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(q); q.Picture = p.Picture; q.Picture = null; " & _
+            "var r = new NetWebMail.CodeLibVB.Web.Forms.CodeLibVBPicture(); Controls.Add(r); r.Picture = p.Picture; r.Picture = new byte[] { 1, 2, 3 }; " & _
+            "Controls.Add(new LiteralControl(r.Picture == null ? ""cleared"" : ""kept"")); }</script>")
         Try
-            Dim sSrc As String = Regex.Match(New Browser().Request("PictureTest/PictureTest.aspx"), "<img src=""([^""]+)""").Groups(1).Value
+            Dim sPage As String = New Browser().Request("PictureTest/PictureTest.aspx")
+            Dim sSrc As String = Regex.Match(sPage, "<img src=""([^""]+)""").Groups(1).Value
             Assert.Matches("^TempImages/\w+\.jpg$", sSrc)
+            ' A picture set to nothing or to bytes that are no image shows the alternate text alone.
+            Assert.Equal(1, Regex.Matches(sPage, "TempImages/").Count)
+            Assert.Equal(2, Regex.Matches(sPage, "alt=""Invalid Image""").Count)
+            Assert.EndsWith("cleared", sPage.TrimEnd())
             Using oClient As New Net.WebClient
                 oClient.DownloadData(Site.Url & "PictureTest/" & sSrc)
                 Assert.Equal("image/jpeg", oClient.ResponseHeaders("Content-Type"))

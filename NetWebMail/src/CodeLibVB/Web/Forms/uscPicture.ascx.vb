@@ -53,6 +53,7 @@ Namespace CodeLibVB.Web.Forms
                 If Value Is Nothing Then
 
                     Me.AlternateText = InValidImageText
+                    Me.ImageUrl = ""
                     _Picture = Nothing
 
                 Else
@@ -85,6 +86,7 @@ Namespace CodeLibVB.Web.Forms
                         oDirectoryInfo.Create()
                         oBitmap.Save(sTempPath, System.Drawing.Imaging.ImageFormat.Jpeg)
                         Me.ImageUrl = TempImageDirectory & "/" & Path.GetFileName(sTempPath)
+                        _Picture = Value
 
                         ' Each save also sweeps out older files.
                         Call DeleteOldImages(oDirectoryInfo)
@@ -92,12 +94,13 @@ Namespace CodeLibVB.Web.Forms
                     Catch ex As Exception
 
                         Me.AlternateText = InValidImageText
+                        Me.ImageUrl = ""
                         _Picture = Nothing
 
                     Finally
 
                         oStream.Close()
-                        _Picture = Value
+                        If Not oBitmap Is Nothing Then oBitmap.Dispose()
 
                     End Try
 
