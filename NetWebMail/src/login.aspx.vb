@@ -69,9 +69,9 @@ Public Class login
                 ddlSkins.SelectedValue = SiteSkinName
             End If
             '--------------------------------------------------------------------------------
-            '   Auto login code... all you need to do is to put in the language and the logon
-            '   into the url, but you must put it in long hand (Method=Auto, UserID, Password,
-            '   LanguageID and optionally Skin).
+            '   Auto login code... all you need to do is to post the logon in a form to this
+            '   page, with the language in the form or the url, in long hand (Method=Auto,
+            '   UserID, Password, LanguageID and optionally Skin).
             '--------------------------------------------------------------------------------
             Dim oUtilities As CylaTia.Utilities
             oUtilities = New CylaTia.Utilities()
@@ -82,8 +82,8 @@ Public Class login
             Dim sSkin As String
 
             If UCase(Request("Method")) = "AUTO" Then
-                sUserName = Request("UserID")
-                sPassword = Request("Password")
+                sUserName = Request.Form("UserID")
+                sPassword = Request.Form("Password")
                 sLangID = Request("LanguageID")
                 sSkin = Request("Skin")
 
@@ -156,7 +156,7 @@ Public Class login
         Exit Sub
 
 EH:
-
+        Call ReportApplicationError("CylaTia WebMail", "MEWebMail.login", Err.Number, Err.Description)
     End Sub
 
     Private Sub ProcessLogin(ByVal sUsername As String, ByVal sPassword As String, ByVal sLangID As String, ByVal sSkin As String)

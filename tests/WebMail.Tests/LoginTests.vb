@@ -51,10 +51,13 @@ Public Class LoginTests
     End Sub
 
     <Fact>
-    Public Sub AutoLoginUrlLogsIn()
+    Public Sub AutoLoginFormLogsIn()
         Dim oBrowser As New Browser
 
+        ' The logon is taken from a posted form, not from the address.
         oBrowser.Request(Site.FormsUrl("default") & "login.aspx?Method=Auto&UserID=demo%40example.com&Password=demo&LanguageID=en")
+        Assert.EndsWith("/Forms/Failure.aspx", oBrowser.Location)
+        oBrowser.Request(Site.FormsUrl("default") & "login.aspx?Method=Auto&LanguageID=en", New Dictionary(Of String, String) From {{"UserID", "demo@example.com"}, {"Password", "demo"}})
         Assert.EndsWith("/MEWebMail/default/lang/en/Forms/default.aspx", oBrowser.Location)
         oBrowser.Request(Site.FormsUrl("default") & "top.aspx")
         Assert.Contains("src=""/MEWebMail/default/skins/default/compose", oBrowser.Page)

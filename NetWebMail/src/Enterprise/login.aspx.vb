@@ -82,8 +82,8 @@ Namespace Enterprise
                     Dim sCurrentLanguage As String
                     Dim sCurrentSkin As String
 
-                    sCurrentDID = Request("UserID")
-                    sCurrentPassword = Request("Password")
+                    sCurrentDID = Request.Form("UserID")
+                    sCurrentPassword = Request.Form("Password")
                     sCurrentLanguage = Request("LanguageID")
                     sCurrentSkin = Request("Skin")
 
