@@ -262,7 +262,7 @@ Option Explicit On
         contact.MailAddress = modLibrary.CString(MailAddress)
         contact.DirectoryLocatorID = modLibrary.CString(DirectoryLocatorID)
 
-        GetLength = DirectoryRemove(contact)
+        GetLength = modDirectory.GetLength(contact)
 
     End Function
 
